@@ -1,0 +1,63 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents StatusStrip As System.Windows.Forms.StatusStrip
+    Friend WithEvents tsslSpeedwayStatus As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents tsslSpeedwayStatusValue As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents tsslDatabaseStatus As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents tsslDatabaseStatusValue As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents tsslDateTime As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents cmsMenu As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents mnuOptions As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSep2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuExit As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents picLogo As System.Windows.Forms.PictureBox
+    Friend WithEvents tmrClockUpdate As System.Windows.Forms.Timer
+    Friend WithEvents lblStatus As System.Windows.Forms.Label
+    Friend WithEvents lblStatusValue As System.Windows.Forms.Label
+    Friend WithEvents lblStationIdValue As System.Windows.Forms.Label
+    Friend WithEvents lblStationId As System.Windows.Forms.Label
+    Friend WithEvents lvwAppLog As System.Windows.Forms.ListView
+    Friend WithEvents btnStartOrder As System.Windows.Forms.Button
+    Friend WithEvents btnStopOrder As System.Windows.Forms.Button
+    Friend WithEvents btnResetFault As System.Windows.Forms.Button
+    Friend WithEvents tmrInventory As System.Windows.Forms.Timer
+    Friend WithEvents lvTagLog As System.Windows.Forms.ListView
+    Friend WithEvents lblTotalTags As System.Windows.Forms.Label
+    Friend WithEvents pnlStatusHolder As System.Windows.Forms.Panel
+    Friend WithEvents btnMenu As System.Windows.Forms.Button
+    Friend WithEvents pnlDetails As System.Windows.Forms.Panel
+    Friend WithEvents chkSensor As System.Windows.Forms.CheckBox
+    Friend WithEvents txtOrderNumber As System.Windows.Forms.TextBox
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents txtContainer As System.Windows.Forms.TextBox
+    Friend WithEvents tmrStatusFlasher As System.Windows.Forms.Timer
+    Friend WithEvents lblStatusMessage As System.Windows.Forms.Label
+    Friend WithEvents Label6 As System.Windows.Forms.Label
+    Friend WithEvents txtQuantityExpected As System.Windows.Forms.TextBox
+    Friend WithEvents pnlCounters As System.Windows.Forms.Panel
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents Label8 As System.Windows.Forms.Label
+    Friend WithEvents lblTempTagCount As System.Windows.Forms.Label
+    Friend WithEvents lblTagCount As System.Windows.Forms.Label
+    Friend WithEvents bwWait As System.ComponentModel.BackgroundWorker
+    Friend WithEvents btnRemoveEntry As System.Windows.Forms.Button
+    Friend WithEvents cboProduct As System.Windows.Forms.ComboBox
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents pnlSingleRead As System.Windows.Forms.Panel
+    Friend WithEvents btnSingleReadOK As System.Windows.Forms.Button
+    Friend WithEvents lvSingleRead As System.Windows.Forms.ListView
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents btnSingleRead As System.Windows.Forms.Button
+    Friend WithEvents Label5 As System.Windows.Forms.Label
+    Friend WithEvents lblRemaining As System.Windows.Forms.TextBox
+    Friend WithEvents colTags As System.Windows.Forms.ColumnHeader
+    Friend WithEvents mnuSyncHandHeld As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents pnlWaitMessage As System.Windows.Forms.Panel
+    Friend WithEvents lblWaitLabel As System.Windows.Forms.Label
+    Friend WithEvents CancelShipmentToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ReadSingleTagEuropeanUniToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+
+End Class
