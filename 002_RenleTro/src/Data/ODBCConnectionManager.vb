@@ -84,7 +84,7 @@ Public MustInherit Class ODBCConnectionManager
                     ' exclusive. The randomness keeps competing callers from retrying at the same
                     ' moment.
                     If odbcEx.ErrorCode = 1205 And AttemptCnt < 2 Then
-                        Threading.Thread.Sleep(New Random().Next(200, 500))
+                        System.Threading.Thread.Sleep(New Random().Next(200, 500))
                         Retry = True
                     Else
                         LogException(odbcEx, CmdText)
@@ -117,7 +117,7 @@ Public MustInherit Class ODBCConnectionManager
                     RetVal = OdbcCmd.ExecuteNonQuery()
                 Catch odbcEx As Odbc.OdbcException
                     If odbcEx.ErrorCode = 1205 And AttemptCnt < 2 Then
-                        Threading.Thread.Sleep(New Random().Next(200, 500))
+                        System.Threading.Thread.Sleep(New Random().Next(200, 500))
                         Retry = True
                     Else
                         LogException(odbcEx, CmdText)

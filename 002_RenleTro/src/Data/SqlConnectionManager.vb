@@ -66,7 +66,7 @@ Public MustInherit Class SqlConnectionManager
                     ' retried, after a random 200-499 ms pause. A second deadlock is logged and
                     ' the method returns -1.
                     If ((sqlEx.Number = 1205) And (DeadlockCount < 2)) Then
-                        Threading.Thread.Sleep(New Random().Next(200, 500))
+                        System.Threading.Thread.Sleep(New Random().Next(200, 500))
                         Deadlocked = True
                     Else
                         LogException(sqlEx, CmdText)
@@ -98,7 +98,7 @@ Public MustInherit Class SqlConnectionManager
                     RecordsAffected = SqlCmd.ExecuteNonQuery
                 Catch sqlEx As SqlException
                     If ((sqlEx.Number = 1205) And (DeadlockCount < 2)) Then
-                        Threading.Thread.Sleep(New Random().Next(200, 500))
+                        System.Threading.Thread.Sleep(New Random().Next(200, 500))
                         Deadlocked = True
                     Else
                         LogException(sqlEx, CmdText)
@@ -286,7 +286,7 @@ Public MustInherit Class SqlConnectionManager
                 End If
             Else
                 ' Non-SQL errors log the thread name and message only, not the command text.
-                RenleTro.Logger.AppLogger.LogMsg(RenleTro.Logger.LogLevel.Critical, "Exception on thread[{0}] with msg[{1}]", Threading.Thread.CurrentThread.Name, Ex.Message)
+                RenleTro.Logger.AppLogger.LogMsg(RenleTro.Logger.LogLevel.Critical, "Exception on thread[{0}] with msg[{1}]", System.Threading.Thread.CurrentThread.Name, Ex.Message)
             End If
         End If
     End Sub

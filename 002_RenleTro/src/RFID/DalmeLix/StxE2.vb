@@ -116,7 +116,7 @@ Public Class StxE2
   End Sub
 
   Public Class RxPayloadEvent
-    Public [Event] As Threading.ManualResetEvent = New Threading.ManualResetEvent(False)
+    Public [Event] As System.Threading.ManualResetEvent = New System.Threading.ManualResetEvent(False)
     Public RxFrame As StxE2Frame = Nothing
     Public Sub [Set](ByVal RxFrame As StxE2Frame)
       Me.RxFrame = RxFrame

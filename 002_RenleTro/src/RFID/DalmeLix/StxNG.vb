@@ -123,7 +123,7 @@ Public Class StxNG
   End Sub
 
   Friend Class RxFrameEvent
-    Public [Event] As Threading.ManualResetEvent = New Threading.ManualResetEvent(False)
+    Public [Event] As System.Threading.ManualResetEvent = New System.Threading.ManualResetEvent(False)
     Public RxFrame As StxNGFrame = Nothing
     Public Sub [Set](ByVal RxFrame As StxNGFrame)
       Me.RxFrame = RxFrame
