@@ -25,6 +25,17 @@ Public Class ActiveSyncManager
     Private Const DefaultMoveItemRetries As Integer = 16
     Private Const HandHeldMoveItemDirectory As String = Chr(92) & "Application\Write GRAI-96\"
 
+    Public Const ERR_HAND_HELD_NOT_FOUND As String = "The hand held was not found. Dock it and make sure ActiveSync is connected, then try again."
+    Public Const ERR_HAND_HELD_TITLE As String = "Hand Held Not Found"
+
+    ''' <summary>
+    ''' The device path of a file under "\HD", with the separator put in when FileName has none.
+    ''' </summary>
+    Private Shared Function DevicePath(ByVal FileName As String) As String
+        If FileName.StartsWith(Chr(92)) Then Return Chr(92) & "HD" & FileName
+        Return Chr(92) & "HD" & Chr(92) & FileName
+    End Function
+
     ''' <summary>
     ''' Copies the specified file from the handheld to the desktop.
     ''' </summary>
@@ -32,14 +43,13 @@ Public Class ActiveSyncManager
     ''' <param name="ConfirmReplacement">If the destination file exists, ask the user if they want to replace it.</param>
     ''' <returns>A string containing the path to the file if successfull, nothing if it failed.</returns>
     Public Function CopyFileToDesktop(ByVal FileName As String, ByVal ConfirmReplacement As Boolean) As String
-        ' Device paths are built by prefixing "\HD" with no separator added, so any separator
-        ' must come from FileName; "\Moves.txt" maps to "\HD\Moves.txt".
+        ' Device paths are FileName under "\HD": "Moves.txt" and "\Moves.txt" both map to "\HD\Moves.txt".
         Dim CopyToDesktop As Boolean = True
         Try
             'Connect to the handheld
             mRAPI.Connect(True)
             'Check whether the file exists 
-            If mRAPI.DeviceFileExists(Chr(92) & "HD" & FileName) Then
+            If mRAPI.DeviceFileExists(DevicePath(FileName)) Then
                 If File.Exists(DesktopDirectory & FileName) Then
                     If ConfirmReplacement Then
                         ' Answering No leaves the flag False, and the function then falls off
@@ -56,7 +66,7 @@ Public Class ActiveSyncManager
             If CopyToDesktop Then
                 ' Overwrite is passed as True because any confirmation has already happened
                 ' above.
-                mRAPI.CopyFileFromDevice(DesktopDirectory & FileName, Chr(92) & "HD" & FileName, True)
+                mRAPI.CopyFileFromDevice(DesktopDirectory & FileName, DevicePath(FileName), True)
                 Return DesktopDirectory & FileName
             End If
         Catch ex As Exception
@@ -95,7 +105,7 @@ Public Class ActiveSyncManager
             If File.Exists(DesktopFile) Then
                 ' The overwrite check looks at the destination on the device, not on the
                 ' desktop.
-                If mRAPI.DeviceFileExists(Chr(92) & "HD" & FileName) Then
+                If mRAPI.DeviceFileExists(DevicePath(FileName)) Then
                     If ConfirmReplacement Then
                         If MsgBox("Overwrite the file '" & FileName, vbYesNo, "Overwrite File") = vbNo Then
                             CopyOk = False
@@ -111,8 +121,8 @@ Public Class ActiveSyncManager
                 CopyOk = False
             End If
             If CopyOk Then
-                mRAPI.CopyFileToDevice(DesktopFile, Chr(92) & "HD" & FileName, True)
-                Return Chr(92) & "HD" & FileName
+                mRAPI.CopyFileToDevice(DesktopFile, DevicePath(FileName), True)
+                Return DevicePath(FileName)
             End If
         Catch ex As Exception
             Throw New Exception("Failed to copy file to handheld. " & ex.Message)
@@ -134,7 +144,7 @@ Public Class ActiveSyncManager
             If File.Exists(DesktopDirectory & FileName) Then
                 ' If the device file is absent, CopyOk keeps its initial True and the copy
                 ' proceeds.
-                If mRAPI.DeviceFileExists(Chr(92) & "HD" & FileName) Then
+                If mRAPI.DeviceFileExists(DevicePath(FileName)) Then
                     If ConfirmReplacement Then
                         If MsgBox("Overwrite the file '" & FileName, vbYesNo, "Overwrite File") = vbNo Then
                             CopyOk = False
@@ -147,8 +157,8 @@ Public Class ActiveSyncManager
                 CopyOk = False
             End If
             If CopyOk Then
-                mRAPI.CopyFileToDevice(DesktopDirectory & FileName, Chr(92) & "HD" & FileName, True)
-                Return Chr(92) & "HD" & FileName
+                mRAPI.CopyFileToDevice(DesktopDirectory & FileName, DevicePath(FileName), True)
+                Return DevicePath(FileName)
             End If
         Catch ex As Exception
             Throw New Exception("Failed to copy file to desktop.", ex.InnerException)
@@ -168,8 +178,8 @@ Public Class ActiveSyncManager
             FileName = Path.GetFileName(FileName)
             ' An absent file reaches the end without a Return, so the result is the Boolean
             ' default False, the same as on an exception.
-            If mRAPI.DeviceFileExists(Chr(92) & "HD" & FileName) Then
-                mRAPI.DeleteDeviceFile(Chr(92) & "HD" & FileName)
+            If mRAPI.DeviceFileExists(DevicePath(FileName)) Then
+                mRAPI.DeleteDeviceFile(DevicePath(FileName))
                 Return True
             End If
         Catch ex As Exception
@@ -191,9 +201,8 @@ Public Class ActiveSyncManager
             mRAPI.Connect(True)
             'Pass the file pattern
             Dim Files As FileList
-            ' The pattern is appended directly after "\HD", so it carries its own separator
-            ' and any wildcards.
-            Files = mRAPI.EnumFiles(Chr(92) & "HD" & FilePattern)
+            ' The pattern goes under "\HD" and carries any wildcards.
+            Files = mRAPI.EnumFiles(DevicePath(FilePattern))
             ' A Nothing result is treated as no matching files, and an empty list is returned.
             If Not IsNothing(Files) Then
                 For Each File As FileInformation In Files

@@ -74,7 +74,7 @@ Public Class StatusSnoop
             Dim string_value As String
             For Each nvpEntry In List
                 If Not nvpEntry.variableName = "" Then
-                    string_value = string_value & "<" & nvpEntry.variableName & ">" & nvpEntry.variableValue & "</"
+                    string_value = string_value & "<" & nvpEntry.variableName & ">" & nvpEntry.variableValue & "</" & nvpEntry.variableName & ">"
                 End If
             Next
             Return string_value
@@ -164,7 +164,8 @@ Public Class StatusSnoop
 
     Public Shared Sub Initialize()
 
-        For Each local_ip As System.Net.IPAddress In Net.Dns.GetHostByName(System.Environment.MachineName).AddressList
+        ' The machine's own addresses, and loopback for clients on this machine.
+        For Each local_ip As System.Net.IPAddress In Net.Dns.GetHostByName(System.Environment.MachineName).AddressList.Concat({IPAddress.Loopback}).Distinct()
 
             If Listeners Is Nothing Then
                 ReDim Listeners(0)

@@ -94,7 +94,7 @@ Public Class Utilities
                 'File Exists in new path, find new filename.
                 'We need to generate a new filename in the format "filnameNoExt (1).ext"
                 tempNewFileName = getFilePathBits(oldPath & newFileName).FilenameNoExt & _
-                                  " (" & intFileNameIterator & ")" & _
+                                  " (" & intFileNameIterator & ")." & _
                                   getFilePathBits(oldPath & newFileName).Extension
 
                 While File.Exists(newPath & tempNewFileName)
@@ -473,6 +473,14 @@ Public Class Utilities
 
     Public Shared Function getInnerException(ByVal exToSearch As Exception, ByVal exToGet As Exception) As Exception
         Dim tmpEx As Exception
+
+        tmpEx = exToSearch
+        Do
+            If tmpEx.GetType.Equals(exToGet.GetType) Then Return tmpEx
+            tmpEx = tmpEx.InnerException
+        Loop Until tmpEx Is Nothing
+
+        Return Nothing
     End Function
 
 End Class

@@ -96,6 +96,21 @@ Partial Public NotInheritable Class frmSplash
         End If
     End Sub
 
+    Private Shared Function IsDesignMode() As Boolean
+        Return LicenseManager.UsageMode = LicenseUsageMode.Designtime
+    End Function
+
+    ''' <summary>
+    ''' The hidden strings are not decoded: the key's number stands in for its text.
+    ''' </summary>
+    Private Shared Function GetValDX1(ByVal Table As Integer, ByVal Key As Integer) As Integer
+        Return Key
+    End Function
+
+    Private Shared Function getStringDX1(ByVal Key As Integer) As String
+        Return Key.ToString()
+    End Function
+
     Private Sub frmSplash_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Click
         donex = True
     End Sub
