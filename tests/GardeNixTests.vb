@@ -6,55 +6,11 @@ Imports Xunit
 
 Public Class GardeNixTests
 
-    Private Shared Function TempDir() As String
+    Friend Shared Function TempDir() As String
         Dim d = Path.Combine(Path.GetTempPath(), "gardenix-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(d)
         Return d
     End Function
-
-    <Fact>
-    Public Sub G2_HandHeldFilesGoBothWaysAndStateEventsAreRaised()
-        Dim device = TempDir()
-        Directory.CreateDirectory(Path.Combine(device, "HD"))
-        Environment.SetEnvironmentVariable(RAPI.DeviceFolderVariable, device)
-        Dim mgr = ActiveSyncManager.GetInstance()
-        Dim rapiStates As New List(Of ActiveSyncManager.RAPIStates)
-        Dim syncStates As New List(Of ActiveSyncManager.ActiveSyncStates)
-        Dim onRapi As ActiveSyncManager.RAPIStateChangeDelegate = Sub(s, st) rapiStates.Add(st)
-        Dim onSync As ActiveSyncManager.ActiveSyncStateChangeDelegate = Sub(s, st) syncStates.Add(st)
-        AddHandler mgr.RAPIStateChange, onRapi
-        AddHandler mgr.ActiveSyncStateChange, onSync
-        Try
-            Assert.True(mgr.IsDevicePresent)
-            mgr.CreateHHDirectory("\HD\Data")
-            Assert.True(Directory.Exists(Path.Combine(device, "HD", "Data")))
-
-            Dim local = Path.Combine(TempDir(), "out.xml")
-            File.WriteAllText(local, "<a/>")
-            Assert.Equal("\HD\Data\in.xml", mgr.CopyFileTohandHeld(local, "Data\in.xml", False))
-            Assert.Equal("<a/>", File.ReadAllText(Path.Combine(device, "HD", "Data", "in.xml")))
-            Assert.Equal({"in.xml"}, mgr.ListHHFiles("Data\").ToArray())
-
-            File.WriteAllText(Path.Combine(device, "HD", "moves.txt"), "m")
-            Dim pulled = mgr.CopyFileToDesktop("moves.txt", False)
-            Assert.Equal(ActiveSyncManager.DesktopDirectory & "moves.txt", pulled)
-            Assert.Equal("m", File.ReadAllText(pulled))
-            File.Delete(pulled)
-            Assert.True(mgr.DeleteFileFromHandHeld("moves.txt"))
-            Assert.False(File.Exists(Path.Combine(device, "HD", "moves.txt")))
-
-            Assert.Equal({ActiveSyncManager.RAPIStates.Connected, ActiveSyncManager.RAPIStates.Disconnected}, rapiStates.Take(2).ToArray())
-            Assert.Contains(ActiveSyncManager.ActiveSyncStates.Active, syncStates)
-            Assert.Contains(ActiveSyncManager.ActiveSyncStates.Inactive, syncStates)
-            mgr.RAPIDisconnect()
-            Directory.Delete(device, True)
-            Assert.False(mgr.IsDevicePresent)
-        Finally
-            RemoveHandler mgr.RAPIStateChange, onRapi
-            RemoveHandler mgr.ActiveSyncStateChange, onSync
-            Environment.SetEnvironmentVariable(RAPI.DeviceFolderVariable, Nothing)
-        End Try
-    End Sub
 
     <Fact>
     Public Sub G3_StatusSnoopSendsPairsToConnectedClientsUnlessMasked()
@@ -188,5 +144,53 @@ Public Class GardeNixTests
             Assert.True(f.Visible)
             Assert.Equal("frmFrontEnd", f.Text)
         End Using
+    End Sub
+End Class
+
+''' <summary>The handheld stand-in's folder is named by a process-wide environment variable: tests that set it share this collection.</summary>
+<Collection("HandHeld")>
+Public Class HandHeldTests
+    <Fact>
+    Public Sub G2_HandHeldFilesGoBothWaysAndStateEventsAreRaised()
+        Dim device = GardeNixTests.TempDir()
+        Directory.CreateDirectory(Path.Combine(device, "HD"))
+        Environment.SetEnvironmentVariable(RAPI.DeviceFolderVariable, device)
+        Dim mgr = ActiveSyncManager.GetInstance()
+        Dim rapiStates As New List(Of ActiveSyncManager.RAPIStates)
+        Dim syncStates As New List(Of ActiveSyncManager.ActiveSyncStates)
+        Dim onRapi As ActiveSyncManager.RAPIStateChangeDelegate = Sub(s, st) rapiStates.Add(st)
+        Dim onSync As ActiveSyncManager.ActiveSyncStateChangeDelegate = Sub(s, st) syncStates.Add(st)
+        AddHandler mgr.RAPIStateChange, onRapi
+        AddHandler mgr.ActiveSyncStateChange, onSync
+        Try
+            Assert.True(mgr.IsDevicePresent)
+            mgr.CreateHHDirectory("\HD\Data")
+            Assert.True(Directory.Exists(Path.Combine(device, "HD", "Data")))
+
+            Dim local = Path.Combine(GardeNixTests.TempDir(), "out.xml")
+            File.WriteAllText(local, "<a/>")
+            Assert.Equal("\HD\Data\in.xml", mgr.CopyFileTohandHeld(local, "Data\in.xml", False))
+            Assert.Equal("<a/>", File.ReadAllText(Path.Combine(device, "HD", "Data", "in.xml")))
+            Assert.Equal({"in.xml"}, mgr.ListHHFiles("Data\").ToArray())
+
+            File.WriteAllText(Path.Combine(device, "HD", "moves.txt"), "m")
+            Dim pulled = mgr.CopyFileToDesktop("moves.txt", False)
+            Assert.Equal(ActiveSyncManager.DesktopDirectory & "moves.txt", pulled)
+            Assert.Equal("m", File.ReadAllText(pulled))
+            File.Delete(pulled)
+            Assert.True(mgr.DeleteFileFromHandHeld("moves.txt"))
+            Assert.False(File.Exists(Path.Combine(device, "HD", "moves.txt")))
+
+            Assert.Equal({ActiveSyncManager.RAPIStates.Connected, ActiveSyncManager.RAPIStates.Disconnected}, rapiStates.Take(2).ToArray())
+            Assert.Contains(ActiveSyncManager.ActiveSyncStates.Active, syncStates)
+            Assert.Contains(ActiveSyncManager.ActiveSyncStates.Inactive, syncStates)
+            mgr.RAPIDisconnect()
+            Directory.Delete(device, True)
+            Assert.False(mgr.IsDevicePresent)
+        Finally
+            RemoveHandler mgr.RAPIStateChange, onRapi
+            RemoveHandler mgr.ActiveSyncStateChange, onSync
+            Environment.SetEnvironmentVariable(RAPI.DeviceFolderVariable, Nothing)
+        End Try
     End Sub
 End Class
