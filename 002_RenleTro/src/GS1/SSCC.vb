@@ -9,6 +9,31 @@ Public Class SSCC
     Public Const Length As Integer = 18
 #End Region
 
+#Region "Constructors"
+    ''' <summary>
+    ''' Digits is the full 18-digit code when HasCheckDigit is True (the check digit is then
+    ''' validated), or its first 17 digits when False (the check digit is then calculated and
+    ''' appended). Throws ArgumentException for non-digits, a wrong length or a wrong check digit.
+    ''' </summary>
+    Public Sub New(ByVal Digits As String, ByVal CompanyPrefixLength As Integer, ByVal HasCheckDigit As Boolean)
+        Dim BaseLen As Integer = If(HasCheckDigit, Length, Length - 1)
+        If Digits Is Nothing OrElse Digits.Length <> BaseLen OrElse Not Digits.All(AddressOf Char.IsDigit) Then
+            Throw New ArgumentException("SSCC must have " & BaseLen & " digits", "Digits")
+        End If
+        If CompanyPrefixLength < 6 OrElse CompanyPrefixLength > 12 Then
+            Throw New ArgumentOutOfRangeException("CompanyPrefixLength", CompanyPrefixLength, "6 to 12 digits")
+        End If
+        Dim Check As Char = CalcCheckDigit(Digits.Substring(0, Length - 1))
+        If HasCheckDigit Then
+            If Digits(Length - 1) <> Check Then Throw New ArgumentException("Invalid check digit", "Digits")
+            mText = Digits
+        Else
+            mText = Digits & Check
+        End If
+        mCompanyPrefixLength = CompanyPrefixLength
+    End Sub
+#End Region
+
 #Region "Methods"
     ''' <summary>
     ''' Two SSCCs with the same digits but different prefix lengths are not equal.

@@ -3,6 +3,7 @@ Option Explicit On
 
 Imports System.Drawing
 Imports System.Diagnostics
+Imports System.Windows.Forms
 
 
 Namespace Logger
@@ -22,10 +23,17 @@ Namespace Logger
     Const MAX_ENTRIES As Integer = 200
 
     ''' <summary>
-    ''' When this is Nothing, HandleLogMessage drops every message without raising an error.
+    ''' Set by the constructor; while it is Nothing, HandleLogMessage drops every message.
     ''' </summary>
     Dim lv As ListView
 
+    ''' <summary>
+    ''' Logs messages at or above Level into the rows of ListView.
+    ''' </summary>
+    Public Sub New(ByVal LogLevel As LogLevel, ByVal ListView As ListView)
+        MyBase.New(LogLevel)
+        lv = ListView
+    End Sub
 
     Public Sub Clear()
         lv.Clear()

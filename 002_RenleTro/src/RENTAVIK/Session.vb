@@ -84,7 +84,7 @@ Public Class Session
                 ConfigureKeepAlive(Skt, 30000, 5000)
                 Return New Session(Skt, False)
             End If
-        Catch ex As Threading.ThreadInterruptedException
+        Catch ex As System.Threading.ThreadInterruptedException
             Return Nothing
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Critical, "Listener error: {0}", ex.Message)
@@ -102,7 +102,7 @@ Public Class Session
             ListenerSkt.Bind(New IPEndPoint(IPAddress.Any, Port))
             ListenerSkt.Listen(10)
             Return ListenerSkt
-        Catch ex As Threading.ThreadInterruptedException
+        Catch ex As System.Threading.ThreadInterruptedException
             ' Do nothing
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Critical, "Listener error: {0}", ex.Message)
@@ -123,7 +123,7 @@ Public Class Session
                 Skt = Listener.EndAccept(Result)
             End If
             Return Skt
-        Catch ex As Threading.ThreadInterruptedException
+        Catch ex As System.Threading.ThreadInterruptedException
             ' Do nothing
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Critical, "Listener error: {0}", ex.Message)

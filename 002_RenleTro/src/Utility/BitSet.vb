@@ -58,6 +58,19 @@ Public Class BitSet
     Array.Copy(ByteArray, aBytes, ByteArray.Length)
   End Sub
 
+  ''' <summary>
+  ''' Creates a BitSet from hex digits written highest bit first, the form GetHexString gives:
+  ''' "1234" holds bytes {&amp;H34, &amp;H12} and 16 bits.
+  ''' </summary>
+  Public Sub New(ByVal HexString As String)
+    Me.New(HexString.Length * 4)
+    For i As Integer = 0 To aBytes.Length - 1
+      Dim start As Integer = HexString.Length - 2 * (i + 1)
+      Dim digits As String = If(start < 0, HexString.Substring(0, 1), HexString.Substring(start, 2))
+      aBytes(i) = Byte.Parse(digits, Globalization.NumberStyles.AllowHexSpecifier)
+    Next i
+  End Sub
+
 #End Region
 
 #Region " * Public Properties * "

@@ -13,6 +13,11 @@ Namespace Utility
     ''' </summary>
     Protected mIsLittleEndian As Boolean
 
+    Public Sub New(ByVal Data As Byte(), ByVal IsLittleEndian As Boolean)
+      MyBase.New(New MemoryStream(Data, False))
+      mIsLittleEndian = IsLittleEndian
+    End Sub
+
     Public Property IsLittleEndian() As Boolean
       Get
         Return mIsLittleEndian

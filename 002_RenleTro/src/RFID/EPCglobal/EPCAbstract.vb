@@ -72,13 +72,13 @@ Public MustInherit Class EPCAbstract
 
     Public ReadOnly Property UriPureIdPrefix() As String
         Get
-            Return URI_STD_PREFIX + URI_EPC_NAMESPACE + ":" + UriPureIdGS1Id + ":"
+            Return URI_EPCGS1ID_PREFIX + UriPureIdGS1Id + ":"
         End Get
     End Property
 
     Public ReadOnly Property UriEpcTagPrefix() As String
         Get
-            Return URI_STD_PREFIX + URI_EPC_NAMESPACE + ":" + UriEpcTagEncName + ":"
+            Return URI_TAG_ENCODING_PREFIX + UriEpcTagEncName + ":"
         End Get
     End Property
 
@@ -193,13 +193,13 @@ Public MustInherit Class EPCAbstract
         ' Raw URIs are tested first, so they never reach the pure-identity pattern match below.
         If URI.StartsWith(Functions.URI_RAW_PREFIX) Then
             Throw New ArgumentException("Unsupported EPC/T_URI type", "URI")
-        ElseIf URI.StartsWith(GRAI96.URI_TAGENC_PREFIX) Then
+        ElseIf URI.StartsWith(URI_TAG_ENCODING_PREFIX + GRAI96.URI_TAGENC_PREFIX + ":") Then
             ' Field 4 after splitting on ":" is the text after "urn:epc:tag:<scheme>:", for
             ' example "3.0614141.12345.400".
             Return GRAI96.ParseURITagEncoding(URI.Split(":")(4))
-        ElseIf URI.StartsWith(SGTIN96.URI_TAGENC_PREFIX) Then
+        ElseIf URI.StartsWith(URI_TAG_ENCODING_PREFIX + SGTIN96.URI_TAGENC_PREFIX + ":") Then
             Return SGTIN96.ParseURITagEncoding(URI.Split(":")(4))
-        ElseIf URI.StartsWith(SSCC96.URI_TAGENC_PREFIX) Then
+        ElseIf URI.StartsWith(URI_TAG_ENCODING_PREFIX + SSCC96.URI_TAGENC_PREFIX + ":") Then
             Return SSCC96.ParseURITagEncoding(URI.Split(":")(4))
         ElseIf Text.RegularExpressions.Regex.Match(URI, Functions.RegExUriPureIdL3).Success Then
             Dim Parts As String() = URI.Split(":")(4).Split(".")

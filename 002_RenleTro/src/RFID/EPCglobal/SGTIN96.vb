@@ -43,6 +43,7 @@ Partial Public Class SGTIN96
 
     Public Const URI_PURE_ID_GS1ID As String = "sgtin"
     Public Const URI_EPC_TAG_ENC_NAME As String = "sgtin-96"
+    Friend Const URI_TAGENC_PREFIX As String = URI_EPC_TAG_ENC_NAME
 
 #Region " Bit Encoding "
     Friend Const NUM_SERIAL_NUM_BITS As Integer = 38

@@ -53,6 +53,7 @@ Namespace RFID.EPCglobal
         Friend Const BIT_LENGTH As Integer = 96
         Public Const URI_PURE_ID_GS1ID As String = "sscc"
         Public Const URI_EPC_TAG_ENC_NAME As String = "sscc-96"
+        Friend Const URI_TAGENC_PREFIX As String = URI_EPC_TAG_ENC_NAME
 
         ''' <summary>
         ''' This is a bit count. The company prefix and serial reference share the 58 bits from 81
