@@ -510,7 +510,7 @@ Namespace ADP
             xmlDoc.LoadXml(RespText)
             ' The // path takes the first element with this name at any depth. EIPName is pasted
             ' into the XPath, so it must be a plain element name.
-            Dim xmlNode As XmlNode = xmlDoc.SelectSingleNode("//eoapi:" & EIPName)
+            Dim xmlNode As XmlNode = xmlDoc.SelectSingleNode(EIPPath(EIPName))
             If xmlNode IsNot Nothing Then
                 ' The found element must carry both an action attribute and AttrName. GetNamedItem
                 ' returns Nothing for a missing one, and setting Value on Nothing throws
@@ -615,7 +615,7 @@ Namespace ADP
             ' Only the conversion is guarded. Malformed RespText makes LoadXml throw to the
             ' caller.
             xmlDoc.LoadXml(RespText)
-            Dim xmlNode As XmlNode = xmlDoc.SelectSingleNode("//eoapi:" & EIPName & "/eoapi:error")
+            Dim xmlNode As XmlNode = xmlDoc.SelectSingleNode(EIPPath(EIPName, "error"))
             If xmlNode IsNot Nothing Then
                 Try
                     ' CInt rounds fractional text to even: "2.5" gives 2 and "3.5" gives 4.
@@ -641,7 +641,7 @@ Namespace ADP
             Dim xmlDoc As New XmlDocument()
             xmlDoc.XmlResolver = Nothing
             xmlDoc.LoadXml(RespText)
-            Dim xmlNode As XmlNode = xmlDoc.SelectSingleNode("//eoapi:" & EIPName & "/eoapi:description")
+            Dim xmlNode As XmlNode = xmlDoc.SelectSingleNode(EIPPath(EIPName, "description"))
             If xmlNode IsNot Nothing Then
                 Try
                     EIPMessage = xmlNode.InnerText
@@ -668,7 +668,7 @@ Namespace ADP
             Dim xmlDoc As New XmlDocument()
             xmlDoc.XmlResolver = Nothing
             xmlDoc.LoadXml(RespText)
-            Dim xmlNode As XmlNode = xmlDoc.SelectSingleNode("//eoapi:" & EIPName)
+            Dim xmlNode As XmlNode = xmlDoc.SelectSingleNode(EIPPath(EIPName))
             If xmlNode IsNot Nothing Then
                 ' Namespace declarations on the element are attributes in the DOM, so xmlns
                 ' entries are returned too.
@@ -693,7 +693,7 @@ Namespace ADP
             Dim xmlDoc As New XmlDocument()
             xmlDoc.XmlResolver = Nothing
             xmlDoc.LoadXml(RespText)
-            Dim xmlNode As XmlNode = xmlDoc.SelectSingleNode("//eoapi:" & EIPName)
+            Dim xmlNode As XmlNode = xmlDoc.SelectSingleNode(EIPPath(EIPName))
             If xmlNode IsNot Nothing Then
                 Dim xmlAttr As XmlNode = xmlNode.Attributes.GetNamedItem(AttrName)
                 ' Nothing means the attribute is absent. An attribute present with no value gives
@@ -702,6 +702,15 @@ Namespace ADP
             End If
 
             Return AttributeValue
+        End Function
+
+        ''' <summary>
+        ''' XPath to the first element named Names(0) at any depth, then down its children named by the
+        ''' rest. Names match whether or not the element is in the eoapi namespace: replies qualify
+        ''' them, the requests built here do not.
+        ''' </summary>
+        Private Shared Function EIPPath(ByVal ParamArray Names() As String) As String
+            Return "/" & String.Concat(Names.Select(Function(n) "/*[local-name()='" & n & "']"))
         End Function
 
         ''' <summary>

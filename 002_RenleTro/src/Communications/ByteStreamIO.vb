@@ -59,7 +59,7 @@ Namespace Communications
         End Function
 
         Public Overridable Function Send(ByVal Buffer() As Byte) As Boolean
-            Send(Buffer, Buffer.Length)
+            Return Send(Buffer, Buffer.Length)
         End Function
 
         Protected Overridable Sub OnConnectionStatusChanged(ByVal IsConnected As Boolean)

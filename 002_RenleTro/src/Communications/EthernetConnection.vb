@@ -54,6 +54,8 @@ Public Class EthernetConnection
                 ' complete.
                 Dim Success As Boolean = AsyncResult.AsyncWaitHandle.WaitOne(CONNECT_TIMEOUT, False)
                 If Success Then
+                    ' A refused or failed connect also completes; EndConnect throws for it.
+                    mConnectionSoc.EndConnect(AsyncResult)
                     ' A single StateObject is created per connection and passed on to every later
                     ' ReadCallback.
                     Dim state As New StateObject

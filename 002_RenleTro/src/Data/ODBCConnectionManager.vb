@@ -72,6 +72,7 @@ Public MustInherit Class ODBCConnectionManager
 
 
             Do
+                Retry = False
                 Try
                     AttemptCnt += 1
 
@@ -110,6 +111,7 @@ Public MustInherit Class ODBCConnectionManager
             Dim AttemptCnt As Integer = 0
 
             Do
+                Retry = False
                 Try
                     AttemptCnt += 1
 

@@ -225,8 +225,11 @@ Public Class StxE2Frame
         Next
 
         ' The CRC covers the bytes from index 1 up to, but not including, the last two. The header
-        ' and the CRC slots are left out. For a 9-byte frame that is bytes 1 to 6.
-        ArrayEx.PutInReverse(BitConverter.GetBytes(CalcCRC(buffer, 1, buffer.Length - 2)), buffer, buffer.Length - 2)
+        ' and the CRC slots are left out. For a 9-byte frame that is bytes 1 to 6. A NOTSECURED
+        ' frame has no CRC.
+        If FrameType = StxE2FrameType.STANDARD Then
+          ArrayEx.PutInReverse(BitConverter.GetBytes(CalcCRC(buffer, 1, buffer.Length - 2)), buffer, buffer.Length - 2)
+        End If
 
       Case StxE2FrameType.NOTADDRESSED, StxE2FrameType.FASTMODE
 
@@ -238,7 +241,10 @@ Public Class StxE2Frame
           idx += b.Length
         Next
 
-        ArrayEx.PutInReverse(BitConverter.GetBytes(CalcCRC(buffer, 1, buffer.Length - 2)), buffer, buffer.Length - 2)
+        ' A FASTMODE frame has no CRC.
+        If FrameType = StxE2FrameType.NOTADDRESSED Then
+          ArrayEx.PutInReverse(BitConverter.GetBytes(CalcCRC(buffer, 1, buffer.Length - 2)), buffer, buffer.Length - 2)
+        End If
 
     End Select
     Return buffer
@@ -259,10 +265,10 @@ Public Class StxE2Frame
     If mData IsNot Nothing Then
       If mData.Count > 1 Then
         For Each b As Byte() In mData
-          s &= ArrayEx.AsString(b, "b", "") & vbCrLf
+          s &= ArrayEx.AsString(b, "X2", " ") & vbCrLf
         Next
       ElseIf mData.Count = 1 Then
-        s &= ArrayEx.AsString(mData(0), "b", "")
+        s &= ArrayEx.AsString(mData(0), "X2", " ")
       End If
     End If
 

@@ -146,7 +146,7 @@ Public Class StxNGFrame
 	End Function
 
 	Public Overrides Function ToString() As String
-		Return String.Format("Adrs: 0x{0:X2}, FrameId: 0x{1:X4}, DataLen: {2}, Data(Len={2}): {3}", mAdrs, FrameId, DataLen, Utility.ArrayEx.AsString(mData, "{0:X2}", " "))
+		Return String.Format("Adrs: 0x{0:X2}, FrameId: 0x{1:X4}, DataLen: {2}, Data(Len={2}): {3}", mAdrs, FrameId, DataLen, Utility.ArrayEx.AsString(mData, "X2", " "))
 	End Function
 
 	Public Shared Function CalcChecksum(Bytes() As Byte) As Byte
@@ -544,7 +544,7 @@ Public Class StxNGPayload
 	End Function
 
 	Public Overrides Function ToString() As String
-		Return String.Format("PayloadId: 0x{0:X4}, Data[{0}]: {1}", PayloadId, Utility.ArrayEx.AsString(mData, "{0:X2}", " "))
+		Return String.Format("PayloadId: 0x{0:X4}, Data[{0}]: {1}", PayloadId, Utility.ArrayEx.AsString(mData, "X2", " "))
 	End Function
 
 	Protected Sub AppendAndReverse(Bytes() As Byte)

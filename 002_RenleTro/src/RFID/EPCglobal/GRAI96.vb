@@ -344,7 +344,7 @@ Public Class GRAI96
         End If
         ' The hex string passes through a BitSet and its bytes into the byte-array constructor,
         ' which needs exactly 12 bytes.
-        Return New GRAI96(New Utility.BitSet(HexString).GetBytes())
+        Return New GRAI96(HexString)
     End Function
 
     Friend Sub FromBitSet(ByVal Bits As Utility.BitSet)

@@ -396,7 +396,7 @@ Partial Public Class SGTIN96
         If HexString.Length <> 24 Then
             Throw New ArithmeticException("HexString is invalid.")
         Else
-            Return New SGTIN96(New BitSet(HexString).GetBytes)
+            Return New SGTIN96(HexString)
         End If
     End Function
 

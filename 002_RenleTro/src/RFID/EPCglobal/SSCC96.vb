@@ -443,7 +443,7 @@ Namespace RFID.EPCglobal
         Public Shared Function ParseHexString(ByVal HexString As String) As SSCC96
             ' 96 bits are 24 hex digits.
             If HexString.Length <> 24 Then Throw New ArithmeticException("Invalid HexString length.")
-            Return New SSCC96(New BitSet(HexString).GetBytes())
+            Return New SSCC96(HexString)
         End Function
 
 #End Region

@@ -524,7 +524,7 @@ Namespace RFID.DalmeLix.S002
                 Else
                     ' This runs only when the ISO reply carries no error flag, and the tag fields
                     ' are then parsed from that reply.
-                    ISOTagInfo = TagInfo.GetTagInfo(oResponse)
+                    ISOTagInfo = TagInfo.Parse(oResponse)
                     bResult = True
                 End If
             End If

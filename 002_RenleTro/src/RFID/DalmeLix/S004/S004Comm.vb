@@ -424,7 +424,7 @@ Namespace RFID.DalmeLix.S004
                 Else
                     ' ISOTagInfo is assigned only on success. On failure the caller's value is
                     ' kept.
-                    ISOTagInfo = ISO15693.TagInfo.CreateFromGetSystemInfoResponse(Response)
+                    ISOTagInfo = ISO15693.TagInfo.Parse(Response)
                     Result = True
                 End If
             End If
