@@ -59,7 +59,8 @@ Public Enum RequestFlags As Byte
     AddressFlagSet = &H20
     Addressed = AddressFlagSet
     SubCarrier1_AddressFlagSet = &H21
-    AddressAndSelect = &H30
+    ''' <summary>Select flag alone: KSW builders add Addressed exactly when they write a UID.</summary>
+    AddressAndSelect = &H10
     OptionFlagSet = &H40
 End Enum
 

@@ -531,7 +531,7 @@ Namespace RFID.KSW
             Return pParseNoDataAnswer(Rsp, ErrorCode)
 
         End Function
-        Public Shared Function ParseSetLogMode(Rsp As ISO15693Response, Optional ByVal ErrorCode As Byte = 0) As Boolean
+        Public Shared Function ParseSetLogMode(Rsp As ISO15693Response, Optional ByRef ErrorCode As Byte = 0) As Boolean
 
             Return pParseNoDataAnswer(Rsp, ErrorCode)
 
@@ -632,7 +632,7 @@ Namespace RFID.KSW
             Return Rslt
 
         End Function
-        Public Shared Function ParseGetState(Rsp As ISO15693Response, ByRef State As TagState, Optional ByVal ErrorCode As Byte = 0) As Boolean
+        Public Shared Function ParseGetState(Rsp As ISO15693Response, ByRef State As TagState, Optional ByRef ErrorCode As Byte = 0) As Boolean
 
             Dim Rslt As Boolean = False
 
