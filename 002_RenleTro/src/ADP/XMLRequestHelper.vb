@@ -555,7 +555,7 @@ Namespace ADP
             Dim writer As XmlWriter = XmlWriter.Create(builder, writerSettings)
 
             ' Start dms element
-            writer.WriteStartElement("dms", "eoapi", EOAPI_XML_NAMESPACE_URI)
+            writer.WriteStartElement(EOAPI_XML_NAMESPACE, "dms", EOAPI_XML_NAMESPACE_URI)
             ' The dms root is the only element placed in the eoapi namespace, under the prefix
             ' eoapi. ver and the option flags are unqualified attributes.
             writer.WriteAttributeString("ver", Nothing, EOAPI_XML_VERSION)

@@ -1,0 +1,73 @@
+Imports RenleTro.ADP
+Imports RenleTro.Windows.Forms
+Imports Xunit
+
+' R18: DMS XML requests
+Public Class RenleTroXmlRequestTests
+    Private Function NewHelper() As XMLRequestHelper
+        Dim c As New Connection()
+        c.Add("host", "127.0.0.1")
+        c.Add("user", "cart")
+        Return New XMLRequestHelper(TraceLevel:=3) With {.Connection = c}
+    End Function
+
+    <Fact>
+    Public Sub RequestsCarryTheConnectionAndAReadTurnsIntoAnUpdate()
+        Dim h As XMLRequestHelper = NewHelper()
+        Dim read As String = h.BuildVehicleUpdateRequest("READ", "KEEPFOCUS", "G1", "S100", Nothing)
+        Dim doc As XDocument = XDocument.Parse(read)
+        Dim ns As XNamespace = XMLRequestHelper.EOAPI_XML_NAMESPACE_URI
+        Assert.Equal(ns + "dms", doc.Root.Name)
+        Assert.Equal("3", doc.Root.Attribute("TraceLevel").Value)
+        Dim conn As XElement = doc.Root.Element("connection")
+        Assert.Equal("127.0.0.1", conn.Attribute("host").Value)
+        Dim veh As XElement = conn.Element("execute").Element("veh")
+        Assert.Equal("S100", veh.Attribute("stockno").Value)
+        Assert.Equal("READ", XMLRequestHelper.ExtractAttributeValueFromEIPReply(read, "veh", "action"))
+
+        Dim upd As String = h.BuildUpdateRequestFromRead(read, "veh", "stockno", "S200")
+        Assert.Equal("UPD", XMLRequestHelper.ExtractAttributeValueFromEIPReply(upd, "veh", "action"))
+        Assert.Equal("S200", XMLRequestHelper.ExtractAttributeValueFromEIPReply(upd, "veh", "stockno"))
+        Assert.Null(h.BuildUpdateRequestFromRead(read, "dispati", "ronumber", "1"))
+    End Sub
+
+    <Fact>
+    Public Sub RepliesInTheEoapiNamespaceGiveErrorCodeAndMessage()
+        Dim reply As String = "<eoapi:dms xmlns:eoapi=""http://www.adp.com/eoapi""><eoapi:veh vin=""V1""><eoapi:error>12</eoapi:error>" &
+                              "<eoapi:description>No such vehicle</eoapi:description></eoapi:veh></eoapi:dms>"
+        Assert.Equal(12, XMLRequestHelper.ExtractErrorCodeFromEIPReply(reply, "veh"))
+        Assert.Equal("No such vehicle", XMLRequestHelper.ExtractErrorMessageFromEIPReply(reply, "veh"))
+        Assert.Equal("V1", XMLRequestHelper.ExtractAttributeValuesFromEIPReply(reply, "veh", Nothing)("vin"))
+        Assert.Equal(-1, XMLRequestHelper.ExtractErrorCodeFromEIPReply(reply, "dispati"))
+    End Sub
+End Class
+
+' R19: WinForms input validation
+Public Class RenleTroFormValidatorTests
+    <Fact>
+    Public Sub ControlsAreValidatedAsTheirTextChanges()
+        Using ip As New TextBox(), port As New TextBox()
+            Dim v As New FormValidator()
+            Dim events As New List(Of Boolean)
+            AddHandler v.ControlValidated, Sub(c, ok) If c Is ip Then events.Add(ok)
+            v.AddIPAddress(ip, "127.0.0.1")
+            v.AddUInteger(port, CUInt(4000), CUInt(1), CUInt(65535))
+            Assert.True(v.AllControlsAreValid())
+
+            ip.Text = "300.1.1.1"
+            Assert.False(v.IsControlValid(ip))
+            Assert.Equal(FormValidator.InvalidBackColor, ip.BackColor)
+            Assert.Same(ip, v.GetFirstInvalidControl())
+            ip.Text = " 10.0.0.7 "
+            Assert.True(v.IsControlValid(ip))
+            Assert.Equal(New Boolean() {True, False, True}, events.ToArray())
+
+            port.Text = "70000"
+            Assert.False(v.IsControlValid(port))
+            port.Text = "-1"
+            Assert.False(v.IsControlValid(port))
+            v.RemoveControl(port)
+            Assert.True(v.AllControlsAreValid())
+        End Using
+    End Sub
+End Class
