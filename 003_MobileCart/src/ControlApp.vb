@@ -38,6 +38,13 @@ Public Shared Sub Main(ByVal e As String())
         Me.ShutdownStyle = Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
     End Sub
 
+    ''' <summary>
+    ''' True while a debugger (the IDE) runs the program.
+    ''' </summary>
+    Public Shared Function RunningInIDE() As Boolean
+        Return Debugger.IsAttached
+    End Function
+
     Public Shared Function Is64BitProcess() As Boolean
         ' IntPtr is 8 bytes in a 64-bit process and 4 bytes in a 32-bit one.
         Return (IntPtr.Size = 8)
@@ -51,7 +58,7 @@ Public Shared Sub Main(ByVal e As String())
         ' The splash stays up for at least 2000 ms (2 seconds), even when the main form is ready
         ' sooner.
         Me.MinimumSplashScreenDisplayTime = 2000
-        Me.SplashScreen = New RenleTro.Windows.Forms.SplashScreen
+        Me.SplashScreen = New GardeNix.frmSplash
     End Sub
     Protected Overrides Function OnInitialize(ByVal commandLineArgs As System.Collections.ObjectModel.ReadOnlyCollection(Of String)) _
                           As Boolean

@@ -431,3 +431,11 @@ Public Class DBManager
 
 #End Region
 End Class
+
+''' <summary>
+''' Date formats for SqlConnectionManager.AsValueString.
+''' </summary>
+Public NotInheritable Class ESql
+    ''' <summary>Date and time to the millisecond.</summary>
+    Public Const Full As String = RenleTro.Data.SqlConnectionManager.FULL_DATETIME_FORMAT
+End Class

@@ -16,6 +16,35 @@ Public Module Globals
     ''' </summary>
     Public Const MaxTagPositions As Integer = 4
 
+    ''' <summary>
+    ''' Message parts of wrapped exceptions: ERR &amp; method name &amp; UNEXPECTED_ERR. ERR is declared
+    ''' here so that it does not bind to Visual Basic's Err object.
+    ''' </summary>
+    Public Const ERR As String = "Error in "
+    Public Const UNEXPECTED_ERR As String = ": unexpected error"
+
+    ''' <summary>Heading and caption of the handheld sync summary.</summary>
+    Public Const SUMMARY As String = "Sync with handheld summary:"
+    Public Const RESULTS As String = "Sync Results"
+
+    ''' <summary>
+    ''' Folder of the tag commission files, on the handheld and beside the program; it ends with its
+    ''' separator so that file names are appended to it directly.
+    ''' </summary>
+    Public Const COLLECTION_DATA As String = "CollectionData\"
+    ''' <summary>Pattern of the tag association files on the handheld.</summary>
+    Public Const TAG_ASSOCIATION_DATA As String = "TagAssociation*.xml"
+
+    ''' <summary>Elements of a tag commission file: its start time and one element per tag record.</summary>
+    Public Const UTC_TIMESTAMP As String = "UTCTimeStamp"
+    Public Const HH_XML_RECORD As String = "TagRecord"
+
+    ''' <summary>The status message flashes while scanning, waiting or in fault.</summary>
+    Public gFlashStatusMessageColor As Boolean = True
+
+    ''' <summary>Set to refuse any further tag list changes (remove, single read, product reload).</summary>
+    Public gbStopScansNow As Boolean = False
+
 
     ''' <summary>
     ''' Time the current production order was started

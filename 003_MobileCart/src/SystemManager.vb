@@ -147,6 +147,16 @@ Public Class SystemManager
         SingleRead
     End Enum
 
+    ''' <summary>
+    ''' Results of Initialize: no reader object, reader not connected.
+    ''' </summary>
+    Public Enum eInitErrMsg
+        InitESuccess = 0
+        InitEApexFail = 1
+        InitELLRPFail = 2
+        InitEUnknown = 3
+    End Enum
+
     Public Property StationId As String
         Get
             Return mStationId
@@ -281,6 +291,19 @@ Public Class SystemManager
         CreateEvent(SysEventCode.ResetFault, Nothing)
     End Sub
 
+    ''' <summary>
+    ''' Lamp outputs of the I/O board: one output per state, 1 Idle, 2 Waiting, 3 Scanning, 4 Fault
+    ''' (output 0 is the board's system-ready line).
+    ''' </summary>
+    Public Sub SetStateOutputs(ByVal State As SysState)
+        Dim rabbit As RabbitIO = mRabbit
+        If rabbit Is Nothing OrElse Not rabbit.IsConnected Then Exit Sub
+        rabbit.Output(1) = (State = SysState.Idle)
+        rabbit.Output(2) = (State = SysState.Waiting)
+        rabbit.Output(3) = (State = SysState.Scanning)
+        rabbit.Output(4) = (State = SysState.Fault)
+    End Sub
+
     Protected Overrides Sub ThreadMain()
         Initialize_System_Manager()
         ' The queue is created at the end of Initialize_System_Manager, so no event can be queued
@@ -340,6 +363,10 @@ Public Class SystemManager
         'Create and start the impinj reader        
         Startup_RFIDReader()
         AppLogger.LogMsg(LogLevel.Debug, ActionResults.StartupInfo)
+
+        ' Create the I/O board link
+        mRabbit = New RabbitIO
+        mRabbit.Connect(mRabbitIOIPAddress)
 
         ' Create the Database Manager
         mDB = New DBManager
@@ -1138,4 +1165,19 @@ Public Class SystemManager
     End Sub
 #End Region
 
+End Class
+
+''' <summary>
+''' Log message formats of the system manager.
+''' </summary>
+Friend NotInheritable Class ActionResults
+    Public Const StartupInfo As String = "System manager: starting up"
+    Public Const ShutDownInfo As String = "System manager: shut down"
+    Public Const SystemInfo As String = "System manager: starting the RFID reader at {0}"
+    Public Const StartError As String = "RFID reader start/stop failed: {0}"
+    Public Const RFidError As String = "RFID reader status change failed: {0}"
+    Public Const ConnectionError As String = "RFID reader connection change failed: {0}"
+    Public Const Exception As String = "System manager exception: {0}"
+    Public Const UnHandledException As String = "System manager: unhandled exception {0}"
+    Public Const UnHandledExceptionWhileChangingState As String = "System manager: unhandled exception while changing state {0}"
 End Class

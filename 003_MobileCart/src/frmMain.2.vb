@@ -34,8 +34,6 @@ Partial Public Class frmMain
 
     Private ErrorLog As GardeNix.DataAccess
 
-    Private Property mSysMgr As SystemManager
-
     Private Sub ApplicationStartup()
         Try
             RenleTro.Logger.AppLogger.Clear()
@@ -51,6 +49,7 @@ Partial Public Class frmMain
             mSysMgr.SQLConnectionString = My.Settings.SQLConnectionString
             mSysMgr.ImpinjIPAddress = My.Settings.ImpinjIPAddress
             mSysMgr.ImpinjTxPower_dBm = My.Settings.ImpinjTxPower_dBm
+            mSysMgr.RabbitIOIPAddress = My.Settings.SensorIOIPAddress
 
             AddHandler mSysMgr.StateChanged, AddressOf OnStateChanged
             AddHandler mSysMgr.EventProcessed, AddressOf OnEventProcessed
@@ -77,7 +76,7 @@ Partial Public Class frmMain
             Select Case My.Settings.View.ToUpper()
                 Case "SMALLICON"
                     lvTagLog.View = View.SmallIcon
-                Case "REPORT"
+                Case "DETAILS"
                     lvTagLog.View = View.Details
                 Case "LIST"
                     lvTagLog.View = View.List
@@ -106,6 +105,17 @@ Partial Public Class frmMain
         AddHandler myG400IO.InputChanged, AddressOf OnIOInputChanged
 
         myG400IO.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Sets the I/O board outputs for the state: the system-ready line is on while the cart can be
+    ''' triggered (Idle, Waiting); the system manager's lamp outputs show the state itself.
+    ''' </summary>
+    Private Sub SetSensorIOState(ByVal newState As SystemManager.SysState)
+        If myG400IO IsNot Nothing Then
+            myG400IO.SetSystemReadyState(newState = SystemManager.SysState.Idle OrElse newState = SystemManager.SysState.Waiting)
+        End If
+        If mSysMgr IsNot Nothing Then mSysMgr.SetStateOutputs(newState)
     End Sub
 
     ''' <summary>
@@ -351,6 +361,18 @@ Partial Public Class frmMain
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The database is reachable again: the product list is reloaded when it is empty and a fault
+    ''' is reset as Reset Fault does.
+    ''' </summary>
+    Private Sub AutoReconnectSystem()
+        If mDataAccess Is Nothing Then
+            mDataAccess = New GardeNix.DataAccess(GardeNix.DataAccess.enumDBType.SQLServer, My.Settings.SQLConnectionString)
+        End If
+        If cboProduct.Items.Count = 0 Then PopulateProducts()
+        If lblStatusValue.Text = "FAULT" Then mSysMgr.ResetFault()
+    End Sub
+
     Private Sub UpdateAppState(ByVal oldState As SystemManager.SysState, ByVal newState As SystemManager.SysState)
         ' The first Select undoes the buttons of the state being left. The second sets up the
         ' state being entered, so their order matters.
@@ -386,6 +408,7 @@ Partial Public Class frmMain
                 Me.btnStopOrder.Enabled = True
             Case SystemManager.SysState.Waiting
                 Me.btnStopOrder.Enabled = True
+                SetSensorIOState(SystemManager.SysState.Waiting)
             Case SystemManager.SysState.Fault
                 Me.btnResetFault.Visible = True
                 UpdateServerStatus()
@@ -487,6 +510,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub btnResetFault_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnResetFault.Click
+        mSysMgr.ResetFault()
 
     End Sub
 

@@ -3,7 +3,7 @@ Imports RenleTro.Logger
 Imports RenleTro.Windows.Forms
 Imports RenleTro.RFID.EPCglobal
 Imports RenleTro.RFID.Impinj
-Imports LLRPControl
+Imports Mobile_Cart.LLRPControl
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
@@ -18,6 +18,28 @@ Partial Public Class frmMain
 #End Region
 
 #Region "Members"
+
+    ''' <summary>Reads of this sensor session (Pending Tags), every raw read, and expected minus scanned.</summary>
+    Private TempScanned As Integer
+    Private TotalTags As Integer
+    Private TagsRemaining As Integer
+    ''' <summary>Reads of the order that fail the product or prefix check.</summary>
+    Private mBadTagList As List(Of EPCAbstract)
+    Private mBadStringList As List(Of String)
+    Private bOrderStarted As Boolean
+    ''' <summary>Set when the quantity was edited before the order started.</summary>
+    Private bScannedSomething As Boolean
+    Private bExpectedDefault As Boolean
+    ''' <summary>The order reads Amazon (ASCII) tags; bAsciiTagMode decodes the reads as text.</summary>
+    Private radAmazon As Boolean
+    Private bAsciiTagMode As Boolean
+
+    ''' <summary>The sensor (input 0) is active, so an order started now reads at once.</summary>
+    Private ReadOnly Property LEDOn As Boolean
+        Get
+            Return FeedDrillInState
+        End Get
+    End Property
 
 #End Region
 
@@ -44,10 +66,10 @@ Partial Public Class frmMain
         Try
             If theGrai96 IsNot Nothing Then
                 'verify matches
-                TotalScanned += 1
+                mTagCount += 1
                 ' Remaining is expected minus scanned, e.g. 10 expected and 3 scanned gives 7. It
                 ' goes negative on over-scan.
-                Dim iRemaining As Integer = CInt(txtQuantityExpected.Text) - TotalScanned
+                Dim iRemaining As Integer = CInt(Val(txtQuantityExpected.Text)) - mTagCount
                 TagsRemaining = iRemaining
                 lblRemaining.Text = TagsRemaining.ToString
                 TempScanned += 1
@@ -84,7 +106,7 @@ Partial Public Class frmMain
                 lvTagLog.Items.Add(tagItem)
 
                 If lblTagCount IsNot Nothing Then
-                    lblTagCount.Text = TotalScanned.ToString
+                    lblTagCount.Text = mTagCount.ToString
                     lblTempTagCount.Text = TempScanned.ToString
                 End If
                 ' Selections are cleared so that the last item is the only one selected and
@@ -101,8 +123,8 @@ Partial Public Class frmMain
                 End If
                 Exit Sub
             Else
-                TotalScanned += 1
-                Dim iRemaining As Integer = CInt(txtQuantityExpected.Text) - TotalScanned
+                mTagCount += 1
+                Dim iRemaining As Integer = CInt(Val(txtQuantityExpected.Text)) - mTagCount
                 TagsRemaining = iRemaining
                 lblRemaining.Text = TagsRemaining.ToString
                 TempScanned += 1
@@ -130,7 +152,7 @@ Partial Public Class frmMain
                 lvTagLog.Items.Add(tagItem)
 
                 If lblTagCount IsNot Nothing Then
-                    lblTagCount.Text = TotalScanned.ToString
+                    lblTagCount.Text = mTagCount.ToString
                     lblTempTagCount.Text = TempScanned.ToString
                 End If
                 For Each _tagItem As ListViewItem In lvTagLog.Items
@@ -169,6 +191,15 @@ Partial Public Class frmMain
         End If
     End Sub
 
+    ''' <summary>
+    ''' Starts an order in the tag mode of the menu item clicked (mbReadAmazonTags: ASCII tags).
+    ''' </summary>
+    Private Sub ReadTags()
+        radAmazon = mbReadAmazonTags
+        bAsciiTagMode = mbReadAmazonTags
+        StartOrder()
+    End Sub
+
     ''' <summary> 
     ''' Start an order
     ''' </summary>
@@ -195,18 +226,19 @@ Partial Public Class frmMain
                 btnSingleRead.Enabled = True 'enable single read button
                 pnlDetails.Enabled = False
                 mSysMgr.StartOrder(New Globals.OrderRecord)
+                scanOnSensor = True
                 ' All four lists are created together here. ProcessBadTagsList depends on that
                 ' when it dereferences them.
-                mGoodTagList = New List(Of EPCAbstract)
-                mGoodStringList = New List(Of String)
+                mTagList = New List(Of EPCAbstract)
+                mTagStringList = New List(Of String)
                 mBadTagList = New List(Of EPCAbstract)
                 mBadStringList = New List(Of String)
                 tmrInventory.Enabled = True
                 ' Counters must be reset before Remaining is computed below.
-                TotalScanned = 0
+                mTagCount = 0
                 TempScanned = 0
                 lvTagLog.Items.Clear()
-                lblTagCount.Text = TotalScanned.ToString
+                lblTagCount.Text = mTagCount.ToString
                 lblTempTagCount.Text = TempScanned.ToString
                 ' bOrderStarted is set before the quantity text is replaced below, so those
                 ' replacements do not set bScannedSomething in txtQuantityExpected_TextChanged.
@@ -217,7 +249,7 @@ Partial Public Class frmMain
                     If txtQuantityExpected.Text = "Trying Evvinex..." And bScannedSomething = False Then
                         txtQuantityExpected.Text = "DEVINEUK"
                     End If
-                    Dim iRemaining As Integer = CInt(txtQuantityExpected.Text) - TotalScanned
+                    Dim iRemaining As Integer = CInt(Val(txtQuantityExpected.Text)) - mTagCount
                     TagsRemaining = iRemaining
                     lblRemaining.Text = TagsRemaining.ToString
                 Else
@@ -226,7 +258,7 @@ Partial Public Class frmMain
                     If txtQuantityExpected.Text = "DEVINEUK" And bScannedSomething = False Then
                         txtQuantityExpected.Text = "Trying Evvinex..."
                     End If
-                    Dim iRemaining As Integer = CInt(txtQuantityExpected.Text) - TotalScanned
+                    Dim iRemaining As Integer = CInt(Val(txtQuantityExpected.Text)) - mTagCount
                     TagsRemaining = iRemaining
                     lblRemaining.Text = TagsRemaining.ToString
                 End If
@@ -236,7 +268,7 @@ Partial Public Class frmMain
                     TempScanned = 0
                     mSysMgr.mImpinj.EnableRead(CtrlEventId.EnableRead)
                     SetStatusPresentation(SystemManager.SysState.Scanning)
-                    SetMCSystemState(SystemManager.SysState.Scanning)
+                    DisplaySystemState(SystemManager.SysState.Scanning)
                 Else
                     SetStatusPresentation(SystemManager.SysState.Waiting)
                 End If
@@ -265,6 +297,7 @@ Partial Public Class frmMain
                 radAmazon = False
                 bAsciiTagMode = False
                 mSysMgr.StopOrder()
+                scanOnSensor = False
                 ' Reading is disabled before the report, so the lists shown are this order's.
                 mSysMgr.mImpinj.DisableRead()
                 SetStatusPresentation(SystemManager.SysState.Idle)
@@ -327,8 +360,8 @@ Partial Public Class frmMain
                 End If
 
                 ' Lists are saved only when at least one good tag exists.
-                If mGoodTagList.Count >= 1 Or mGoodStringList.Count >= 1 Then
-                    SaveTagLists(mGoodTagList, mGoodStringList)
+                If mTagList.Count >= 1 Or mTagStringList.Count >= 1 Then
+                    WriteTagsToDatabase(mTagList, mTagStringList)
                 End If
                 ReadSingleTagAmazonToolStripMenuItem.Enabled = True
                 ReadSingleTagEuropeanUniToolStripMenuItem.Enabled = True
@@ -355,7 +388,7 @@ Partial Public Class frmMain
             Else
                 For Each mEvent As TagActivity In e
                     ' TotalTags counts every raw read, including duplicates and rejects, while
-                    ' TotalScanned counts only reads that reach ProcessTagEvent.
+                    ' mTagCount counts only reads that reach ProcessTagEvent.
                     TotalTags += 1
                     lblTotalTags.Text = TotalTags.ToString
 
@@ -385,7 +418,7 @@ Partial Public Class frmMain
                             Return
                         End If
                         Dim TidString As String = mEvent.SerializedTIDString
-                        If singleTagOutput Then
+                        If mbSingleReadActive Then
                             If InitValue2 IsNot Nothing Then
                                 Dim tExists As Boolean
                                 Dim tagitem3 As ListViewItem
@@ -415,8 +448,8 @@ Partial Public Class frmMain
                         If InitValue2 Is Nothing Then Continue For
                         ' Each distinct decoded string is counted once per order, and
                         ' ProcessTagEvent is given the decoded text rather than the hex.
-                        If mGoodStringList.Contains(InitValue2) = False Then
-                            mGoodStringList.Add(InitValue2)
+                        If mTagStringList.Contains(InitValue2) = False Then
+                            mTagStringList.Add(InitValue2)
                             ProcessTagEvent(InitValue2)
                         End If
                     Else
@@ -427,7 +460,7 @@ Partial Public Class frmMain
                             ProcessBadTagEvent(InitValue)
                             Return
                         End If
-                        If singleTagOutput Then
+                        If mbSingleReadActive Then
                             If theGrai96 IsNot Nothing Then
                                 Dim tExists As Boolean
                                 Dim tagitem3 As ListViewItem
@@ -452,11 +485,11 @@ Partial Public Class frmMain
                         If theGrai96 IsNot Nothing Then
                             ' Duplicate reads are filtered with List.Contains, which relies on
                             ' GRAI96 equality, so each tag is counted once per order.
-                            If Me.mGoodTagList.Contains(theGrai96) = False Then
+                            If Me.mTagList.Contains(theGrai96) = False Then
                                 ' The tag joins the good list before ProcessTagEvent checks its
-                                ' product, so a mismatched tag ends up in both mGoodTagList and
+                                ' product, so a mismatched tag ends up in both mTagList and
                                 ' mBadTagList and is saved with the order.
-                                Me.mGoodTagList.Add(theGrai96)
+                                Me.mTagList.Add(theGrai96)
                                 ProcessTagEvent(InitValue)
                             End If
                         End If
@@ -477,6 +510,7 @@ Partial Public Class frmMain
         ' One-shot timer, disabled first so it does not fire again.
         tmrDisableReadDelay.Enabled = False
         SetStatusPresentation(SystemManager.SysState.Waiting)
+        SetSensorIOState(SystemManager.SysState.Waiting)
         ' Sets the status label directly after SetStatusPresentation, so these values are what the
         ' label shows.
         lblStatusValue.Text = "WAITING"
@@ -492,7 +526,7 @@ Partial Public Class frmMain
 
     Private Sub chkSensor_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chkSensor.CheckedChanged
         If chkSensor.Checked Then
-            ' TempScanned counts reads per sensor session, while TotalScanned runs for the whole
+            ' TempScanned counts reads per sensor session, while mTagCount runs for the whole
             ' order.
             TempScanned = 0
             mSysMgr.mImpinj.EnableRead(CtrlEventId.EnableRead)

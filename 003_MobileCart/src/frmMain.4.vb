@@ -18,17 +18,16 @@ Partial Public Class frmMain
     ''' </summary>
     Dim mTagList As List(Of EPCAbstract)
     Dim mTagStringList As List(Of String)
-    Dim mSingleTagList As List(Of EPCAbstract)
-    Dim mSingleTagStringList As List(Of String)
+    Dim mSingleTagList As New List(Of EPCAbstract)
+    Dim mSingleTagStringList As New List(Of String)
     Dim mbReadAmazonTags As Boolean
     Dim mbReadPeltaLinTags As Boolean
     Dim mbSingleReadActive As Boolean
     Dim mbSingleRead As Boolean
 
-    Private Sub PeltaLinTagsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PeltaLinTagsToolStripMenuItem.Click
-        ' Only this flag is set; mbReadAmazonTags keeps its value, and btnSingleReadOK_Click tests
-        ' that flag first.
+    Private Sub EuropeanUniTagsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EuropeanUniTagsToolStripMenuItem.Click
         mbReadPeltaLinTags = True
+        mbReadAmazonTags = False
         ReadTags()
     End Sub
 

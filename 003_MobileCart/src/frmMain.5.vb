@@ -7,7 +7,7 @@ Imports System.IO
 Imports RenleTro.RFID.EPCglobal
 Imports RenleTro.RFID.Impinj
 
-Imports LLRPControl
+Imports Mobile_Cart.LLRPControl
 Imports System.Xml
 Imports GardeNix
 Imports System.Runtime.InteropServices
@@ -23,12 +23,6 @@ Partial Public Class frmMain
     Private NumSamplesTotal As Integer
     Private NumSamplesNotPresent As Integer
 
-    Private TagList As List(Of EPCglobal.EPCAbstract)
-    Private ExpTagList As List(Of String)
-
-    Private SingleReadTagList As List(Of EPCglobal.EPCAbstract)
-    Private singleReadExpTagList As List(Of String)
-
     'True while a single read is being started
     Private ReadOnly_SingleReadInProgress As Boolean
 
@@ -37,8 +31,6 @@ Partial Public Class frmMain
     Dim SingleRead_Method2IsSelected As Boolean
     Dim SingleRead_Method3IsSelected As Boolean
 
-    'Set when a single read menu item is clicked
-    Dim SingleRead_MenuItemClicked As Boolean
     Dim _da As DataAccess
 
 
@@ -255,6 +247,33 @@ ProcessDataFiles:
 
     End Function
 
+    ''' <summary>
+    ''' Writes the tag records of a commission file to TAG_COMMISSION_LOG, one row per tag: repeated
+    ''' scans of a GRAI96 count in its TagQty, as in the association files. A failed insert is logged.
+    ''' </summary>
+    Private Sub ProcessTagCommissionRecords(ByVal Records As List(Of XmlNode))
+        Dim tagCommissionRecords As New List(Of TagCommissionRecord)
+        For Each rcd As XmlNode In Records
+            Dim grai As String = rcd.SelectSingleNode("GRAI96").InnerText
+            Dim existing As TagCommissionRecord = tagCommissionRecords.Find(Function(r) r.GRAI96 = grai)
+            If existing IsNot Nothing Then
+                existing.TagQty += 1
+            Else
+                Dim rec As New TagCommissionRecord
+                rec.GRAI96 = grai
+                rec.StationId = rcd.SelectSingleNode("StationId").InnerText
+                rec.Timestamp = CDate(rcd.SelectSingleNode("TimeScanned").InnerText)
+                rec.TagQty = 1
+                tagCommissionRecords.Add(rec)
+            End If
+        Next
+        For Each rec As TagCommissionRecord In tagCommissionRecords
+            If Not mSysMgr.InsertTagAssociationRecord(rec) Then
+                AppLogger.LogMsgUncond(LogLevel.ERR, "Problem inserting tag commission record into database for tag {0} from station {1} at timestamp {2}", rec.GRAI96, rec.StationId, rec.Timestamp)
+            End If
+        Next
+    End Sub
+
     Private Sub CancelShipmentToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelShipmentToolStripMenuItem.Click
 
         Try
@@ -264,10 +283,10 @@ ProcessDataFiles:
                 ReadSingleTagEuropeanUniToolStripMenuItem.Enabled = True
 
                 'Set all the variables to their default values
-                TagList = Nothing
-                ExpTagList = Nothing
-                SingleReadTagList = Nothing
-                singleReadExpTagList = Nothing
+                mTagList = Nothing
+                mTagStringList = Nothing
+                mSingleTagList.Clear()
+                mSingleTagStringList.Clear()
 
 
                 'Initialize the tags counts to zero
@@ -290,7 +309,8 @@ ProcessDataFiles:
                 ' The order is stopped in the system manager before the form state goes back to
                 ' Idle.
                 mSysMgr.StopOrder()
-                SetState(SystemManager.SysState.Idle)
+                scanOnSensor = False
+                SetStatusPresentation(SystemManager.SysState.Idle)
 
                 pnlDetails.Enabled = True
                 btnSingleRead.Enabled = False
@@ -310,7 +330,7 @@ ProcessDataFiles:
         Try
             'Set this bool variable to true. It is used in the eventhandler
             ReadOnly_SingleReadInProgress = True
-            SingleRead_MenuItemClicked = True
+            mbSingleReadActive = True
 
             'Clear the Single Read List
             lvSingleRead.Items.Clear()
@@ -340,7 +360,7 @@ ProcessDataFiles:
         Try
             'Set this bool variable to true. It is used in the eventhandler
             ReadOnly_SingleReadInProgress = True
-            SingleRead_MenuItemClicked = True
+            mbSingleReadActive = True
 
             'Clear the Single Read List
             lvSingleRead.Items.Clear()

@@ -23,7 +23,7 @@ Partial Class frmMain
         Me.mnuSyncHandHeld = New System.Windows.Forms.ToolStripMenuItem()
         Me.CancelShipmentToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuSep2 = New System.Windows.Forms.ToolStripSeparator()
-        Me.ReadSingleTagPeltaLinToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.ReadSingleTagEuropeanUniToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ReadSingleTagAmazonToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ToolStripSeparator1 = New System.Windows.Forms.ToolStripSeparator()
         Me.mnuExit = New System.Windows.Forms.ToolStripMenuItem()
@@ -75,7 +75,7 @@ Partial Class frmMain
         Me.btnAddRows = New System.Windows.Forms.Button()
         Me.btnChangeColor = New System.Windows.Forms.Button()
         Me.cmsTagType = New System.Windows.Forms.ContextMenuStrip(Me.components)
-        Me.PeltaLinTagsToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.EuropeanUniTagsToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ToolStripSeparator2 = New System.Windows.Forms.ToolStripSeparator()
         Me.AmazonTagsToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.tmrDisableReadDelay = New System.Windows.Forms.Timer(Me.components)
@@ -181,7 +181,7 @@ Partial Class frmMain
         '
         Me.cmsMenu.Font = New System.Drawing.Font("Arial", 18.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.cmsMenu.ImageScalingSize = New System.Drawing.Size(20, 20)
-        Me.cmsMenu.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuOptions, Me.mnuSyncHandHeld, Me.CancelShipmentToolStripMenuItem, Me.mnuSep2, Me.ReadSingleTagPeltaLinToolStripMenuItem, Me.ReadSingleTagAmazonToolStripMenuItem, Me.ToolStripSeparator1, Me.mnuExit})
+        Me.cmsMenu.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuOptions, Me.mnuSyncHandHeld, Me.CancelShipmentToolStripMenuItem, Me.mnuSep2, Me.ReadSingleTagEuropeanUniToolStripMenuItem, Me.ReadSingleTagAmazonToolStripMenuItem, Me.ToolStripSeparator1, Me.mnuExit})
         Me.cmsMenu.Name = "cmsMenu"
         Me.cmsMenu.Size = New System.Drawing.Size(475, 220)
         '
@@ -208,11 +208,11 @@ Partial Class frmMain
         Me.mnuSep2.Name = "mnuSep2"
         Me.mnuSep2.Size = New System.Drawing.Size(471, 6)
         '
-        'ReadSingleTagPeltaLinToolStripMenuItem
+        'ReadSingleTagEuropeanUniToolStripMenuItem
         '
-        Me.ReadSingleTagPeltaLinToolStripMenuItem.Name = "ReadSingleTagPeltaLinToolStripMenuItem"
-        Me.ReadSingleTagPeltaLinToolStripMenuItem.Size = New System.Drawing.Size(474, 34)
-        Me.ReadSingleTagPeltaLinToolStripMenuItem.Text = "Read Single Tag (PeltaLin)"
+        Me.ReadSingleTagEuropeanUniToolStripMenuItem.Name = "ReadSingleTagEuropeanUniToolStripMenuItem"
+        Me.ReadSingleTagEuropeanUniToolStripMenuItem.Size = New System.Drawing.Size(474, 34)
+        Me.ReadSingleTagEuropeanUniToolStripMenuItem.Text = "Read Single Tag (PeltaLin)"
         '
         'ReadSingleTagAmazonToolStripMenuItem
         '
@@ -719,15 +719,15 @@ Partial Class frmMain
         '
         Me.cmsTagType.Font = New System.Drawing.Font("Arial", 18.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.cmsTagType.ImageScalingSize = New System.Drawing.Size(20, 20)
-        Me.cmsTagType.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.PeltaLinTagsToolStripMenuItem, Me.ToolStripSeparator2, Me.AmazonTagsToolStripMenuItem})
+        Me.cmsTagType.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.EuropeanUniTagsToolStripMenuItem, Me.ToolStripSeparator2, Me.AmazonTagsToolStripMenuItem})
         Me.cmsTagType.Name = "cmsMenu"
         Me.cmsTagType.Size = New System.Drawing.Size(354, 78)
         '
-        'PeltaLinTagsToolStripMenuItem
+        'EuropeanUniTagsToolStripMenuItem
         '
-        Me.PeltaLinTagsToolStripMenuItem.Name = "PeltaLinTagsToolStripMenuItem"
-        Me.PeltaLinTagsToolStripMenuItem.Size = New System.Drawing.Size(353, 34)
-        Me.PeltaLinTagsToolStripMenuItem.Text = "Euro CylaVan Tags"
+        Me.EuropeanUniTagsToolStripMenuItem.Name = "EuropeanUniTagsToolStripMenuItem"
+        Me.EuropeanUniTagsToolStripMenuItem.Size = New System.Drawing.Size(353, 34)
+        Me.EuropeanUniTagsToolStripMenuItem.Text = "Euro CylaVan Tags"
         '
         'ToolStripSeparator2
         '

@@ -10,7 +10,6 @@ Partial Public Class frmMain
 
 #Region "Member Variables.."
 
-    Private mSensorIO As G400_IO
     Private mStateFlag1 As Boolean
     Private mStateFlag2 As Boolean
     Private mStateFlag3 As Boolean
@@ -53,20 +52,21 @@ Partial Public Class frmMain
     Private components As System.ComponentModel.IContainer
 #End Region
 
-    Private Sub frmMain_Load(sender As Object, e As EventArgs)
+    Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
             ' The sensor I/O is disconnected and its reference cleared before start-up, so the
             ' form does not begin with an earlier connection still in use.
-            DisconnectSensorIO()
-            mSensorIO = Nothing
+            TearDownSensorIOBox()
+            myG400IO = Nothing
             pnlWaitMessage.Visible = True
             Application.DoEvents()
             ' The wait panel is made visible and DoEvents lets it paint before this Sleep, which
             ' blocks the UI thread for nine seconds before the status bar and system manager are
             ' set up.
             System.Threading.Thread.Sleep(9000)
-            UpdateStatusBar()
-            InitializeSystemManager()
+            UpdateDateTime()
+            ApplicationStartup()
+            SetupSensorIOBox()
             pnlWaitMessage.Visible = False
             Application.DoEvents()
             AppLogger.LogMsgUncond(LogLevel.Info, "")
@@ -78,16 +78,17 @@ Partial Public Class frmMain
                 AppLogger.LogMsgUncond(LogLevel.Fatal, "", Utilities.getFullErrorMessage(ex))
             End Try
             AppLogger.LogMsgUncond(LogLevel.Info, "")
-            InitializeData()
+            PopulateProducts()
             If My.Settings.Amazon_Prefixes = "" Then
                 My.Settings.Amazon_Prefixes = ""
                 My.Settings.Save()
             End If
             ' The state is set to Startup before the station id and display are initialised.
-            SetSystemState(SystemManager.SysState.Startup)
-            DisplayStationId(mSysMgr.StationId)
-            InitializeDisplay()
-            UpdateStatusBar()
+            DisplaySystemState(SystemManager.SysState.Startup)
+            UpdateStationIdStatus(mSysMgr.StationId)
+            SetStatusPresentation(SystemManager.SysState.Idle)
+            UpdateDateTime()
+            UpdateServerStatus()
             ' The status bar is refreshed twice per second.
             tmrClockUpdate.Interval = 500
             tmrClockUpdate.Enabled = True
@@ -96,14 +97,14 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    Private Sub frmMain_FormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Sub frmMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' Closing is refused while scanning. Otherwise the user must confirm, and answering No
         ' also cancels the close.
         If Not mSysMgr.IsScanning Then
             If BigMessageBox.Show("", "", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions)) = DialogResult.Yes Then
-                ' The system is shut down before resources are released.
-                ShutdownSystem()
-                ReleaseResources()
+                ' The I/O board is released first: ApplicationShutdown ends the program.
+                TearDownSensorIOBox()
+                ApplicationShutdown()
             Else
                 e.Cancel = True
             End If
@@ -114,12 +115,6 @@ Partial Public Class frmMain
 
     Private Sub picLogo_Click(sender As Object, e As EventArgs) Handles picLogo.Click
         AboutBox.Show()
-    End Sub
-
-    Private Sub btnMenu_Click(sender As Object, e As EventArgs)
-        ' PointToScreen(0, 0) gives the button's top-left corner in screen coordinates, and
-        ' AboveRight opens the menu upward from that corner so it sits above the button.
-        cmsMenu.Show(btnMenu.PointToScreen(New Point(0, 0)), ToolStripDropDownDirection.AboveRight)
     End Sub
 
     Private Sub mnuOptions_Click(sender As Object, e As EventArgs) Handles mnuOptions.Click
@@ -138,7 +133,7 @@ Partial Public Class frmMain
             ' A new station id is shown on screen at once, before the restart below.
             If My.Settings.StationId <> oldStationId Then
                 mSysMgr.StationId = My.Settings.StationId
-                DisplayStationId(mSysMgr.StationId)
+                UpdateStationIdStatus(mSysMgr.StationId)
                 settingsChanged = True
             End If
             If My.Settings.SQLConnectionString <> oldConnectionString Then
@@ -165,7 +160,7 @@ Partial Public Class frmMain
             ' changed.
             If settingsChanged Then
                 mSysMgr.Shutdown()
-                InitializeSystemManager()
+                ApplicationStartup()
             End If
         End Using
     End Sub
@@ -175,7 +170,8 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub tmrClockUpdate_Tick(sender As Object, e As EventArgs) Handles tmrClockUpdate.Tick
-        UpdateStatusBar()
+        UpdateDateTime()
+        UpdateServerStatus()
     End Sub
 
     Private Sub ShowWaitForm()

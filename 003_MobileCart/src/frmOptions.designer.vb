@@ -97,13 +97,13 @@ Partial Class frmOptions
         '
         Me.tvwOptions.Location = New System.Drawing.Point(12, 12)
         Me.tvwOptions.Name = "tvwOptions"
-        TreeNode1.Name = "Node2"
+        TreeNode1.Name = "NodeGeneral"
         TreeNode1.Text = "General"
-        TreeNode2.Name = "Node1"
+        TreeNode2.Name = "NodeSQLDatabase"
         TreeNode2.Text = "SQL Database"
-        TreeNode3.Name = "Node3"
+        TreeNode3.Name = "NodeImpinjReader"
         TreeNode3.Text = "Impinj Ethernet"
-        TreeNode4.Name = "Node4"
+        TreeNode4.Name = "NodeEmailNotification"
         TreeNode4.Text = "Email Notification"
         Me.tvwOptions.Nodes.AddRange(New System.Windows.Forms.TreeNode() {TreeNode1, TreeNode2, TreeNode3, TreeNode4})
         Me.tvwOptions.Size = New System.Drawing.Size(167, 347)

@@ -189,7 +189,7 @@ Partial Public Class frmOptions
         ' ahead.
         If String.IsNullOrEmpty(txtStationId.Text.Trim()) Then
             If BigMessageBox.Show("The station ID is not specified. Are you sure that you want to continue?", "Undefined value entered...", MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1, 0) <> Windows.Forms.DialogResult.Yes Then
-                tvwOptions.SelectedNode = tvwOptions.Nodes("Node2")
+                tvwOptions.SelectedNode = tvwOptions.Nodes("NodeGeneral")
                 Me.txtStationId.Select()
                 Return False
             End If
@@ -197,7 +197,7 @@ Partial Public Class frmOptions
 
         If txtSQLConnectionString.Text.Trim() = "" Then
             If BigMessageBox.Show("The SQL connection string is blank. Are you sure that you want to continue?", "Undefined value entered...", MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1, 0) <> Windows.Forms.DialogResult.Yes Then
-                tvwOptions.SelectedNode = tvwOptions.Nodes("Node3")
+                tvwOptions.SelectedNode = tvwOptions.Nodes("NodeSQLDatabase")
                 Me.txtSQLConnectionString.Select()
                 Return False
             End If
@@ -205,7 +205,7 @@ Partial Public Class frmOptions
 
         If txtSQLConnectionString.Text.Trim() <> mSQLConnectionString Then
             If BigMessageBox.Show("The SQL connection string has been changed. The application will need to be restarted for the changes made to the SQL connection string take effect. Are you sure that you want to continue?", "Undefined value entered...", MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1, 0) <> Windows.Forms.DialogResult.Yes Then
-                tvwOptions.SelectedNode = tvwOptions.Nodes("Node3")
+                tvwOptions.SelectedNode = tvwOptions.Nodes("NodeSQLDatabase")
                 Me.txtSQLConnectionString.Select()
                 Return False
             End If
@@ -215,7 +215,7 @@ Partial Public Class frmOptions
         ' to continue.
         If ListPrefixes.Items.Count = 0 Then
             BigMessageBox.Show("The Amazon Prefixes list has blank values. Please ensure that there is a 4 digit prefix stated.", "Options Error...", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, 0)
-            tvwOptions.SelectedNode = tvwOptions.Nodes("Node2")
+            tvwOptions.SelectedNode = tvwOptions.Nodes("NodeGeneral")
             Me.txtPrefix.Select()
             Return False
         End If
@@ -271,9 +271,9 @@ Partial Public Class frmOptions
             ' Get the options panel that will match the node: tvwOptions.Selected Node
             ' ============================================================================
             Dim pnlOption As Panel
-            ' The panel name is "pnl" plus the node name with its first three characters removed;
-            ' a name shorter than three characters throws.
-            pnlOption = TryCast(FindControl(pnlOptions, "pnl" & Node.Name.Substring(3)), Panel)
+            ' The panel name is "pnl" plus the node name without its "Node" prefix, the reverse of
+            ' KeyFromPanel: "NodeGeneral" gives "pnlGeneral".
+            pnlOption = TryCast(FindControl(pnlOptions, "pnl" & Node.Name.Substring(4)), Panel)
             ShowOptionPanel(pnlOption, Node)
         End If
     End Sub
