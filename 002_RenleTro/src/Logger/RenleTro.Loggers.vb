@@ -39,6 +39,7 @@ Namespace Logger
             ByVal Fmt As String, _
             ByVal ParamArray Params() As Object _
             )
+            System.Diagnostics.Debug.WriteLine(FormatMessage(Timestamp, Level, Fmt, Params))
         End Sub
     End Class
 
