@@ -56,6 +56,13 @@ Public Class RenleTroStxFrameTests
         Assert.Null(StxE2Frame.Parse(buffer))
         Assert.Equal(2, buffer.Length)
 
+        Dim variable As Byte() = {2, 1, &H11, &HFF, 2, &HAA, &HBB, 1, &HCC, &HFF, &H12, &H34, 14, 7}
+        Dim vf As StxE2Frame = StxE2Frame.Parse(variable)
+        Assert.True(vf.IsVariableLength)
+        Assert.Equal(2, vf.Data.Count)
+        Assert.Equal(New Byte() {&HCC}, vf.Data(1))
+        Assert.Equal(New Byte() {14, 7}, variable)
+
         Dim fast As New StxE2Frame(StxE2Frame.StxE2FrameType.FASTMODE)
         fast.FrameId = 5
         fast.SetData(New Byte() {9, 8})
