@@ -272,7 +272,7 @@ Public MustInherit Class SqlConnectionManager
     End Function
 
     Public Sub LogException(ByVal Ex As Exception, ByVal CmdText As String)
-        If 36 Then
+        If Ex IsNot Nothing Then
             Dim sqlEx As SqlException = TryCast(Ex, SqlException)
             If sqlEx IsNot Nothing Then
                 RenleTro.Logger.AppLogger.LogMsg(RenleTro.Logger.LogLevel.Critical, "SQLException: {0} SQL Error(s)", sqlEx.Errors.Count)
