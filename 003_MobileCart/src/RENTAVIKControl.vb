@@ -184,6 +184,7 @@ Public Class RENTAVIKControl
         ' is the character count, and ASCII encoding gives one byte per character, so it equals
         ' the byte count. A Nothing payload throws here.
         Me.SendASCII("@" + type + "," + CStr(chanNum) + "," + CStr(seqNum) + "," + CStr(payload.Length) + "," + payload)
+        seqNum = CByte((seqNum + 1) Mod 256)
     End Sub
 
     Private Sub ThreadProc()
@@ -214,6 +215,8 @@ Public Class RENTAVIKControl
                                     If (numBytes >= 0) Then
                                         If (0 < numBytes) Then
                                             HandleRxData(rxBuf, numBytes)
+                                        Else
+                                            Exit Do ' the board closed the connection
                                         End If
                                     Else
                                         AppLogger.LogMsg(LogLevel.INFO, "Socket.Receive unexpectedly returned a negative value")
@@ -244,6 +247,8 @@ Public Class RENTAVIKControl
                         Case Else
                             AppLogger.LogMsg(LogLevel.ERRR, "SocketException, {0}, {1}", ex.ErrorCode, ex.Message)
                     End Select
+                    ' A refused connect fails at once, so pause as after a failed attempt.
+                    Thread.Sleep(1000)
 
                 Catch ex As System.Exception
                     AppLogger.LogMsg(LogLevel.ERRR, "Exception, {0}", ex.Message)
@@ -297,7 +302,7 @@ Public Class RENTAVIKControl
                             rxState.dataBuf.Length = 0
                             rxState.state = 1
                         Else
-                            Reset()
+                            rxState.reset()
                         End If
                     Case 1 ' read until ','
                         If (Char.IsLetter(cc)) Then
@@ -334,28 +339,13 @@ Public Class RENTAVIKControl
                             AppLogger.LogMsg(LogLevel.WARN, "RENTAVIK rx packet parse abort; state #{0}; unexpected character '{1}'", rxState.state, Asc(cc).ToString("X2"))
                             rxState.reset()
                         End If
-                    Case 4 ' read until '#'
+                    Case 4 ' read until ','
                         If (Char.IsDigit(cc)) Then
                             rxState.dataBuf.Append(cc)
-                        ElseIf (cc = "#") Then
-                            ' The length field ends with '#', not ','. Its value decides whether a
-                            ' payload follows.
-                            rxState.packet.payloadLen = CType(rxState.dataBuf.ToString, Integer)
-                            rxState.dataBuf.Length = 0
-                            rxState.state = 5
-                        Else
-                            AppLogger.LogMsg(LogLevel.WARN, "RENTAVIK rx packet parse abort; state #{0}; unexpected character '{1}'", rxState.state, Asc(cc).ToString("X2"))
-                            rxState.reset()
-                        End If
-                    Case 5
-                        If (cc = ",") Then
-                            If (rxState.dataBuf.Length = 0) Then
-                                rxState.dataBuf.Append(cc)
-                            Else
-                                AppLogger.LogMsg(LogLevel.WARN, "RENTAVIK rx packet parse abort; state #{0}; unexpected character '{1}'", rxState.state, Asc(cc).ToString("X2"))
-                                rxState.reset()
-                            End If
                         ElseIf (cc = ",") Then
+                            ' The payload follows this ',' directly (as SendPacket writes it); the
+                            ' length decides whether one follows.
+                            rxState.packet.payloadLen = CType(rxState.dataBuf.ToString, Integer)
                             If (rxState.packet.payloadLen > 0) Then
                                 rxState.dataBuf.Length = 0
                                 rxState.state = 6

@@ -493,13 +493,14 @@ Public Class Frame
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function BuildHeader() As String
-        ' Header fields are separated by spaces and end with CR/LF. Example: an MSG on channel 1
-        ' with sequence 7 and payload "hello" gives "RENTAVIK MSG 1 7 5" followed by CR/LF.
-        Return "RENTAVIK " & _
+        ' Header fields are separated by spaces inside angle brackets and end with CR/LF, the form
+        ' Session.ReceiveBytes parses. Example: an MSG on channel 1 with sequence 7 and payload
+        ' "hello" gives "<MSG 1 7 5>" followed by CR/LF.
+        Return "<" & _
                GetMessageTypeString(Typ) & " " & _
                Chx.Number & " " & _
                MsgNum & " " & _
-               Me.Size & vbCrLf
+               Me.Size & ">" & vbCrLf
     End Function
 
     ''' <summary>
@@ -542,6 +543,7 @@ Public Class Frame
             Case "RPY" : Return MessageType.RPY
             Case "NUL" : Return MessageType.NUL
             Case "ERR" : Return MessageType.ERR
+            Case "DATAOK" : Return MessageType.DATAOK
             Case Else : Return MessageType.UNK
         End Select
     End Function
@@ -561,6 +563,7 @@ Public Class Frame
             Case MessageType.RPY : Return "RPY"
             Case MessageType.NUL : Return "NUL"
             Case MessageType.ERR : Return "ERR"
+            Case MessageType.DATAOK : Return "DATAOK"
             Case Else : Return "UNK"
         End Select
     End Function

@@ -380,7 +380,7 @@ Public Class Session
                 Select Case n.Name.ToLower
                     Case "greeting"
                         ' Nothing to do
-                    Case "pex" ' Profile Exchange
+                    Case "start" ' Profile Exchange: the peer starts a channel (StartMsg)
                         ' Check the profile supported is TRANSFER
                         Dim val As Byte = 0
                         Try
@@ -399,7 +399,7 @@ Public Class Session
                         Else
                             Message.SendRPY(ErrorMsg(501, "Profile not supported"))
                         End If
-                    Case "chn"
+                    Case "close" ' CloseMsg: a channel, or the session when no number is given
                         ' Get the NUMBER attribute
                         Dim val As Byte = 0
                         Try
