@@ -3,7 +3,7 @@ Imports RenleTro.Logger
 Imports RenleTro.Windows.Forms
 Imports RenleTro.RFID.EPCglobal
 Imports RenleTro.RFID.Impinj
-Imports Mobile_Cart.LLRPControl
+Imports LLRPControl
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form

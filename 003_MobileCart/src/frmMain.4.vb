@@ -79,7 +79,7 @@ Partial Public Class frmMain
 
             now_date = Format(Now(), "yyyy-MM-dd HH:mm:ss")
             SQLcmd = "INSERT INTO readergroup " _
-                + "(date,containerid,upc,kanban,product,company,barcode) " _
+                + "(date,containerid,upc,kanban,product,company,barcode,enddate) " _
                 + "VALUES(" _
                 + "'" + now_date + "'," _
                 + "'" + EscapeSql(tag_container) + "'," _
@@ -101,7 +101,7 @@ Partial Public Class frmMain
             For Each oNode In xmlNodeList
                 tag_uri = oNode.SelectSingleNode("uri").InnerText
                 SQLcmd = "INSERT INTO tag " _
-                    + "(scandate,driverid,uri) " _
+                    + "(scandate,uri,driverid) " _
                     + "VALUES(" _
                     + "'" + now_date + "'," _
                     + "'" + EscapeSql(tag_uri) + "'," _
@@ -136,7 +136,7 @@ Partial Public Class frmMain
             'Insert a "container record" with data from the main screen
             tag_entry_date = Format(Now(), "yyyy-MM-dd HH:mm:ss")
             SQLcmd = "INSERT INTO readergroup " _
-                + "(date,containerid,upc,kanban,product,company,barcode) " _
+                + "(date,containerid,upc,kanban,product,company,barcode,enddate) " _
                 + "VALUES(" _
                 + "'" + tag_entry_date + "'," _
                 + "'" + EscapeSql(If(tagStringList.Count > 0, String.Empty, currentRecord.CompanyPrefix)) + "'," _
@@ -157,7 +157,7 @@ Partial Public Class frmMain
                 ' The stored uri is the tag URI with UriEpcTagPrefix removed.
                 uri = Replace(oNode.GetEPCTagURIString(), oNode.UriEpcTagPrefix, "")
                 SQLcmd = "INSERT INTO tag " _
-                    + "(scandate,driverid,uri) " _
+                    + "(scandate,uri,driverid) " _
                     + "VALUES(" _
                     + "'" + tag_entry_date + "'," _
                     + "'" + EscapeSql(uri) + "'," _
@@ -171,7 +171,7 @@ Partial Public Class frmMain
             'Also insert records for tags read that aren't recognizable
             For Each tag_entry As String In tagStringList
                 SQLcmd = "INSERT INTO tag " _
-                    + "(scandate,driverid,uri) " _
+                    + "(scandate,uri,driverid) " _
                     + "VALUES(" _
                     + "'" + tag_entry_date + "'," _
                     + "'" + EscapeSql(tag_entry) + "'," _

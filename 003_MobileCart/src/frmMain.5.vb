@@ -7,7 +7,7 @@ Imports System.IO
 Imports RenleTro.RFID.EPCglobal
 Imports RenleTro.RFID.Impinj
 
-Imports Mobile_Cart.LLRPControl
+Imports LLRPControl
 Imports System.Xml
 Imports GardeNix
 Imports System.Runtime.InteropServices
