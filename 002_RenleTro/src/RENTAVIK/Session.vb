@@ -343,6 +343,8 @@ Public Class Session
                             ReceiveBytes(buf, AvailBytes)
                         ElseIf m_Running And m_Channels.Count > 0 Then
                             Terminate("Socket disconnected while channels open")
+                        Else
+                            Exit While ' the peer closed the socket: nothing more will arrive
                         End If
                     Catch ex As SocketException
                         If m_Running Then
