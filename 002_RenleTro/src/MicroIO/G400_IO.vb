@@ -98,7 +98,11 @@ Public Class G400_IO
     Protected Overrides Sub ThreadMain()
         Do
             If mChannel Is Nothing Then
-                Connect()
+                Try
+                    Connect()
+                Catch ex As Exception
+                    AppLogger.LogMsg(LogLevel.Error, "{0}: connect failed: {1}", Name, ex.Message)
+                End Try
             ElseIf Not mSession.IsConnected Then
                 AppLogger.LogMsg(LogLevel.Warning, "{0}: connection lost", Name)
                 Drop()
