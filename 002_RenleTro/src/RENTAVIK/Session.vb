@@ -343,6 +343,8 @@ Public Class Session
                             ReceiveBytes(buf, AvailBytes)
                         ElseIf m_Running And m_Channels.Count > 0 Then
                             Terminate("Socket disconnected while channels open")
+                        Else
+                            Exit While ' the peer closed the socket: nothing more will arrive
                         End If
                     Catch ex As SocketException
                         If m_Running Then
@@ -380,7 +382,7 @@ Public Class Session
                 Select Case n.Name.ToLower
                     Case "greeting"
                         ' Nothing to do
-                    Case "pex" ' Profile Exchange
+                    Case "start" ' Profile Exchange: the peer starts a channel (StartMsg)
                         ' Check the profile supported is TRANSFER
                         Dim val As Byte = 0
                         Try
@@ -399,7 +401,7 @@ Public Class Session
                         Else
                             Message.SendRPY(ErrorMsg(501, "Profile not supported"))
                         End If
-                    Case "chn"
+                    Case "close" ' CloseMsg: a channel, or the session when no number is given
                         ' Get the NUMBER attribute
                         Dim val As Byte = 0
                         Try
