@@ -21,6 +21,8 @@ Public Class ReaderControl
 
     Protected Const PermaLockEPCMemoryPayload As UInteger = &HC000UI ' Lock the EPC memory bank
 
+    Protected Const LOG_PREFIX As String = "ReaderControl: "
+
     Protected mSpeedway As Speedway
 
     Protected mTxPower_dBm As Double = 0.0
@@ -117,7 +119,7 @@ Public Class ReaderControl
             Return 3
         End If
 
-        If Not mSpeedway.GetMCSVersion(mOCSVersion) Then
+        If Not mSpeedway.GetOCSVersion(mOCSVersion) Then
             Return 4
         End If
 

@@ -237,11 +237,11 @@ Namespace RFID.Impinj
             End Get
         End Property
 
-        Public Function WaitForSocketConnectionStatus(ByVal Status As SocketConnectionStatusNtf.StatusCode) As Boolean
+        Public Function WaitForSocketConnectionStatus(ByRef Status As SocketConnectionStatusNtf.StatusCode) As Boolean
             If SocketConnectionStatusNtfEvent.WaitForNtf(DefaultSocketConnectionNtfWaitTimeout_ms) Then
                 SocketConnectionStatusNtfEvent.Reset()
                 If TypeOf SocketConnectionStatusNtfEvent.Ntf() Is SocketConnectionStatusNtf Then
-                    Status = SocketConnectionStatusNtf.StatusCode.SuccessfulConnection
+                    Status = DirectCast(SocketConnectionStatusNtfEvent.Ntf(), SocketConnectionStatusNtf).Status
                     Return True
                 End If
             End If
@@ -801,7 +801,7 @@ Namespace RFID.Impinj
 
             CommandParamWriter.WriteManFix(CType(Session, Byte))
             CommandParamWriter.WriteManFix(CType(AutoSet, Byte))
-            CommandParamWriter.WriteOptFix(9, CType(ModeID, UInt16))
+            CommandParamWriter.WriteOptFix(CByte(9), CType(ModeID, UInt16))
             CommandParamWriter.WriteOptFix(10, CType(InventorySearchMode, Byte))
 
             Return SetGen2Params(CommandParamWriter.Data)
@@ -1015,7 +1015,7 @@ Namespace RFID.Impinj
             ' Sends the halt option with a zero filter length and zero compare, and no mask or
             ' value.
             CommandParamWriter.WriteOptFix(15, Halt)
-            CommandParamWriter.WriteOptFix(18, FilterLength)
+            CommandParamWriter.WriteOptFix(CByte(18), FilterLength)
             CommandParamWriter.WriteOptFix(21, FilterCompare)
 
             Return StartInventory(CommandParamWriter.Data)
@@ -1101,8 +1101,8 @@ Namespace RFID.Impinj
             Dim Halt As Byte = 0
             CommandParamWriter.WriteOptFix(15, Halt)
             CommandParamWriter.WriteOptFix(16, Membank)
-            CommandParamWriter.WriteOptFix(17, BitOffset)
-            CommandParamWriter.WriteOptFix(18, Length)
+            CommandParamWriter.WriteOptFix(CByte(17), BitOffset)
+            CommandParamWriter.WriteOptFix(CByte(18), Length)
             CommandParamWriter.WriteOptVar(19, Mask)
             CommandParamWriter.WriteOptVar(20, Value)
             CommandParamWriter.WriteOptFix(21, Compare)
@@ -1224,7 +1224,7 @@ Namespace RFID.Impinj
 
             ' A password of 0 leaves out the optional password parameter entirely.
             If Gen2AccessPassword <> 0 Then
-                CommandParamWriter.WriteOptFix(1, Gen2AccessPassword)
+                CommandParamWriter.WriteOptFix(CByte(1), Gen2AccessPassword)
             End If
 
             Return StartTagRead(CommandParamWriter.Data)
@@ -1266,7 +1266,7 @@ Namespace RFID.Impinj
 
             ' A password of 0 leaves out the optional password parameter entirely.
             If Gen2AccessPassword <> 0 Then
-                CommandParamWriter.WriteOptFix(1, Gen2AccessPassword)
+                CommandParamWriter.WriteOptFix(CByte(1), Gen2AccessPassword)
             End If
 
             Return StartTagWrite(CommandParamWriter.Data)
@@ -1290,7 +1290,7 @@ Namespace RFID.Impinj
 
             ' A password of 0 leaves out the optional password parameter entirely.
             If Gen2AccessPassword <> 0 Then
-                CommandParamWriter.WriteOptFix(1, Gen2AccessPassword)
+                CommandParamWriter.WriteOptFix(CByte(1), Gen2AccessPassword)
             End If
 
             Return StartTagLock(CommandParamWriter.Data)
