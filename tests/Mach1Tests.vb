@@ -2,6 +2,14 @@ Imports Mobile_Cart
 Imports RenleTro.RFID.Impinj
 Imports Xunit
 
+''' <summary>
+''' Speedway's reply timeouts are short (1 s connect, 500 ms per response), so its test runs on
+''' its own after the parallel ones.
+''' </summary>
+<CollectionDefinition("Mach1Reader", DisableParallelization:=True)>
+Public Class Mach1ReaderCollection
+End Class
+
 <Collection("Mach1Reader")>
 Public Class Mach1Tests
 

@@ -52,7 +52,14 @@ Module Program
 
         Dim listener As New TcpListener(IPAddress.Loopback, Port)
         listener.Start()
-        Console.WriteLine("Mach1 reader stand-in listening on 127.0.0.1:{0}", Port)
+        Dim logger As New System.Threading.Thread(Sub()
+                                                      For Each line As String In LogQueue.GetConsumingEnumerable()
+                                                          Console.WriteLine(line)
+                                                      Next
+                                                  End Sub)
+        logger.IsBackground = True
+        logger.Start()
+        Log(String.Format("Mach1 reader stand-in listening on 127.0.0.1:{0}", Port))
         Do
             Dim client As TcpClient = listener.AcceptTcpClient()
             Dim t As New System.Threading.Thread(Sub() Serve(client))
@@ -109,7 +116,7 @@ Module Program
         Try
             client.NoDelay = True
             c.Stream = client.GetStream()
-            Console.WriteLine("Client connected")
+            Log("Client connected")
             c.Notify(Mgmt, 0, 0) ' socket connection status: successful
             Dim header(4) As Byte
             Do
@@ -120,15 +127,25 @@ Module Program
                 If Not ReadExactly(c.Stream, header, 1, 4) Then Exit Sub
                 Dim payload((CInt(header(3)) << 8 Or header(4)) - 1) As Byte
                 If Not ReadExactly(c.Stream, payload, 0, payload.Length) Then Exit Sub
-                Console.WriteLine("Command {0:X2} {1:X2} [{2}]", header(1), header(2), BitConverter.ToString(payload))
+                Log(String.Format("Command {0:X2} {1:X2} [{2}]", header(1), header(2), BitConverter.ToString(payload)))
                 Answer(c, header(1), header(2), payload)
             Loop
         Catch ex As Exception
-            Console.WriteLine("Connection ended: {0}", ex.Message)
+            Log("Connection ended: " & ex.Message)
         Finally
             client.Close()
-            Console.WriteLine("Client gone")
+            Log("Client gone")
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Log lines are written by a thread of their own, so a console nobody reads cannot hold up
+    ''' the answers.
+    ''' </summary>
+    ReadOnly LogQueue As New System.Collections.Concurrent.BlockingCollection(Of String)
+
+    Sub Log(ByVal line As String)
+        LogQueue.Add(line)
     End Sub
 
     Function ReadExactly(ByVal s As Stream, ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer) As Boolean
