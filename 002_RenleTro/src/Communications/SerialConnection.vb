@@ -4,7 +4,7 @@ Imports RenleTro.Logger
 Namespace Communications
 ''' <summary>
 ''' Serial port implementation of ByteStreamIO. Bytes arriving on the port are passed up through
-''' OnDataRx from the port's DataReceived event.
+''' OnDataRx from the port's DataReceived event (polled on Mono, which never raises it).
 ''' </summary>
 Public Class SerialConnection
     Inherits ByteStreamIO
@@ -33,6 +33,18 @@ Public Class SerialConnection
             ' The handler is attached only after Open succeeds, so a failed open leaves no
             ' subscription behind.
             AddHandler mSerialPort.DataReceived, AddressOf RaiseDataReceived
+            ' Mono never raises DataReceived, so there a background thread polls the same handler.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then
+                Dim port As SerialPort = mSerialPort
+                Dim poll As New System.Threading.Thread(Sub()
+                                                            While port.IsOpen
+                                                                RaiseDataReceived(port, Nothing)
+                                                                System.Threading.Thread.Sleep(5)
+                                                            End While
+                                                        End Sub)
+                poll.IsBackground = True
+                poll.Start()
+            End If
             Return True
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Critical, "SerialPortIO.Connect - {0}", ex.Message)

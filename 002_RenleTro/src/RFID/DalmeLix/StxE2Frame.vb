@@ -138,7 +138,8 @@ Public Class StxE2Frame
   Public ReadOnly Property FrameLength As Integer
     Get
       If mIsVariableLength Then
-        Return MinimumFrameLength + DataLen + 1
+        ' Each block has its own length byte, and a 0xFF byte ends the blocks.
+        Return MinimumFrameLength + DataLen + mData.Count + 1
       Else
         Return MinimumFrameLength + DataLen
       End If

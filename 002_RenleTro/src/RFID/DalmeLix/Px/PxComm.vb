@@ -1000,14 +1000,15 @@ Namespace RFID.DalmeLix.Px
       writer.Write(CByte(MaxChips))
       cmd.SetData(writer.Data)
       If TxPxCmdReply(cmd, resp) Then
-        If resp.isBad Then
-          Me.mLastStatusCode = resp.ErrorCode
+        If resp.Failed Then
+          Me.mLastStatusCode = resp.ErrId
         Else
           C270Tags = New List(Of ULong)
           If resp.Data Is Nothing = False AndAlso resp.Data.Count > 0 Then
             Dim byteStr As Byte()
             For Each byteStr In resp.Data
-
+              ' Each field is one chip; its first 8 bytes are the chip id.
+              C270Tags.Add(BitConverter.ToUInt64(byteStr, 0))
             Next
             c270inventory_result = True
           Else
@@ -1262,21 +1263,21 @@ Namespace RFID.DalmeLix.Px
         Dim t As Stopwatch = Stopwatch.StartNew()
         LogFrame("C510 Tx Command", com)
         If Me.mPort.TxCommand(com) Then
-          resp = PxResponse.Parse(Me.mPort.RxResponse(Me.mResponseTimeout))
+          resp = PxResponse.ConvertToPxResponse(Me.mPort.RxResponse(Me.mResponseTimeout))
           If resp Is Nothing = False Then
             LogFrame("C510 Rx Response", resp)
-            If Not resp.isBad Then
-              ' A reply that is not bad but whose ErrorCode differs from the sent FrameId counts
+            If Not resp.Failed Then
+              ' A reply that is not bad but whose ErrId differs from the sent FrameId counts
               ' as failure and leaves status -9. StatusCodeToMessage has no case for -9, so that
               ' code falls to its default text.
-              If resp.ErrorCode = com.FrameId Then
+              If resp.ErrId = com.FrameId Then
                 Me.mLastStatusCode = 0
                 TxPxCmdReply = True
               Else
                 Me.mLastStatusCode = -9
               End If
             Else
-              Me.mLastStatusCode = resp.ErrorCode
+              Me.mLastStatusCode = resp.ErrId
             End If
           Else
             ' Status -1 means no parseable reply and -2 means the transmit failed.

@@ -196,7 +196,7 @@ Namespace RFID.DalmeLix.S002
             If TxCommand(oCommand, oResponse) Then
 
                 If oResponse.IsError Then
-                    mLastStatusCode = oResponse.ErrId
+                    mLastStatusCode = oResponse.ErrorId
                 Else
                     If oResponse.Data IsNot Nothing AndAlso _
                         oResponse.Data.Count = 1 Then
@@ -236,8 +236,7 @@ Namespace RFID.DalmeLix.S002
                 If oResponse.Data IsNot Nothing AndAlso _
                     oResponse.Data.Count = 1 AndAlso _
                     oResponse.Data(0).Length = 4 Then
-                    IOStatus = New S00xIO
-                    S00xIO.TryParse(oResponse.Data(0))
+                    IOStatus = S00xIO.TryParse(oResponse.Data(0))
                     oResult = True
                 End If
             End If
@@ -350,7 +349,7 @@ Namespace RFID.DalmeLix.S002
             If TxCommand(oCommand, oResponse) Then
                 ' Check response
                 If oResponse.IsError Then
-                    mLastStatusCode = oResponse.ErrId
+                    mLastStatusCode = oResponse.ErrorId
                 Else
                     ' The reply must be exactly two bytes: the option-flag timing first, then the
                     ' repetition shift timing.
@@ -386,7 +385,7 @@ Namespace RFID.DalmeLix.S002
             If TxCommand(oCommand, oResponse) Then
                 ' Check response
                 If oResponse.IsError Then
-                    mLastStatusCode = oResponse.ErrId
+                    mLastStatusCode = oResponse.ErrorId
                 Else
                     bResult = True
                 End If
@@ -524,7 +523,7 @@ Namespace RFID.DalmeLix.S002
                 Else
                     ' This runs only when the ISO reply carries no error flag, and the tag fields
                     ' are then parsed from that reply.
-                    ISOTagInfo = TagInfo.GetTagInfo(oResponse)
+                    ISOTagInfo = TagInfo.Parse(oResponse)
                     bResult = True
                 End If
             End If
@@ -1395,7 +1394,7 @@ Namespace RFID.DalmeLix.S002
 
             If TxCommand(oCommand, oResponse) Then
                 If oResponse.IsError Then
-                    mLastStatusCode = oResponse.ErrId
+                    mLastStatusCode = oResponse.ErrorId
                 ElseIf oResponse.Data IsNot Nothing AndAlso _
                         oResponse.Data.Count = 1 AndAlso _
                         oResponse.Data(0).Length = NumBlocks * 4 Then
@@ -1462,7 +1461,7 @@ Namespace RFID.DalmeLix.S002
 
                 If mStx.TxCommand(Command) Then
                     ' Get the response.
-                    Response = S002Response.TryParse(mStx.RxResponse(mTimeOutMS))
+                    Response = S002Response.FromStxFrame(mStx.RxResponse(mTimeOutMS))
 
                     If Response IsNot Nothing Then
                         DumpFrame("Received response", Response)
@@ -1482,7 +1481,7 @@ Namespace RFID.DalmeLix.S002
                         Else
                             ' There was an error.. make sure the error code 
                             'is handled in S00xCommCodes.
-                            mLastStatusCode = Response.ErrId
+                            mLastStatusCode = Response.ErrorId
                         End If
                     Else
                         ' Got no response.

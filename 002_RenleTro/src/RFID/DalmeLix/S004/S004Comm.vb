@@ -206,7 +206,7 @@ Namespace RFID.DalmeLix.S004
 
                 'Check for error
                 If Response.isError Then
-                    s_LastStatusCode = Response.ErrorId
+                    s_LastStatusCode = Response.ErrId
                     Exit Function
                 End If
 
@@ -347,7 +347,7 @@ Namespace RFID.DalmeLix.S004
             If SendCommand(Cmd, Response) Then
                 If Response.isError Then
                     'No tags responded
-                    s_LastStatusCode = Response.ErrorId
+                    s_LastStatusCode = Response.ErrId
                 ElseIf Response.Data IsNot Nothing AndAlso Response.Data.Count > 0 Then
                     ' Only the low four bits of the first byte decide success, so 0x10 is accepted
                     ' and 0x01 is skipped. An accepted object needs at least 11 bytes: status,
@@ -424,7 +424,7 @@ Namespace RFID.DalmeLix.S004
                 Else
                     ' ISOTagInfo is assigned only on success. On failure the caller's value is
                     ' kept.
-                    ISOTagInfo = ISO15693.TagInfo.CreateFromGetSystemInfoResponse(Response)
+                    ISOTagInfo = ISO15693.TagInfo.Parse(Response)
                     Result = True
                 End If
             End If
@@ -1422,21 +1422,21 @@ Namespace RFID.DalmeLix.S004
                 If RS232.TxCommand(Command) Then
 
                     'Wait for a response
-                    Response = S004Response.CreateFromStxE2Response(RS232.RxResponse(Me.ResponseTimeout))
+                    Response = S004Response.FromFrame(RS232.RxResponse(Me.ResponseTimeout))
                     If Response IsNot Nothing Then
                         TraceCommand("Response:", Response)
 
                         'Is this an error response
                         If Response.isError Then
                             'If so store the status code
-                            Me.s_LastStatusCode = Response.ErrorId
+                            Me.s_LastStatusCode = Response.ErrId
                         Else
                             'Compare the frame ID of the command with the ID 
                             'in this response
-                            If Response.ErrorId = Command.FrameId Then
+                            If Response.ErrId = Command.FrameId Then
                                 'the frame ID agrees, idicate success
                                 Me.s_LastStatusCode = 0
-                                ' Only a non-error reply whose ErrorId field echoes the command's
+                                ' Only a non-error reply whose ErrId field echoes the command's
                                 ' FrameId counts as success. A reply for another frame records
                                 ' status 8 and returns False.
                                 Result = True

@@ -1,0 +1,38 @@
+/* Stands in for the modem-control lines of a real serial port.
+ * Mono's SerialPort sets and reads DTR/RTS/CTS... with TIOCMBIS, TIOCMBIC and TIOCMGET; a pseudo
+ * terminal (the socat pty pair the DalmeLix reader stand-in talks over) has no modem lines and
+ * fails these calls, so SerialPort.Open fails. Loaded with LD_PRELOAD, this makes those three
+ * requests succeed on a pty (TIOCMGET reports DSR, CTS and CD up); every other call is passed on.
+ * Build: gcc -shared -fPIC -O2 -o ptyshim.so ptyshim.c -ldl
+ */
+#define _GNU_SOURCE
+#include <dlfcn.h>
+#include <errno.h>
+#include <stdarg.h>
+#include <sys/ioctl.h>
+#include <termios.h>
+#include <unistd.h>
+
+typedef int (*ioctl_fn)(int, unsigned long, ...);
+
+int ioctl(int fd, unsigned long request, ...)
+{
+    static ioctl_fn real_ioctl;
+    va_list ap;
+    void *arg;
+    int rc;
+
+    va_start(ap, request);
+    arg = va_arg(ap, void *);
+    va_end(ap);
+    if (!real_ioctl)
+        real_ioctl = (ioctl_fn)dlsym(RTLD_NEXT, "ioctl");
+    rc = real_ioctl(fd, request, arg);
+    if (rc == -1 && isatty(fd) && (request == TIOCMBIS || request == TIOCMBIC || request == TIOCMSET || request == TIOCMGET)) {
+        if (request == TIOCMGET && arg)
+            *(int *)arg = TIOCM_DSR | TIOCM_CTS | TIOCM_CD | TIOCM_DTR | TIOCM_RTS;
+        errno = 0;
+        return 0;
+    }
+    return rc;
+}
