@@ -260,8 +260,9 @@ End Module
 
 ''' <summary>
 ''' One StxE2 frame: header (2 or 6: with an address byte; 14 or 30: without), id, data length, data,
-''' CRC-16 (reflected polynomial 0x8408, start 0, sent high byte first) over everything after the header.
-''' A length of 0xFF starts variable-length data: blocks of a length byte and data, ended by 0xFF.
+''' then for the secured types 2 and 14 a CRC-16 (reflected polynomial 0x8408, start 0, sent high byte
+''' first) over everything after the header. A length of 0xFF starts variable-length data: blocks of a
+''' length byte and data, ended by 0xFF. A reply has the type and address of its request.
 ''' </summary>
 Friend Class Frame
     Public Header As Byte
@@ -280,6 +281,10 @@ Friend Class Frame
         Return header = 2 OrElse header = 6
     End Function
 
+    Private Shared Function CrcLength(header As Byte) As Integer
+        Return If(header = 2 OrElse header = 14, 2, 0)
+    End Function
+
     ''' <summary>Takes one whole fixed-length request off the front of the buffer; Nothing while incomplete.</summary>
     Public Shared Function TakeFrom(buffer As List(Of Byte)) As Frame
         Do
@@ -292,11 +297,10 @@ Friend Class Frame
             Dim i As Integer = If(HasAddress(h), 2, 1)
             If buffer.Count < i + 2 Then Return Nothing
             Dim length As Integer = buffer(i + 1)
-            Dim total As Integer = i + 2 + length + 2
+            Dim total As Integer = i + 2 + length + CrcLength(h)
             If buffer.Count < total Then Return Nothing
             Dim bytes As Byte() = buffer.Take(total).ToArray()
-            Dim crc As Integer = CalcCRC(bytes, 1, total - 2)
-            If (CInt(bytes(total - 2)) << 8 Or bytes(total - 1)) <> crc Then
+            If CrcLength(h) > 0 AndAlso (CInt(bytes(total - 2)) << 8 Or bytes(total - 1)) <> CalcCRC(bytes, 1, total - 2) Then
                 Console.Error.WriteLine("bad CRC, byte dropped")
                 buffer.RemoveAt(0)
                 Continue Do
@@ -325,9 +329,11 @@ Friend Class Frame
             b.Add(CByte(d.Length))
             b.AddRange(d)
         End If
-        Dim crc As Integer = CalcCRC(b.ToArray(), 1, b.Count)
-        b.Add(CByte(crc >> 8))
-        b.Add(CByte(crc And &HFF))
+        If CrcLength(Header) > 0 Then
+            Dim crc As Integer = CalcCRC(b.ToArray(), 1, b.Count)
+            b.Add(CByte(crc >> 8))
+            b.Add(CByte(crc And &HFF))
+        End If
         Return b.ToArray()
     End Function
 
