@@ -173,6 +173,22 @@ Public Class DalmeLixSerialTests
         End Using
     End Sub
 
+    ' R9: with the trial gate closed S002Control's thread ends at once, without touching the port
+    <Fact>
+    Public Sub S002ControlStaysShutBehindItsTrialGate()
+        Dim control As New S002.S002Control("/nonexistent/dalmelix-port")
+        Dim statuses As New List(Of S002.S002Control.ReaderTask)
+        AddHandler control.StatusChange, Sub(sender, status) statuses.Add(status)
+        control.Start()
+        Try
+            control.WaitForShutdown(5000)
+            Assert.False(control.IsRunning)
+            Assert.Empty(statuses)
+        Finally
+            control.ShutdownWithWait(5000)
+        End Try
+    End Sub
+
     ' R11: the PxControl polling thread
     <Fact>
     Public Sub PxControlAutoInventoryRaisesTags()
