@@ -1,8 +1,9 @@
 /* Stands in for the modem-control lines of a real serial port.
- * Mono's SerialPort sets and reads DTR/RTS/CTS... with TIOCMBIS, TIOCMBIC and TIOCMGET; a pseudo
- * terminal (the socat pty pair the DalmeLix reader stand-in talks over) has no modem lines and
- * fails these calls, so SerialPort.Open fails. Loaded with LD_PRELOAD, this makes those three
- * requests succeed on a pty (TIOCMGET reports DSR, CTS and CD up); every other call is passed on.
+ * Mono's SerialPort reads and sets DTR/RTS/CTS... with TIOCMGET, TIOCMBIS, TIOCMBIC (and TIOCMSET,
+ * which Mono 6.8 uses); a pseudo terminal (the socat pty pair the DalmeLix reader stand-in talks
+ * over) has no modem lines and fails these calls, so SerialPort.Open fails. Loaded with LD_PRELOAD,
+ * this makes those requests succeed on a tty where they failed (TIOCMGET reports DSR, CTS, CD, DTR
+ * and RTS up); every other call is passed on unchanged.
  * Build: gcc -shared -fPIC -O2 -o ptyshim.so ptyshim.c -ldl
  */
 #define _GNU_SOURCE
