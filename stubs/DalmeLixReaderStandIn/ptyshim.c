@@ -16,9 +16,15 @@
 
 typedef int (*ioctl_fn)(int, unsigned long, ...);
 
+static ioctl_fn real_ioctl;
+
+__attribute__((constructor)) static void find_real_ioctl(void)
+{
+    real_ioctl = (ioctl_fn)dlsym(RTLD_NEXT, "ioctl");
+}
+
 int ioctl(int fd, unsigned long request, ...)
 {
-    static ioctl_fn real_ioctl;
     va_list ap;
     void *arg;
     int rc;
@@ -26,10 +32,9 @@ int ioctl(int fd, unsigned long request, ...)
     va_start(ap, request);
     arg = va_arg(ap, void *);
     va_end(ap);
-    if (!real_ioctl)
-        real_ioctl = (ioctl_fn)dlsym(RTLD_NEXT, "ioctl");
     rc = real_ioctl(fd, request, arg);
-    if (rc == -1 && isatty(fd) && (request == TIOCMBIS || request == TIOCMBIC || request == TIOCMSET || request == TIOCMGET)) {
+    if (rc == -1 && (request == TIOCMBIS || request == TIOCMBIC || request == TIOCMSET || request == TIOCMGET)
+        && isatty(fd)) {
         if (request == TIOCMGET && arg)
             *(int *)arg = TIOCM_DSR | TIOCM_CTS | TIOCM_CD | TIOCM_DTR | TIOCM_RTS;
         errno = 0;
