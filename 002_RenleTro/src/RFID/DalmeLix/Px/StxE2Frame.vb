@@ -1,3 +1,5 @@
+Imports RenleTro.Utility
+
 Namespace RFID.DalmeLix.Px
 
     ''' <summary>
