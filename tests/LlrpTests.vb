@@ -98,6 +98,12 @@ Public Class LlrpReaderTests
         Try
             AddHandler reader.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then output.Enqueue(e.Data)
             reader.BeginOutputReadLine()
+            ' Another process on 5084 would answer in its place: the stand-in must be the one listening.
+            Dim started = DateTime.Now.AddSeconds(20)
+            While Not output.Any(Function(l) l.Contains("listening on 127.0.0.1:5084")) AndAlso Not reader.HasExited AndAlso DateTime.Now < started
+                System.Threading.Thread.Sleep(50)
+            End While
+            Assert.False(reader.HasExited, "The LLRP reader stand-in could not listen on 127.0.0.1:5084")
             StandIn.WaitForPort(5084)
 
             Dim connection As New BlockingCollection(Of Boolean)
