@@ -65,6 +65,8 @@ Partial Public Class frmMain
             ' set up.
             System.Threading.Thread.Sleep(9000)
             UpdateDateTime()
+            ' The state is set to Startup before the station id and display are initialised.
+            DisplaySystemState(SystemManager.SysState.Startup)
             ApplicationStartup()
             SetupSensorIOBox()
             pnlWaitMessage.Visible = False
@@ -83,8 +85,6 @@ Partial Public Class frmMain
                 My.Settings.Amazon_Prefixes = ""
                 My.Settings.Save()
             End If
-            ' The state is set to Startup before the station id and display are initialised.
-            DisplaySystemState(SystemManager.SysState.Startup)
             UpdateStationIdStatus(mSysMgr.StationId)
             SetStatusPresentation(SystemManager.SysState.Idle)
             UpdateDateTime()
