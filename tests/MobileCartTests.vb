@@ -267,11 +267,11 @@ Public Class MobileCartTests
         Assert.True(CartFixture.WaitFor(Function() File.Exists(C.OutputLog) AndAlso File.ReadAllLines(C.OutputLog).LastOrDefault(Function(l) l.StartsWith("OUTPUT 2")) = "OUTPUT 2 1"))
         File.AppendAllText(C.InputFile, "0 0" & vbLf)
         Assert.True(CartFixture.WaitFor(Function() C.Run(Function() C.Form.lblStatusValue.Text) = "SCANNING"))
-        Assert.True(CartFixture.WaitFor(Function() C.SysMgr.mImpinj.IsRunning))
+        Assert.True(CartFixture.WaitFor(Function() C.SysMgr.IsScanning))
         Assert.True(CartFixture.WaitFor(Function() File.ReadAllLines(C.OutputLog).LastOrDefault(Function(l) l.StartsWith("OUTPUT 3")) = "OUTPUT 3 1"))
         File.AppendAllText(C.InputFile, "0 1" & vbLf)
         Assert.True(CartFixture.WaitFor(Function() C.Run(Function() C.Form.lblStatusValue.Text) = "WAITING"))
-        Assert.True(CartFixture.WaitFor(Function() Not C.SysMgr.mImpinj.IsRunning))
+        Assert.True(CartFixture.WaitFor(Function() Not C.SysMgr.IsScanning))
         Assert.Equal("OUTPUT 2 1", File.ReadAllLines(C.OutputLog).Last(Function(l) l.StartsWith("OUTPUT 2")))
         C.CancelShipment()
     End Sub
@@ -308,7 +308,8 @@ Public Class MobileCartTests
     Public Sub SingleReadListsDistinctTagsAndOkSelectsThem()
         C.StartShipment(C.Form.EuropeanUniTagsToolStripMenuItem)
         C.Reads(CartFixture.Grai(12345, 21), CartFixture.Grai(12345, 22))
-        C.Run(Sub() C.Form.btnSingleRead.PerformClick())
+        ' The Read Single Tag item StartOrder leaves enabled in an EuropeanUni order.
+        C.Run(Sub() C.Form.ReadSingleTagAmazonToolStripMenuItem.PerformClick())
         C.Reads(CartFixture.Grai(12345, 22))
         C.Reads(CartFixture.Grai(12345, 22))
         C.Reads(CartFixture.Grai(12345, 21))
@@ -423,7 +424,7 @@ Public Class MobileCartTests
     <Fact>
     Public Sub LogListAndDayFileFill()
         Assert.Contains("System Started", C.Run(Function() String.Join(vbLf, C.Form.lvwAppLog.Items.Cast(Of ListViewItem).Select(Function(i) String.Join(" ", i.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))))))
-        Dim day = Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.Log." & DateTime.Now.ToString("yyyyMMdd") & ".txt")
+        Dim day = Directory.GetFiles(Path.GetDirectoryName(GetType(RenleTro.Logger.AppLogger).Assembly.Location), "*.Log." & DateTime.Now.ToString("yyyyMMdd") & ".txt")
         Assert.Contains(day, Function(f) File.ReadAllText(f).Contains("System Started"))
     End Sub
 
