@@ -21,7 +21,8 @@ Public Class CartFixture
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "mobilecart-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly TagFile, InputFile, OutputLog, SqlConnectionString As String
     Public Form As frmMain
-    Private ReadOnly Sql, Reader, Board As StandIn
+    Private ReadOnly Sql, Board As StandIn
+    Public Reader As StandIn
 
     Public Sub New()
         Directory.CreateDirectory(Dir)
@@ -33,7 +34,7 @@ Public Class CartFixture
         Sql = New StandIn("SqlServerStandIn", SqlPort & " """ & Path.Combine(Dir, "db.sqlite") & """ """ & schema & """", SqlPort)
         Dim da As New DataAccess(DataAccess.enumDBType.SqlServer, SqlConnectionString)
         da.ExecuteNonQuery("INSERT INTO PRODUCT VALUES ('PALLET-A','Pallet A','T---',614141,12345)")
-        Reader = New StandIn("LlrpReaderStandIn", "-p 5084 -f """ & TagFile & """", 5084)
+        StartReader()
         Board = New StandIn("IOBoardStandIn", "--port 14220 --inputs """ & InputFile & """ --log """ & OutputLog & """", 14220)
 
         Dim s = Mobile_Cart.My.MySettings.Default
@@ -62,6 +63,10 @@ Public Class CartFixture
     Public Sub WaitForIdle()
         Dim queue = GetType(SystemManager).GetField("mEventQueue", BindingFlags.NonPublic Or BindingFlags.Instance)
         Assert.True(WaitFor(Function() Run(Function() Form.lblStatusValue.Text) = "IDLE" AndAlso queue.GetValue(SysMgr) IsNot Nothing, 60000))
+    End Sub
+
+    Public Sub StartReader()
+        Reader = New StandIn("LlrpReaderStandIn", "-p 5084 -f """ & TagFile & """", 5084)
     End Sub
 
     Public Shared Function WaitFor(cond As Func(Of Boolean), Optional ms As Integer = 10000) As Boolean
@@ -405,6 +410,28 @@ Public Class MobileCartTests
         Assert.Equal(CInt(SystemManager.eInitErrMsg.InitESuccess), C.SysMgr.Initialize())
         C.Invoke("lblStatusValue_Click", C.Form.lblStatusValue, EventArgs.Empty)
         Assert.Empty(C.Run(Function() Application.OpenForms.OfType(Of Form)().Where(Function(f) f IsNot C.Form).ToList()))
+    End Sub
+
+    ' M14, M15 and M13: a lost reader gives Fault (lamp 4) and clicking the status reports it; Reset
+    ' Fault with the reader back returns to Idle.
+    <Fact>
+    Public Sub LostReaderGivesFaultAndResetReturnsToIdle()
+        C.Reader.Dispose()
+        Try
+            ' Any event wakes the system manager's loop, which then checks its links.
+            Assert.True(CartFixture.WaitFor(Function() Not C.SysMgr.ReaderIsOnLine))
+            C.SysMgr.StopOrder()
+            Assert.True(CartFixture.WaitFor(Function() C.Run(Function() C.Form.lblStatusValue.Text) = "FAULT"))
+            Assert.True(C.Run(Function() C.Form.btnResetFault.Visible))
+            Assert.True(CartFixture.WaitFor(Function() File.ReadAllLines(C.OutputLog).LastOrDefault(Function(l) l.StartsWith("OUTPUT 4")) = "OUTPUT 4 1"))
+            Assert.NotEqual(CInt(SystemManager.eInitErrMsg.InitESuccess), C.SysMgr.Initialize())
+        Finally
+            C.StartReader()
+        End Try
+        C.Run(Sub() C.Form.btnResetFault.PerformClick())
+        C.WaitForIdle()
+        Assert.False(C.Run(Function() C.Form.btnResetFault.Visible))
+        Assert.True(CartFixture.WaitFor(Function() File.ReadAllLines(C.OutputLog).Last(Function(l) l.StartsWith("OUTPUT 1")) = "OUTPUT 1 1"))
     End Sub
 
     ' M16: the logo opens the About box with the program's version; Exit asks first and No keeps
