@@ -57,13 +57,12 @@ Namespace Windows.Forms
                 iconWidth = 60
             End If
 
+            Dim textSize As Size = TextRenderer.MeasureText(If(Text, ""), BigFont, New Size(700, 0), TextFormatFlags.WordBreak)
+            textSize = New Size(textSize.Width + 8, textSize.Height + 8)
             Dim lbl As New Label()
-            lbl.AutoSize = True
-            lbl.MaximumSize = New Size(700, 0)
             lbl.Text = Text
-            lbl.Location = New Point(12 + iconWidth, 12)
+            lbl.Bounds = New Rectangle(New Point(12 + iconWidth, 12), textSize)
             Me.Controls.Add(lbl)
-            Dim textSize As Size = lbl.GetPreferredSize(New Size(700, 0))
 
             Dim btnWidth As Integer = 130, btnHeight As Integer = 56, gap As Integer = 12
             Dim rowWidth As Integer = results.Length * btnWidth + (results.Length - 1) * gap
