@@ -53,6 +53,7 @@ Namespace RFID.EPCglobal
         Friend Const BIT_LENGTH As Integer = 96
         Public Const URI_PURE_ID_GS1ID As String = "sscc"
         Public Const URI_EPC_TAG_ENC_NAME As String = "sscc-96"
+        Friend Const URI_TAGENC_PREFIX As String = URI_EPC_TAG_ENC_NAME
 
         ''' <summary>
         ''' This is a bit count. The company prefix and serial reference share the 58 bits from 81
@@ -442,7 +443,7 @@ Namespace RFID.EPCglobal
         Public Shared Function ParseHexString(ByVal HexString As String) As SSCC96
             ' 96 bits are 24 hex digits.
             If HexString.Length <> 24 Then Throw New ArithmeticException("Invalid HexString length.")
-            Return New SSCC96(New BitSet(HexString).GetBytes())
+            Return New SSCC96(HexString)
         End Function
 
 #End Region
