@@ -133,7 +133,7 @@ Namespace RFID.DalmeLix.L400
             If Not Me.IsError Then
                 Return String.Format("{0} ({1:X4})", Misc.CommandIdToString(Me.CmdId), mData.AsString("", ""))
             Else
-                Return String.Format("Error: {0} (0x{1:X4})", Me.PayloadId, Misc.ErrorIdToString(Me.ErrorId))
+                Return String.Format("Error: {0} (0x{1:X4})", Misc.ErrorIdToString(Me.ErrorId), Me.PayloadId)
             End If
         End Function
 

@@ -205,9 +205,9 @@ Namespace RFID.DalmeLix.L400
             'Do we have a positive response?
             If TxRxCmd(lCmd, lResp) Then
                 ' More than 9 data bytes are required before parsing, and the layout itself is
-                ' left to SystemInformation.CreateFromResponse.
+                ' left to SystemInformation.TryParse.
                 If lResp.DataLength > 9 Then
-                    SysInfo = SystemInformation.CreateFromResponse(lResp)
+                    SysInfo = SystemInformation.TryParse(lResp)
                     ' Cached for ReaderSystemInformation. A failed call leaves the previous cache
                     ' in place, while SysInfo is returned as Nothing.
                     _RFIDSysInfo = SysInfo
@@ -322,7 +322,7 @@ Namespace RFID.DalmeLix.L400
             If TxRxCmd(lCmd, lResp) Then
                 ' Exactly 17 bytes are required. Any other size leaves Status as Nothing.
                 If lResp.DataLength = 17 Then
-                    Status = SerialStatus.CreateFromResponse(lResp)
+                    Status = SerialStatus.FromL400Response(lResp)
                     lResult = True
                 Else
                     _LastStatus = StatusCodes.InvalidReplyLength
@@ -342,10 +342,10 @@ Namespace RFID.DalmeLix.L400
 
             'Do we have a positive response?
             If TxRxCmd(lCmd, lResp) Then
-                ' Two reply sizes are accepted, 17 bytes and 1 byte. USBStatus.CreateFromResponse
+                ' Two reply sizes are accepted, 17 bytes and 1 byte. USBStatus.FromL400Response
                 ' is given both and must handle the short one.
                 If (lResp.DataLength = 17 OrElse lResp.DataLength = 1) Then
-                    Status = USBStatus.CreateFromResponse(lResp)
+                    Status = USBStatus.FromL400Response(lResp)
                     lResult = True
                 Else
                     _LastStatus = StatusCodes.InvalidReplyLength
@@ -365,10 +365,10 @@ Namespace RFID.DalmeLix.L400
 
             'Do we have a positive response?
             If TxRxCmd(lCmd, lResp) Then
-                ' Exactly 17 bytes are required before EthernetConfig.CreateFromResponse is
+                ' Exactly 17 bytes are required before EthernetConfig.FromL400Response is
                 ' called.
                 If lResp.DataLength = 17 Then
-                    Config = EthernetConfig.CreateFromResponse(lResp)
+                    Config = EthernetConfig.FromL400Response(lResp)
                     lResult = True
                 Else
                     _LastStatus = StatusCodes.InvalidReplyLength
@@ -416,9 +416,9 @@ Namespace RFID.DalmeLix.L400
             'Do we have a positive response?
             If TxRxCmd(lCmd, lResp) Then
                 ' Three reply sizes are accepted: 39, 7 and 1 byte.
-                ' EthernetStatus.CreateFromReader must handle each of them.
+                ' EthernetStatus.FromL400Response must handle each of them.
                 If lResp.DataLength = 39 OrElse lResp.DataLength = 7 OrElse lResp.DataLength = 1 Then
-                    Status = EthernetStatus.CreateFromReader(lResp)
+                    Status = EthernetStatus.FromL400Response(lResp)
                     lResult = True
                 Else
                     _LastStatus = StatusCodes.InvalidReplyLength
@@ -705,7 +705,7 @@ Namespace RFID.DalmeLix.L400
             If TxRxCmd(lCmd, lResp) Then
                 ' Exactly 6 bytes are required. Any other size leaves Config as Nothing.
                 If lResp.DataLength = 6 Then
-                    Config = RTCConfig.CreateFromResponse(lResp)
+                    Config = RTCConfig.FromL400Response(lResp)
                     lResult = True
                 Else
                     _LastStatus = StatusCodes.InvalidReplyLength
@@ -1061,9 +1061,9 @@ Namespace RFID.DalmeLix.L400
             'Do we have a positive response?
             If TxRxCmd(lCmd, lResp) Then
                 ' Any non-empty reply is accepted, and its layout is left to
-                ' RadioInfo.CreateFromResponse.
+                ' RadioInfo.FromL400Response.
                 If lResp.DataLength > 0 Then
-                    Info = RadioInfo.CreateFromResponse(lResp)
+                    Info = RadioInfo.FromL400Response(lResp)
                     lResult = True
                 Else
                     _LastStatus = StatusCodes.InvalidReplyLength
@@ -1153,7 +1153,7 @@ Namespace RFID.DalmeLix.L400
                 ' More than 2 bytes are required. On failure Status is not assigned, so the
                 ' caller's value survives.
                 If lResp.DataLength > 2 Then
-                    Status = ChannelStatus.CreateFromResponse(lResp)
+                    Status = ChannelStatus.FromL400Response(lResp)
                     lResult = True
                 Else
                     _LastStatus = StatusCodes.InvalidReplyLength
@@ -1180,10 +1180,10 @@ Namespace RFID.DalmeLix.L400
 
             'Do we have a positive response?
             If TxRxCmd(lCmd, lResp) Then
-                ' Exactly 15 bytes are required before RFConfiguration.CreateFromResponse is
+                ' Exactly 15 bytes are required before RFConfiguration.TryParse is
                 ' called.
                 If lResp.DataLength = 15 Then
-                    RFConfig = RFConfiguration.CreateFromResponse(lResp)
+                    RFConfig = RFConfiguration.TryParse(lResp)
                     lResult = True
                 Else
                     _LastStatus = StatusCodes.InvalidReplyLength
@@ -1409,7 +1409,7 @@ Namespace RFID.DalmeLix.L400
                 ' Exactly 19 bytes are required. On failure Pattern is not assigned, so the
                 ' caller's value survives.
                 If lResp.DataLength = 19 Then
-                    Pattern = MuxPattern.CreateFromResponse(lResp)
+                    Pattern = MuxPattern.TryParse(lResp)
                     lResult = True
                 Else
                     _LastStatus = StatusCodes.InvalidReplyLength
@@ -2223,7 +2223,7 @@ Namespace RFID.DalmeLix.L400
             'Sanity check
             If (TagUID IsNot Nothing AndAlso TagUID.Length <> 8) Then Throw New ArgumentNullException(OBFUSCATE_002.Obf(OBF_STR_002.STR_132), OBFUSCATE_002.Obf(OBF_STR_002.STR_133))
             'Prepares the command payload
-            Dim lCmd As L400Command = New L400Command(CommandId.CMD_ISO15693_WRITE_MULTI)
+            Dim lCmd As L400Command = New L400Command(CommandId.CMD_ISO15693_READ_MULTI)
             lCmd.AppendData(_RadioPort)
             lCmd.AppendData(FirstBlock)
             lCmd.AppendData(NumberOfBlocks)
@@ -2350,7 +2350,7 @@ Namespace RFID.DalmeLix.L400
                 ' attempted.
                 If (_StxGW.TxCommand(Command)) Then
                     'Now wait for the response (or a time-out)
-                    Response = L400Response.CreateFromPayload(_StxGW.RxResponse(_RxTimeOut_ms))
+                    Response = L400Response.Create(_StxGW.RxResponse(_RxTimeOut_ms))
                     ' When no response object comes back from the wait of _RxTimeOut_ms, the
                     ' status is COMMNOTACTIVE and the command id is logged.
                     If (Response IsNot Nothing) Then

@@ -767,7 +767,8 @@ Partial Public Class L400Control
         Try
             'Check the read for "empty" errors
             'Since I don't know if these will occur after the first scan, specifically ignore them
-            If Not Me.mRFID.EventsPoll(LstTags) Then
+            Dim bBufferEmpty As Boolean
+            If Not Me.mRFID.EventsPoll(LstTags, bBufferEmpty) Then
                 ' A failed poll with status code 0 is treated as no events rather than as an
                 ' error.
                 If CInt(Me.mRFID.LastStatusCode) <> 0 Then
@@ -1100,7 +1101,7 @@ Public Class TagEvent
     ''' </summary>
     ''' <param name="TagData">TagData</param>
     ''' <remarks></remarks>
-    Public Sub GetTagData(ByVal TagData() As Byte)
+    Public Sub GetTagData(ByRef TagData() As Byte)
         ReDim TagData(mraTagData.Length - 1)
         Array.Copy(mraTagData, TagData, mraTagData.Length)
     End Sub
@@ -1130,7 +1131,7 @@ Public Class TagEvent
                 ' Only the first 8 bytes are used. ISO15693 or C270 data shorter than 8 bytes
                 ' throws IndexOutOfRangeException.
                 For nIdx As Integer = 0 To 7
-                    sTagId += mraTagData(nIdx).ToString("02X")
+                    sTagId += mraTagData(nIdx).ToString("X2")
                 Next
 
         End Select
