@@ -18,17 +18,16 @@ Partial Public Class frmMain
     ''' </summary>
     Dim mTagList As List(Of EPCAbstract)
     Dim mTagStringList As List(Of String)
-    Dim mSingleTagList As List(Of EPCAbstract)
-    Dim mSingleTagStringList As List(Of String)
+    Dim mSingleTagList As New List(Of EPCAbstract)
+    Dim mSingleTagStringList As New List(Of String)
     Dim mbReadAmazonTags As Boolean
     Dim mbReadPeltaLinTags As Boolean
     Dim mbSingleReadActive As Boolean
     Dim mbSingleRead As Boolean
 
-    Private Sub PeltaLinTagsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PeltaLinTagsToolStripMenuItem.Click
-        ' Only this flag is set; mbReadAmazonTags keeps its value, and btnSingleReadOK_Click tests
-        ' that flag first.
+    Private Sub EuropeanUniTagsToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EuropeanUniTagsToolStripMenuItem.Click
         mbReadPeltaLinTags = True
+        mbReadAmazonTags = False
         ReadTags()
     End Sub
 
@@ -80,7 +79,7 @@ Partial Public Class frmMain
 
             now_date = Format(Now(), "yyyy-MM-dd HH:mm:ss")
             SQLcmd = "INSERT INTO readergroup " _
-                + "(date,containerid,upc,kanban,product,company,barcode) " _
+                + "(date,containerid,upc,kanban,product,company,barcode,enddate) " _
                 + "VALUES(" _
                 + "'" + now_date + "'," _
                 + "'" + EscapeSql(tag_container) + "'," _
@@ -102,7 +101,7 @@ Partial Public Class frmMain
             For Each oNode In xmlNodeList
                 tag_uri = oNode.SelectSingleNode("uri").InnerText
                 SQLcmd = "INSERT INTO tag " _
-                    + "(scandate,driverid,uri) " _
+                    + "(scandate,uri,driverid) " _
                     + "VALUES(" _
                     + "'" + now_date + "'," _
                     + "'" + EscapeSql(tag_uri) + "'," _
@@ -137,7 +136,7 @@ Partial Public Class frmMain
             'Insert a "container record" with data from the main screen
             tag_entry_date = Format(Now(), "yyyy-MM-dd HH:mm:ss")
             SQLcmd = "INSERT INTO readergroup " _
-                + "(date,containerid,upc,kanban,product,company,barcode) " _
+                + "(date,containerid,upc,kanban,product,company,barcode,enddate) " _
                 + "VALUES(" _
                 + "'" + tag_entry_date + "'," _
                 + "'" + EscapeSql(If(tagStringList.Count > 0, String.Empty, currentRecord.CompanyPrefix)) + "'," _
@@ -158,7 +157,7 @@ Partial Public Class frmMain
                 ' The stored uri is the tag URI with UriEpcTagPrefix removed.
                 uri = Replace(oNode.GetEPCTagURIString(), oNode.UriEpcTagPrefix, "")
                 SQLcmd = "INSERT INTO tag " _
-                    + "(scandate,driverid,uri) " _
+                    + "(scandate,uri,driverid) " _
                     + "VALUES(" _
                     + "'" + tag_entry_date + "'," _
                     + "'" + EscapeSql(uri) + "'," _
@@ -172,7 +171,7 @@ Partial Public Class frmMain
             'Also insert records for tags read that aren't recognizable
             For Each tag_entry As String In tagStringList
                 SQLcmd = "INSERT INTO tag " _
-                    + "(scandate,driverid,uri) " _
+                    + "(scandate,uri,driverid) " _
                     + "VALUES(" _
                     + "'" + tag_entry_date + "'," _
                     + "'" + EscapeSql(tag_entry) + "'," _
