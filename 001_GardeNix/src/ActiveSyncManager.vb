@@ -174,8 +174,6 @@ Public Class ActiveSyncManager
         Try
             'Connect to the handheld
             mRAPI.Connect(True)
-            ' Any desktop directory part is dropped and only the bare name is put after "\HD".
-            FileName = Path.GetFileName(FileName)
             ' An absent file reaches the end without a Return, so the result is the Boolean
             ' default False, the same as on an exception.
             If mRAPI.DeviceFileExists(DevicePath(FileName)) Then

@@ -82,7 +82,7 @@ Partial Public Class frmMain
                 'First, determine if there are any new files that need to be copied to the cart
                 For Each TagCommissionRecord As String In TagCommissionFilesOnDevice
                     'Pull the file down
-                    TagCommissionRecordsCopied.Add(mAsyncMgr.CopyFileToDesktop(TagCommissionRecord, False))
+                    TagCommissionRecordsCopied.Add(mAsyncMgr.CopyFileToDesktop(COLLECTION_DATA & TagCommissionRecord, False))
                     ErrorMessage &= vbTab & vbTab & TagCommissionRecord & vbNewLine
                 Next
                 'tag commission records added and we are going to create a new set of data file on the cart
@@ -105,18 +105,20 @@ Partial Public Class frmMain
                         Dim newDirectoryPath As String
                         'Copy the file into the collection directory
                         newDirectoryPath = DestinationTagCommissionDir & Path.GetFileName(TagCommissionRecord)
-                        ' File.Move throws if the target already exists, so an earlier copy with
-                        ' the same name is deleted first.
-                        If File.Exists(newDirectoryPath) Then File.Delete(newDirectoryPath)
-                        File.Move(TagCommissionRecord, newDirectoryPath)
-                        File.Delete(TagCommissionRecord)
+                        ' The pulled copy already lands there when the desktop directory is the
+                        ' program's; otherwise an earlier copy with the same name is replaced.
+                        If newDirectoryPath <> TagCommissionRecord Then
+                            If File.Exists(newDirectoryPath) Then File.Delete(newDirectoryPath)
+                            File.Move(TagCommissionRecord, newDirectoryPath)
+                            File.Delete(TagCommissionRecord)
+                        End If
                     End If
                 Next
                 ' Commission files are removed from the handheld only after every file has been
                 ' loaded and moved; an exception earlier leaves them on the device, so the next
                 ' sync pulls them again.
                 For Each file As String In TagCommissionFilesOnDevice
-                    mAsyncMgr.DeleteFileFromHandHeld(file)
+                    mAsyncMgr.DeleteFileFromHandHeld(COLLECTION_DATA & file)
                 Next
             Catch ex As Exception
                 MsgBox("Problem occurred while synching with hand held : " & ex.Message)
