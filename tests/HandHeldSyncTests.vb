@@ -11,11 +11,20 @@ Imports Xunit
 ''' </summary>
 <Collection("Port14220")>
 Public Class HandHeldSyncTests
-    Implements IClassFixture(Of CartFixture)
+    Implements IClassFixture(Of SyncCartFixture)
+
+    ''' <summary>The program window again, after the pooled SQL connections to an earlier fixture's stand-in are dropped.</summary>
+    Public Class SyncCartFixture
+        Inherits CartFixture
+
+        Shared Sub New()
+            System.Data.SqlClient.SqlConnection.ClearAllPools()
+        End Sub
+    End Class
 
     Private ReadOnly C As CartFixture
 
-    Public Sub New(fixture As CartFixture)
+    Public Sub New(fixture As SyncCartFixture)
         C = fixture
     End Sub
 
