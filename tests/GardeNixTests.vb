@@ -156,6 +156,8 @@ Public Class HandHeldTests
         Directory.CreateDirectory(Path.Combine(device, "HD"))
         Environment.SetEnvironmentVariable(RAPI.DeviceFolderVariable, device)
         Dim mgr = ActiveSyncManager.GetInstance()
+        ' The manager is one per process: an earlier test may have left it connected.
+        mgr.RAPIDisconnect()
         Dim rapiStates As New List(Of ActiveSyncManager.RAPIStates)
         Dim syncStates As New List(Of ActiveSyncManager.ActiveSyncStates)
         Dim onRapi As ActiveSyncManager.RAPIStateChangeDelegate = Sub(s, st) rapiStates.Add(st)
