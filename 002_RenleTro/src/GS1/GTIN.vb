@@ -16,20 +16,7 @@ Public Class GTIN
     ''' appended). Throws ArgumentException for non-digits, a wrong length or a wrong check digit.
     ''' </summary>
     Public Sub New(ByVal Digits As String, ByVal CompanyPrefixLength As Integer, ByVal HasCheckDigit As Boolean)
-        Dim BaseLen As Integer = If(HasCheckDigit, Length, Length - 1)
-        If Digits Is Nothing OrElse Digits.Length <> BaseLen OrElse Not Digits.All(AddressOf Char.IsDigit) Then
-            Throw New ArgumentException("GTIN must have " & BaseLen & " digits", "Digits")
-        End If
-        If CompanyPrefixLength < 6 OrElse CompanyPrefixLength > 12 Then
-            Throw New ArgumentOutOfRangeException("CompanyPrefixLength", CompanyPrefixLength, "6 to 12 digits")
-        End If
-        Dim Check As Char = CalcCheckDigit(Digits.Substring(0, Length - 1))
-        If HasCheckDigit Then
-            If Digits(Length - 1) <> Check Then Throw New ArgumentException("Invalid check digit", "Digits")
-            mData = Digits
-        Else
-            mData = Digits & Check
-        End If
+        mData = CompleteCode("GTIN", Digits, Length, CompanyPrefixLength, HasCheckDigit, AddressOf CalcCheckDigit)
         mCompanyPrefixLength = CompanyPrefixLength
     End Sub
 #End Region

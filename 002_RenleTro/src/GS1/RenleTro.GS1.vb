@@ -151,5 +151,26 @@ Public Module Functions
             Case Else : Return "UNDEFINED"
         End Select
     End Function
+
+    ''' <summary>
+    ''' The full code of Length digits: Digits is the whole code when HasCheckDigit is True (its
+    ''' check digit is then validated), or its first Length - 1 digits when False (the check digit
+    ''' is then calculated and appended). Throws ArgumentException for non-digits, a wrong length or
+    ''' a wrong check digit, and ArgumentOutOfRangeException for a company prefix outside 6 to 12.
+    ''' </summary>
+    Friend Function CompleteCode(ByVal Name As String, ByVal Digits As String, ByVal Length As Integer, ByVal CompanyPrefixLength As Integer, _
+                                 ByVal HasCheckDigit As Boolean, ByVal CheckDigit As Func(Of String, Char)) As String
+        Dim BaseLen As Integer = If(HasCheckDigit, Length, Length - 1)
+        If Digits Is Nothing OrElse Digits.Length <> BaseLen OrElse Not Digits.All(AddressOf Char.IsDigit) Then
+            Throw New ArgumentException(Name & " must have " & BaseLen & " digits", "Digits")
+        End If
+        If CompanyPrefixLength < 6 OrElse CompanyPrefixLength > 12 Then
+            Throw New ArgumentOutOfRangeException("CompanyPrefixLength", CompanyPrefixLength, "6 to 12 digits")
+        End If
+        Dim Check As Char = CheckDigit(Digits.Substring(0, Length - 1))
+        If Not HasCheckDigit Then Return Digits & Check
+        If Digits(Length - 1) <> Check Then Throw New ArgumentException("Invalid check digit", "Digits")
+        Return Digits
+    End Function
 End Module
 End Namespace
