@@ -135,16 +135,18 @@ Public Class ConnectionManagerTests
             Dim cmd = locker.CreateCommand()
             cmd.CommandText = "BEGIN IMMEDIATE TRANSACTION"
             cmd.ExecuteNonQuery()
-            Dim release = Task.Run(Sub()
-                                       System.Threading.Thread.Sleep(1300)
-                                       cmd.CommandText = "COMMIT"
-                                       cmd.ExecuteNonQuery()
-                                   End Sub)
+            ' Its own thread, so that a busy thread pool cannot hold the commit back.
+            Dim release As New System.Threading.Thread(Sub()
+                                                           System.Threading.Thread.Sleep(1300)
+                                                           cmd.CommandText = "COMMIT"
+                                                           cmd.ExecuteNonQuery()
+                                                       End Sub)
+            release.Start()
             Dim written As Integer
             Try
                 written = mgr.ExecuteNonQuery("INSERT INTO PRODUCTION_STATUS VALUES (614141, 9, 100, '2026-12-15T10:00:00.000')")
             Finally
-                release.Wait(10000)
+                release.Join(10000)
             End Try
             Assert.Equal(1, written)
         End Using

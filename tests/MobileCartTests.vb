@@ -166,15 +166,14 @@ Public Class CartFixture
         Run(Sub() Form.chkSensor.Checked = False)
         Post(Sub() Form.CancelShipmentToolStripMenuItem.PerformClick())
         Answer(DialogResult.Yes)
-        Assert.True(WaitFor(Function() SysMgr.IsReady))
+        Assert.True(WaitFor(Function() SysMgr.IsReady AndAlso Not SysMgr.IsScanning))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' The program's reader and I/O board links must be gone before the next test takes their ports.
         Try
-            Run(Sub()
-                    SysMgr.Shutdown()
-                    Invoke("TearDownSensorIOBox")
-                End Sub)
+            SysMgr.ShutdownWithWait(20000)
+            Invoke("TearDownSensorIOBox")
         Catch ex As Exception
         End Try
         Board.Dispose() : Reader.Dispose() : Sql.Dispose()
@@ -202,7 +201,7 @@ Public Class MobileCartTests
     ' M1: the window shows station id, date, Reader and Database ONLINE and state Idle.
     <Fact>
     Public Sub StartShowsStationDateOnlineLinksAndIdle()
-        Assert.Equal("T1", C.Run(Function() C.Form.lblStationIdValue.Text))
+        Assert.Equal(Mobile_Cart.My.MySettings.Default.StationId, C.Run(Function() C.Form.lblStationIdValue.Text))
         Assert.StartsWith(DateTime.Now.ToString("ddMMMyyyy"), C.Run(Function() C.Form.tsslDateTime.Text))
         Assert.True(CartFixture.WaitFor(Function() C.Run(Function() C.Form.tsslSpeedwayStatusValue.Text) = "ONLINE"))
         Assert.True(CartFixture.WaitFor(Function() C.Run(Function() C.Form.tsslDatabaseStatusValue.Text) = "ONLINE"))
@@ -315,6 +314,7 @@ Public Class MobileCartTests
         C.Reads(CartFixture.Grai(12345, 21), CartFixture.Grai(12345, 22))
         ' The Read Single Tag item StartOrder leaves enabled in an EuropeanUni order.
         C.Run(Sub() C.Form.ReadSingleTagAmazonToolStripMenuItem.PerformClick())
+        Assert.True(CartFixture.WaitFor(Function() C.SysMgr.IsScanning))
         C.Reads(CartFixture.Grai(12345, 22))
         C.Reads(CartFixture.Grai(12345, 22))
         C.Reads(CartFixture.Grai(12345, 21))
@@ -383,14 +383,10 @@ Public Class MobileCartTests
                   opts.txtStationId.Text = "T2"
                   opts.btnOK.PerformClick()
               End Sub)
-        Try
-            Assert.True(CartFixture.WaitFor(Function() C.Run(Function() C.Form.lblStationIdValue.Text) = "T2"))
-            Assert.NotSame(oldMgr, C.SysMgr)
-            Assert.Equal("T2", C.SysMgr.StationId)
-            C.WaitForIdle()
-        Finally
-            Mobile_Cart.My.MySettings.Default.StationId = "T1"
-        End Try
+        Assert.True(CartFixture.WaitFor(Function() C.Run(Function() C.Form.lblStationIdValue.Text) = "T2"))
+        Assert.NotSame(oldMgr, C.SysMgr)
+        Assert.Equal("T2", C.SysMgr.StationId)
+        C.WaitForIdle()
     End Sub
 
     ' M12: the View menu changes the list view and keeps the choice in My.Settings.View.
