@@ -22,6 +22,7 @@ Public Class CartFixture
     Public ReadOnly TagFile, InputFile, OutputLog, SqlConnectionString As String
     Public Form As frmMain
     Private ReadOnly Sql, Board As StandIn
+    Private ReadOnly Ui As Thread
     Public Reader As StandIn
 
     Public Sub New()
@@ -48,13 +49,13 @@ Public Class CartFixture
         s.RFID_DisableReadDelay = 0.5
         s.View = "Details"
 
-        Dim ui As New Thread(Sub()
-                                 Form = New frmMain()
-                                 Application.Run(Form)
-                             End Sub)
-        ui.IsBackground = True
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
+        Ui = New Thread(Sub()
+                            Form = New frmMain()
+                            Application.Run(Form)
+                        End Sub)
+        Ui.IsBackground = True
+        Ui.SetApartmentState(ApartmentState.STA)
+        Ui.Start()
         Assert.True(WaitFor(Function() Form IsNot Nothing AndAlso Form.IsHandleCreated, 30000))
         WaitForIdle()
     End Sub
@@ -174,6 +175,9 @@ Public Class CartFixture
         Try
             SysMgr.ShutdownWithWait(20000)
             Invoke("TearDownSensorIOBox")
+            ' Mono's WinForms is not safe with a second UI thread, so the window's thread ends too.
+            Run(Sub() Form.Dispose())
+            Ui.Join(10000)
         Catch ex As Exception
         End Try
         Board.Dispose() : Reader.Dispose() : Sql.Dispose()
