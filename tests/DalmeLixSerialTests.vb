@@ -88,6 +88,20 @@ Public Class DalmeLixSerialTests
                 Assert.True(comm.GetIO(io))
                 Assert.True(io.VIO1)
                 Assert.False(io.DIO1)
+                Assert.True(comm.SetIO(New S002.S00xIO With {.VIO2 = True, .DIO3 = True}))
+                Assert.True(comm.GetIO(io))
+                Assert.True(io.VIO2 AndAlso io.DIO3 AndAlso Not io.VIO1)
+
+                ' C2x0 reads and tag detection answer from the tags in the field
+                Dim id As ULong
+                Assert.True(comm.C210ReadTagId(id))
+                Assert.Equal(SerialReader.TAG1, id)
+                Assert.True(comm.C270SelectedReadTag(1, id))
+                Assert.Equal(SerialReader.TAG2, id)
+                Dim c270 As Byte() = Nothing
+                Assert.True(comm.C270UnselectedReadBlock(2, 1, 0, 0, c270))
+                Assert.Equal(New Byte() {0, &H11, &H22, &H33}, c270)
+                Assert.Equal(S002.TagType.ISO15693, comm.CheckTagPresent())
             Finally
                 comm.Disconnect()
             End Try
@@ -114,6 +128,9 @@ Public Class DalmeLixSerialTests
                 Dim blocks As Byte() = Nothing
                 Assert.True(comm.ISOReadMultipleBlocks(SerialReader.TAG1, 2, 2, blocks, 4))
                 Assert.Equal(New Byte() {&H88, &H99, &HAA, &HBB, 5, 6, 7, 8}, blocks)
+                Dim chip As S004.TagType
+                comm.DetectChipType(S004.DetectionMode.TagAndId, chip)
+                Assert.Equal(S004.TagType.ISO15693, chip)
             Finally
                 comm.Disconnect()
             End Try

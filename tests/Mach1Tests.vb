@@ -68,6 +68,15 @@ Public Class Mach1Tests
                 Dim written As Integer
                 Assert.True(rc.WriteTag(New UShort() {1, 2, 3, 4, 5, 6}, New Boolean() {False, True, False, False}, True, 1000, written))
                 Assert.Equal(1, written)
+                ' The tag keeps what was written: its EPC bank now reads back the words, its user bank is as it was.
+                Assert.True(rc.ReadTag(1, 2, 6, data))
+                Assert.Equal(New UShort() {1, 2, 3, 4, 5, 6}, data)
+                Assert.True(rc.Reader.TagWrite(3, 1, &HABCDUS))
+                Assert.Equal(TagWriteNtf.WriteResultCode.Success, rc.Reader.GetTagWriteNtf(1000).WriteResult)
+                Assert.True(rc.ReadTag(3, 0, 2, data))
+                Assert.Equal(New UShort() {&H3000US, &HABCDUS}, data)
+                Assert.True(rc.Reader.TagRead(1, 8, 1, 0))
+                Assert.Equal(TagReadNtf.ReadResultCode.ErrorMemoryOverrun, rc.Reader.GetTagReadNtf(1000).ReadResult)
             Finally
                 rc.Disconnect()
             End Try

@@ -8,8 +8,9 @@
 '     --model N          S002 reader model byte (ReadReaderId1 byte 3, default 3)
 '     --tags UID,UID     ISO 15693 tag UIDs as 16 hex digits (also the C270 chip ids of a Px inventory)
 '     --blocks HEX       block memory each tag starts with; --block-size N (default 4)
-'     --io HEX           IO state the reader reports (S002: 4 bytes, Px: 1 byte)
-'     --tag-type N       chip type byte reported by chip detection (default 0)
+'     --io HEX           IO state the reader reports (S002: 4 bytes, Px: 1 byte); IO writes change it
+'     --tag-type N       chip type byte chip detection reports while a tag is in the field (default: the
+'                        model's ISO 15693 type, S002 7, S004 2; Px 4, C270)
 ' Lines on standard input: "error XX" answers the next request with reader error id XX (hex);
 ' "tags UID,UID" replaces the tags in the field.
 '
@@ -31,13 +32,16 @@ Public Module Program
 
     ' Request ids each reader answers (its serial protocol).
     Private ReadOnly S002Ids As New Dictionary(Of String, Byte) From {
-        {"Reset", 1}, {"Id1", 2}, {"Id2", 3}, {"RFOn", 4}, {"RFOff", 5}, {"TagType", 6}, {"IO", 8}, {"ISO", &HB}, {"Timings", &HC}}
+        {"Reset", 1}, {"Id1", 2}, {"Id2", 3}, {"RFOn", 4}, {"RFOff", 5}, {"TagType", 6}, {"IO", 8}, {"TagID", 9}, {"TagC", &HA}, {"ISO", &HB}, {"Timings", &HC}}
     Private ReadOnly S004Ids As New Dictionary(Of String, Byte) From {
         {"Reset", 1}, {"Id", 2}, {"RFOn", 3}, {"RFOff", 4}, {"TagType", 5}, {"ISO", 6}}
     Private ReadOnly PxIds As New Dictionary(Of String, Byte) From {
         {"Reset", 1}, {"Id", 2}, {"RFOn", 3}, {"RFOff", 4}, {"Power", 5}, {"TagType", 7}, {"IO", 8}, {"C270", 9}, {"ISO", &HA}}
 
     Private Const UNKNOWN_COMMAND As Byte = &HF0
+    Private Const INCORRECT_NUMBER_OF_DATA As Byte = &HF3
+    Private Const S002_NO_TAG_DETECTED As Byte = &H82
+    Private Const S002_INCORRECT_LOCATION_C270 As Byte = &H8F
     Private Const ISO_ADDRESS_FLAG As Byte = &H20
     Private Const ISO_INVENTORY_FLAG As Byte = &H4
 
@@ -49,7 +53,7 @@ Public Module Program
     Private mBlockSize As Integer = 4
     Private mBlocks As Byte() = New Byte(31) {}
     Private mIO As Byte() = {0, 0, 0, 0}
-    Private mTagType As Byte = 0
+    Private mTagType As Byte
     Private mTags As New List(Of Tag)
     Private mPendingError As Integer = -1
     Private ReadOnly mLock As New Object
@@ -61,9 +65,9 @@ Public Module Program
         End If
         mModel = args(0).ToUpperInvariant()
         Select Case mModel
-            Case "S002" : mIds = S002Ids
-            Case "S004" : mIds = S004Ids
-            Case "PX" : mIds = PxIds
+            Case "S002" : mIds = S002Ids : mTagType = 7
+            Case "S004" : mIds = S004Ids : mTagType = 2
+            Case "PX" : mIds = PxIds : mTagType = 4
             Case Else
                 Console.Error.WriteLine("unknown reader model " & args(0))
                 Return 2
@@ -132,8 +136,14 @@ Public Module Program
             Do
                 Dim request As Frame = Frame.TakeFrom(buffer)
                 If request Is Nothing Then Exit Do
-                Dim reply As Frame = Answer(request)
-                Dim bytes As Byte() = reply.GetBytes()
+                Dim bytes As Byte()
+                Try
+                    bytes = Answer(request).GetBytes()
+                Catch ex As Exception
+                    ' A request too short or malformed for its command gets the reader's data-count error.
+                    Console.Error.WriteLine("bad request {0:X2}: {1}", request.Id, ex.Message)
+                    bytes = New Frame With {.Header = request.Header, .Address = request.Address, .Id = INCORRECT_NUMBER_OF_DATA}.GetBytes()
+                End Try
                 port.Write(bytes, 0, bytes.Length)
             Loop
         Loop
@@ -157,9 +167,22 @@ Public Module Program
             Case "Id", "Id2"
                 reply.Blocks.Add(mVersion.Concat(Encoding.ASCII.GetBytes(mIdText)).ToArray())
             Case "TagType"
-                If mModel <> "S002" Then reply.Blocks.Add({mTagType})
+                ' The type of the tag in the field (0: none); S004 asked for more (mode 1 or 2) adds its
+                ' id and then its block memory.
+                Dim tag As Tag = Tags().FirstOrDefault()
+                Dim detected As New List(Of Byte) From {If(tag Is Nothing, CByte(0), mTagType)}
+                If mModel = "S004" AndAlso tag IsNot Nothing AndAlso data(0) > 0 Then detected.AddRange(BitConverter.GetBytes(tag.UID))
+                If mModel = "S004" AndAlso tag IsNot Nothing AndAlso data(0) > 1 Then detected.AddRange(tag.Memory)
+                reply.Blocks.Add(detected.ToArray())
             Case "IO"
+                If data.Length > 0 Then WriteIO(data)
                 If Not (mModel = "PX" AndAlso data.Length > 0) Then reply.Blocks.Add(If(mModel = "PX", New Byte() {mIO(0)}, mIO))
+            Case "TagID"
+                ' C210 id read: the id of the tag in the field, least significant byte first.
+                Dim tag As Tag = Tags().FirstOrDefault()
+                If tag Is Nothing Then reply.Id = S002_NO_TAG_DETECTED Else reply.Blocks.Add(BitConverter.GetBytes(tag.UID))
+            Case "TagC"
+                AnswerC270(data, reply)
             Case "Timings"
                 reply.Blocks.Add({0, 0})
             Case "Power"
@@ -176,6 +199,45 @@ Public Module Program
         End Select
         Return reply
     End Function
+
+    ''' <summary>
+    ''' Keeps an IO write. Px sends its output byte; S002 sends the signal detection flag (2) and the
+    ''' VIO1-4 (bits 0-3) / DIO1-4 (bits 4-7) mask, which read back in IO bytes 0 and 1.
+    ''' </summary>
+    Private Sub WriteIO(data As Byte())
+        SyncLock mLock
+            If mModel = "PX" Then
+                mIO(0) = data(0)
+            Else
+                mIO(0) = CByte(If((data(0) And 2) <> 0, &H80, 0) Or (data(1) And &HF))
+                mIO(1) = CByte(data(1) >> 4)
+            End If
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' C270 block read: first block, block count, then a time slot (Int32, big-endian: the tag of that
+    ''' slot) or family code and application (the first tag). A tag's blocks are its UID (blocks 0 and 1,
+    ''' least significant byte first) and then its block memory; each 4-byte block goes out byte-reversed.
+    ''' </summary>
+    Private Sub AnswerC270(data As Byte(), reply As Frame)
+        Dim first As Integer = data(0)
+        Dim count As Integer = data(1)
+        Dim tag As Tag
+        If data.Length >= 6 Then
+            tag = Tags().ElementAtOrDefault((CInt(data(2)) << 24) Or (CInt(data(3)) << 16) Or (CInt(data(4)) << 8) Or data(5))
+        Else
+            tag = Tags().FirstOrDefault()
+        End If
+        If tag Is Nothing Then reply.Id = S002_NO_TAG_DETECTED : Return
+        Dim memory As Byte() = BitConverter.GetBytes(tag.UID).Concat(tag.Memory).ToArray()
+        If (first + count) * 4 > memory.Length Then reply.Id = S002_INCORRECT_LOCATION_C270 : Return
+        Dim blocks As New List(Of Byte)
+        For b As Integer = first To first + count - 1
+            blocks.AddRange(memory.Skip(b * 4).Take(4).Reverse())
+        Next
+        reply.Blocks.Add(blocks.ToArray())
+    End Sub
 
     Private Function Tags() As List(Of Tag)
         SyncLock mLock

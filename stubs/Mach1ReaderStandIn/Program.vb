@@ -6,8 +6,11 @@
 ' Usage: Mach1ReaderStandIn.exe [-port N] [-epcs FILE] [-read HEXWORDS] [-write RESULT] [-lock RESULT] [EPC[@ANTENNA] ...]
 '   EPC[@ANTENNA]  a tag's EPC in hex, seen on antenna 1 to 4 (default 1); FILE holds one such tag a
 '                  line and is read again at each inventory start
-'   -read          the words a tag read answers with (hex, e.g. 3000,1234)
+'   -read          the words each tag's user memory starts with (hex, e.g. 3000,1234)
 '   -write/-lock   the result code a tag write / lock notification carries (default 0, success)
+' Each tag keeps its memory by bank (0 passwords, 1 CRC, PC and EPC, 2 TID, 3 user); reads answer
+' from it and writes change it. Access goes to the tag a halted inventory stopped at, otherwise to the
+' first tag an enabled antenna sees.
 
 Imports System.IO
 Imports System.Net
@@ -35,6 +38,8 @@ Module Program
     Dim WriteResult As Byte = 0
     Dim LockResult As Byte = 0
     ReadOnly Started As DateTime = DateTime.Now
+    Const UserMemoryBytes As Integer = 64
+    ReadOnly Memories As New Dictionary(Of String, Byte()())
 
     Sub Main(ByVal args As String())
         Dim i As Integer = 0
@@ -85,6 +90,20 @@ Module Program
         Return result
     End Function
 
+    ''' <summary>A tag's memory banks as bytes of big-endian words, made when the tag is first used.</summary>
+    Function Memory(ByVal epc As Byte()) As Byte()()
+        SyncLock Memories
+            Dim banks As Byte()() = Nothing
+            If Not Memories.TryGetValue(BitConverter.ToString(epc), banks) Then
+                Dim user(Math.Max(UserMemoryBytes, ReadWords.Length * 2) - 1) As Byte
+                Array.Copy(ReadWords.SelectMany(Function(w) BE16(w)).ToArray(), user, ReadWords.Length * 2)
+                banks = {New Byte(7) {}, Cat(New Byte() {0, 0}, BE16((epc.Length \ 2) << 11), epc), New Byte(3) {}, user}
+                Memories(BitConverter.ToString(epc)) = banks
+            End If
+            Return banks
+        End SyncLock
+    End Function
+
     Class Connection
         Public Stream As NetworkStream
         Public State As Byte = StateOff
@@ -92,6 +111,7 @@ Module Program
         Public TxPowerPerAntenna As Byte() = Nothing
         Public Antennas As Byte = &HF
         Public FlushOption As Byte = 0
+        Public Halted As Byte() = Nothing
 
         Public Sub Send(ByVal type As Byte, ByVal mid As Byte, ByVal payload As Byte())
             Dim frame(4 + payload.Length) As Byte
@@ -219,24 +239,38 @@ Module Program
                     For Each tag In Tags()
                         Dim mask As Byte = CByte(1 << (tag.Value - 1))
                         If (c.Antennas And mask) = 0 Then Continue For
-                        c.Notify(Oper, 0, Cat(BE16(tag.Key.Length), tag.Key, New Byte() {1, mask}))
-                        If halt Then Exit For
+                        c.Notify(Oper, 0, Cat(BE16(tag.Key.Length), Memory(tag.Key)(1).Skip(4).Take(tag.Key.Length).ToArray(), New Byte() {1, mask}))
+                        If halt Then c.Halted = tag.Key : Exit For
                     Next
                 Case &HC ' stop
                     If c.State = StateInventory Then
                         c.Send(type, mid, ok)
                         c.State = StateIdle
+                        c.Halted = Nothing
                         c.Notify(Oper, 2, 0) ' stopped as a result of the command
                     Else
                         Invalid(c, type, mid)
                     End If
-                Case &HE ' tag read
+                Case &HE, &HF ' tag read / write: bank, word address, then the word count (0: to the bank's end) or the words
                     c.Send(type, mid, ok)
-                    Dim words = ReadWords.SelectMany(Function(w) BE16(w)).ToArray()
-                    c.Notify(Oper, 8, Cat(New Byte() {0}, BE16(words.Length), words))
-                Case &HF ' tag write: the error row is the first word address written
-                    c.Send(type, mid, ok)
-                    c.Notify(Oper, 9, WriteResult, p(1), p(2))
+                    Dim target As Byte() = If(c.Halted, Tags().Where(Function(t) (c.Antennas And (1 << (t.Value - 1))) <> 0).Select(Function(t) t.Key).FirstOrDefault())
+                    Dim ntf As Byte = If(mid = &HE, CByte(8), CByte(9))
+                    If target Is Nothing Then c.Notify(Oper, ntf, 1, 0, 0) : Exit Select ' no tag reply
+                    Dim bank As Byte() = Memory(target)(p(0))
+                    Dim offset As Integer = ((CInt(p(1)) << 8) Or p(2)) * 2
+                    If mid = &HE Then
+                        Dim count As Integer = If(p(3) = 0, bank.Length - offset, p(3) * 2)
+                        If count < 0 OrElse offset + count > bank.Length Then
+                            c.Notify(Oper, 8, 3, 0, 0) ' memory overrun
+                        Else
+                            c.Notify(Oper, 8, Cat(New Byte() {0}, BE16(count), bank.Skip(offset).Take(count).ToArray()))
+                        End If
+                    Else ' the error row is the first word address written
+                        Dim words As Byte() = p.Skip(5).Take((CInt(p(3)) << 8) Or p(4)).ToArray()
+                        Dim result As Byte = If(WriteResult <> 0, WriteResult, If(offset + words.Length > bank.Length, CByte(3), CByte(0)))
+                        If result = 0 Then Array.Copy(words, 0, bank, offset, words.Length)
+                        c.Notify(Oper, 9, result, p(1), p(2))
+                    End If
                 Case &H10 ' tag lock
                     c.Send(type, mid, ok)
                     c.Notify(Oper, &HA, LockResult)
