@@ -227,6 +227,34 @@ Public Class DalmeLixSerialTests
         End Using
     End Sub
 
+    ' R11: SetOutput's IO frame reaches the reader, which then reports that output
+    <Fact>
+    Public Sub PxControlSetOutputWritesTheReadersIO()
+        Using reader As New SerialReader("Px")
+            Dim control As New PxControl(reader.HostPort, "cart")
+            Dim taken As New System.Threading.ManualResetEvent(False)
+            AddHandler control.StatusChange, Sub(sender, status)
+                                                 If status = PxControl.ReaderTask.SetOutput Then taken.Set()
+                                             End Sub
+            control.Start()
+            Try
+                control.SetOutput(False)
+                Assert.True(taken.WaitOne(20000), "SetOutput was not taken")
+            Finally
+                control.StopWithWait()
+            End Try
+            Dim comm As New Px.PxComm
+            comm.Connect(reader.HostPort)
+            Try
+                Dim state As Byte = 1
+                Assert.True(comm.GetIO(state))
+                Assert.Equal(CByte(0), state)
+            Finally
+                comm.Disconnect()
+            End Try
+        End Using
+    End Sub
+
     ' A reader error id comes back as the driver's status
     <Fact>
     Public Sub ReaderErrorBecomesTheDriversStatus()

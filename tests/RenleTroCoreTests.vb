@@ -199,6 +199,25 @@ Public Class RenleTroCommunicationsTests
     End Sub
 
     <Fact>
+    Public Sub EthernetConnectionRaisesConnectionStatusChangedOnConnectAndClose()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim conn As New RenleTro.Communications.EthernetConnection()
+        Dim states As New Concurrent.BlockingCollection(Of Boolean)
+        AddHandler conn.ConnectionStatusChanged, Sub(s, connected) states.Add(connected)
+        Try
+            Assert.True(conn.Connect("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port))
+            Assert.Equal({True}, states.ToArray())
+            conn.Disconnect()
+            Dim closed As Boolean = True
+            Assert.True(states.TryTake(closed) AndAlso states.TryTake(closed, 2000))
+            Assert.False(closed)
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EthernetConnectionReportsARefusedPort()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()

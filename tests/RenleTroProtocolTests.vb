@@ -129,4 +129,15 @@ Public Class RenleTroVarioSensTests
         Assert.False(VarioSens.ParseSetLogMode(ISO15693Response.Parse(New Byte() {1, &HA2}), err2))
         Assert.Equal(CByte(&HA2), err2)
     End Sub
+
+    ' Calibration -10.0 at 100 ticks, 20.0 at 400 ticks; 110 ticks overflowed Short arithmetic before.
+    <Fact>
+    Public Sub TemperatureInterpolatesTheCalibrationWithoutOverflow()
+        Dim block05 As UInteger = (100UI << 22) Or (200UI << 11) Or (1UI << 10) Or 100UI
+        Dim state As New VarioSens.LogState(0, block05, 400UI << 20, 0, 0, 0, 110UI << 10, 0, 0)
+        Assert.Equal(-9.0, state.ComputeTemp(110))
+        Assert.Equal(-9.5, state.ComputeTemp(105))
+        Assert.Equal(-9.0, state.UpperLimit)
+        Assert.Equal("Unknown 0xB0", New VarioSens().ErrorIdToString(CType(&HB0, VarioSens.ErrorId)))
+    End Sub
 End Class

@@ -187,7 +187,7 @@ Public Class Utilities
         Try
             setupXMLDocument = New XmlDocument()
             setupXMLDocument.PreserveWhitespace = True
-            setupXMLDocument.CreateProcessingInstruction("xml", "version=""1.0"" encoding=""ISO-8859-1""")
+            setupXMLDocument.AppendChild(setupXMLDocument.CreateProcessingInstruction("xml", "version=""1.0"" encoding=""ISO-8859-1"""))
         Catch ex As Exception
             Throw New Exception(vbCrLf & "   ->" & New System.Diagnostics.StackFrame().GetMethod().Name & vbCrLf, ex)
         End Try

@@ -290,6 +290,8 @@ Partial Public Class PxControl
                             DoISOInventory()
                         Case ReaderTask.GetReaderStatus
                             DoLastStatus()
+                        Case ReaderTask.SetOutput
+                            mP101.SetIO(mCurrentRequest.OutputState)
                         Case ReaderTask.Idle
                             ' Waiting on the shutdown event rather than sleeping lets Stop end an
                             ' idle pause early.

@@ -56,6 +56,7 @@ Public Class EthernetConnection
                 If Success Then
                     ' A refused or failed connect also completes; EndConnect throws for it.
                     mConnectionSoc.EndConnect(AsyncResult)
+                    OnConnectionStatusChanged(True)
                     ' A single StateObject is created per connection and passed on to every later
                     ' ReadCallback.
                     Dim state As New StateObject
@@ -87,6 +88,7 @@ Public Class EthernetConnection
         Try
             mConnectionSoc.Shutdown(SocketShutdown.Both)
             mConnectionSoc.Close()
+            OnConnectionStatusChanged(False)
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Critical, "EthernetTCPIO.Disconnect - {0}", ex.Message)
         End Try
@@ -131,6 +133,8 @@ Public Class EthernetConnection
                         ' array it was given does not see it overwritten by the next receive.
                         state.Buffer = New Byte(StateObject.BufferSize) {}
                         mConnectionSoc.BeginReceive(state.Buffer, 0, StateObject.BufferSize, SocketFlags.None, New AsyncCallback(AddressOf ReadCallback), state)
+                    Else
+                        OnConnectionStatusChanged(False)
                     End If
                 End If
             End If

@@ -45,6 +45,7 @@ Public Class SerialConnection
                 poll.IsBackground = True
                 poll.Start()
             End If
+            OnConnectionStatusChanged(True)
             Return True
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Critical, "SerialPortIO.Connect - {0}", ex.Message)
@@ -55,6 +56,7 @@ Public Class SerialConnection
     Public Overrides Sub Disconnect()
         Try
             mSerialPort.Close()
+            OnConnectionStatusChanged(False)
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Critical, "SerialPortIO.Disconnect - {0}", ex.Message)
         End Try

@@ -80,11 +80,11 @@ Public MustInherit Class ODBCConnectionManager
                     OdbcCmd.CommandText = CmdText
                     RetVal = OdbcCmd.ExecuteNonQuery()
                 Catch odbcEx As Odbc.OdbcException
-                    ' Error code 1205 is retried only once, on the first attempt. The pause is
+                    ' Native error 1205 (deadlock) is retried only once, on the first attempt. The pause is
                     ' random, between 200 and 499 ms, because the upper bound of Random.Next is
                     ' exclusive. The randomness keeps competing callers from retrying at the same
                     ' moment.
-                    If odbcEx.ErrorCode = 1205 And AttemptCnt < 2 Then
+                    If odbcEx.Errors(0).NativeError = 1205 And AttemptCnt < 2 Then
                         System.Threading.Thread.Sleep(New Random().Next(200, 500))
                         Retry = True
                     Else
@@ -118,7 +118,7 @@ Public MustInherit Class ODBCConnectionManager
                     OdbcCmd.CommandText = CmdText
                     RetVal = OdbcCmd.ExecuteNonQuery()
                 Catch odbcEx As Odbc.OdbcException
-                    If odbcEx.ErrorCode = 1205 And AttemptCnt < 2 Then
+                    If odbcEx.Errors(0).NativeError = 1205 And AttemptCnt < 2 Then
                         System.Threading.Thread.Sleep(New Random().Next(200, 500))
                         Retry = True
                     Else

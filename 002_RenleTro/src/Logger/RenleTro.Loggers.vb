@@ -201,8 +201,6 @@ Namespace Logger
             ByVal ParamArray Params() As Object _
             )
 
-            Dim LogMsg As String = String.Format(Fmt, Params)
-
             ' The file is chosen from the message's timestamp, not the time of writing, so a
             ' message stamped before midnight lands in that day's file.
             LogMessageToFile(Timestamp, FormatMessage(Timestamp, Level, Fmt, Params))

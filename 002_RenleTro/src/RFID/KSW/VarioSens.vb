@@ -78,7 +78,7 @@ Namespace RFID.KSW
                 Case 0
                     Return "No Error"
                 Case Else
-                    Return "Unknown 0x" & CByte(ErrId)
+                    Return "Unknown 0x" & Hex(CByte(ErrId))
 
             End Select
         End Function
@@ -1127,10 +1127,10 @@ Namespace RFID.KSW
 
             Public Function ComputeTemp(MeasurementValue As Short) As Double
 
-                Dim T1Temp As Short = CalTemp1
-                Dim T2Temp As Short = CalTemp2
-                Dim T1Ticks As UShort = CalTicks1
-                Dim T2Ticks As UShort = CalTicks2
+                Dim T1Temp As Long = CalTemp1
+                Dim T2Temp As Long = CalTemp2
+                Dim T1Ticks As Long = CalTicks1
+                Dim T2Ticks As Long = CalTicks2
 
                 ' Linear interpolation between the calibration points (CalTicks1, CalTemp1) and
                 ' (CalTicks2, CalTemp2), divided by 10. Multiplying by 10, truncating and dividing
