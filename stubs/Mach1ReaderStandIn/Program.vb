@@ -93,12 +93,13 @@ Module Program
     ''' <summary>A tag's memory banks as bytes of big-endian words, made when the tag is first used.</summary>
     Function Memory(ByVal epc As Byte()) As Byte()()
         SyncLock Memories
+            Dim key As String = BitConverter.ToString(epc)
             Dim banks As Byte()() = Nothing
-            If Not Memories.TryGetValue(BitConverter.ToString(epc), banks) Then
+            If Not Memories.TryGetValue(key, banks) Then
                 Dim user(Math.Max(UserMemoryBytes, ReadWords.Length * 2) - 1) As Byte
                 Array.Copy(ReadWords.SelectMany(Function(w) BE16(w)).ToArray(), user, ReadWords.Length * 2)
                 banks = {New Byte(7) {}, Cat(New Byte() {0, 0}, BE16((epc.Length \ 2) << 11), epc), New Byte(3) {}, user}
-                Memories(BitConverter.ToString(epc)) = banks
+                Memories(key) = banks
             End If
             Return banks
         End SyncLock
