@@ -105,6 +105,9 @@ Public Class GardeNixTests
 
     <Fact>
     Public Sub G5_SplashShowsTitleAndEndsWhenItsFadeIsDone()
+        ' Gives this thread its message queue first: Mono attaches a timer started on a thread
+        ' without one only when a window is activated, and Load's wait comes before that.
+        Application.DoEvents()
         Using splash As New frmSplash(), t As New Timer With {.Interval = 200}
             AddHandler t.Tick, Sub()
                                    t.Stop()

@@ -100,18 +100,20 @@ Public Class CartFixture
         Form.BeginInvoke(a)
     End Sub
 
-    ''' <summary>Waits for a BigMessageBox, presses the button with the result and returns its text.</summary>
+    ''' <summary>Waits for a BigMessageBox, presses the button with the result, waits until the box has closed and returns its text.</summary>
     Public Function Answer(result As DialogResult, Optional ms As Integer = 15000) As String
         Dim text As String = Nothing
+        Dim box As BigMessageBox = Nothing
         Assert.True(WaitFor(Function()
                                 text = Run(Function()
-                                               Dim box = Application.OpenForms.OfType(Of BigMessageBox)().FirstOrDefault()
+                                               box = Application.OpenForms.OfType(Of BigMessageBox)().FirstOrDefault()
                                                If box Is Nothing Then Return Nothing
                                                box.DialogResult = result
                                                Return String.Join(vbLf, box.Controls.OfType(Of Label)().Select(Function(l) l.Text))
                                            End Function)
                                 Return text IsNot Nothing
                             End Function, ms), "no message box")
+        Assert.True(WaitFor(Function() Not Run(Function() box.Visible), ms), "message box still open")
         Return text
     End Function
 
