@@ -602,11 +602,23 @@ Public Class DataAccess
     End Function
 
     Private Shared Function ExecGndNonQuery(ByVal ConnectionString As String, ByVal SqlStatement As String) As Integer
+        Dim Conn As Odbc.OdbcConnection = Nothing
         Try
-            Return ExecSQLNonQuery(GetODBCConn(ConnectionString), SqlStatement)
+            Conn = GetODBCConn(ConnectionString)
+            Return ExecSQLNonQuery(Conn, SqlStatement)
 
         Catch ex As Exception
             Throw ex
+        Finally
+            Try
+                If Conn IsNot Nothing Then
+                    Disconnect(Conn)
+                End If
+            Catch
+
+            End Try
+
+            Conn = Nothing
         End Try
 
     End Function
@@ -891,7 +903,7 @@ Public Class DataAccess
             Try
                 Cmd = New SqlServerCe.SqlCeCommand
                 Cmd.CommandType = CommandType.Text
-                Cmd.CommandTimeout = CommandTimeout
+                Cmd.CommandTimeout = 0
                 Cmd.CommandText = sqlText
                 Cmd.Connection = Conn
             Catch ex As Exception
@@ -942,7 +954,7 @@ Public Class DataAccess
                 ds = ExecSQLQuery2(Conn, SqlStatement, DataSetName)
                 success = True
 
-            Catch sqlEx As SqlException
+            Catch sqlEx As Exception When TypeOf sqlEx.GetBaseException() Is SqlException
 
                 'test to see if it is a lock problem
                 If sqlEx.GetBaseException().Message.StartsWith("Cannot continue the execution") Then
@@ -950,7 +962,7 @@ Public Class DataAccess
                     ' connection first, so the next attempt opens a new one through GetJoConn.
                     RetryAttempt = RetryAttempt + 1
                 Else
-                    ' A bare Throw rethrows the same SqlException with its original stack trace.
+                    ' A bare Throw rethrows the same exception with its original stack trace.
                     Throw
                 End If
             Catch ex As Exception
