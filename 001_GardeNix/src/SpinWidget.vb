@@ -84,13 +84,15 @@ Public Class SpinWidget
         Catch ex As Exception
 
         Finally
-            Try
-                t.Abort()
-            Catch ex As Exception
+            If t Is Thread.CurrentThread Then
+                Try
+                    t.Abort()
+                Catch ex As Exception
 
-            End Try
-            t = Nothing
-            halt = False
+                End Try
+                t = Nothing
+                halt = False
+            End If
         End Try
     End Sub
 
@@ -120,7 +122,9 @@ Public Class SpinWidget
     End Sub
     Private Sub PaintNextImage(ByVal index As Integer)
         Try
-            PaintImage(Me.CreateGraphics, index)
+            Using gr As Graphics = Me.CreateGraphics
+                PaintImage(gr, index)
+            End Using
         Catch ex As Exception
 
         End Try
