@@ -99,8 +99,12 @@ Public Class StatusSnoop
                     For i As Integer = 0 To Sockets.Length - 1
                         If Not Sockets(i) Is Nothing Then
                             If Sockets(i).Connected Then
-                                Sockets(i).Send(sPacket_to_bytes(sPacket))
+                                Try
+                                    Sockets(i).Send(sPacket_to_bytes(sPacket))
+                                Catch
+                                End Try
                             Else
+                                Sockets(i).Close()
                                 Sockets(i) = Nothing
                             End If
                         End If
