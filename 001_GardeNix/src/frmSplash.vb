@@ -12,6 +12,7 @@ Partial Public NotInheritable Class frmSplash
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
+        HookClicks(Me)
 
     End Sub
 
@@ -113,5 +114,12 @@ Partial Public NotInheritable Class frmSplash
 
     Private Sub frmSplash_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Click
         donex = True
+    End Sub
+
+    Private Sub HookClicks(ByVal parent As Control)
+        For Each c As Control In parent.Controls
+            AddHandler c.Click, AddressOf frmSplash_Click
+            HookClicks(c)
+        Next
     End Sub
 End Class
