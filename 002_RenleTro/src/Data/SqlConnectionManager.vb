@@ -249,7 +249,7 @@ Public MustInherit Class SqlConnectionManager
     End Function
 
     Public Shared Function AsValueString(ByVal DateTimeVal As DateTime, Optional ByVal DateFmt As String = FULL_DATETIME_FORMAT) As String
-        Return "'" & DateTimeVal.ToString(DateFmt) & "'"
+        Return "'" & DateTimeVal.ToString(DateFmt, System.Globalization.CultureInfo.InvariantCulture) & "'"
     End Function
 
     ''' <summary>
