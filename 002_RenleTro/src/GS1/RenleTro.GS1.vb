@@ -3,7 +3,7 @@ Namespace GS1
 Public Module Functions
     ''' <summary>
     ''' Returns the check digit for a string of digits. Characters at odd positions counted from the
-    ''' left (first, third, ...) weigh 3 and the rest weigh 1. For "9638507" the sum is
+    ''' right (last, third from last, ...) weigh 3 and the rest weigh 1. For "9638507" the sum is
     ''' 27+6+9+8+15+0+21 = 86, the next multiple of ten is 90, so the result is '4'.
     ''' </summary>
     Function CalcCheckDigit(ByVal Str As String) As Char
@@ -12,7 +12,7 @@ Public Module Functions
             ' Subtracting 48, the code of '0', turns '0' to '9' into 0 to 9. Other characters are
             ' not rejected and simply add their offset to the sum.
             Dim v As Integer = Asc(Str(i - 1)) - 48
-            If (i And 1) = 1 Then v *= 3
+            If ((Str.Length - i) And 1) = 0 Then v *= 3
             ChkSum += v
         Next
         ' This is the distance up to the next multiple of ten. A sum already divisible by ten
