@@ -36,7 +36,7 @@ Namespace Logger
     End Sub
 
     Public Sub Clear()
-        lv.Clear()
+        lv.Items.Clear()
     End Sub
 
     Protected Delegate Sub LogMessageDelegate( _
@@ -103,7 +103,7 @@ Namespace Logger
 
             Dim li As ListViewItem
 
-            li = New ListViewItem(New String() {Timestamp.ToString("hh:mm:ss"), Level.ToString, Message})
+            li = New ListViewItem(New String() {Timestamp.ToString(mTimestampFormat), Level.ToString, Message})
 
 
             li.BackColor = cr
@@ -141,7 +141,7 @@ End Class
     ''' Default (suggested) timestamp format
     ''' </summary>
     ''' <remarks></remarks>
-    Const DEFAULT_TIMESTAMP_FORMAT As String = "yyyy/MM/dd hh:mm:ss"
+    Const DEFAULT_TIMESTAMP_FORMAT As String = "yyyy/MM/dd HH:mm:ss"
 
     ''' <summary>
     ''' Holds the current log level
