@@ -27,7 +27,9 @@ Namespace Logger
         ''' Clear the list of loggers
         ''' </summary>
         Public Shared Sub Clear()
-            mLoggers.Clear()
+            SyncLock mLoggers
+                mLoggers.Clear()
+            End SyncLock
         End Sub
 
         ''' <summary>
@@ -36,9 +38,11 @@ Namespace Logger
         ''' <param name="Logger">Instance of a Logger object</param>
         Public Shared Sub Add(ByVal Logger As Logger)
             ' Skips a logger already in the list, so it does not receive each message twice.
-            If Not mLoggers.Contains(Logger) Then
-                mLoggers.Add(Logger)
-            End If
+            SyncLock mLoggers
+                If Not mLoggers.Contains(Logger) Then
+                    mLoggers.Add(Logger)
+                End If
+            End SyncLock
         End Sub
 
         ''' <summary>
@@ -46,9 +50,11 @@ Namespace Logger
         ''' </summary>
         ''' <param name="Logger">Instance of a Logger object</param>
         Public Shared Sub Remove(ByVal Logger As Logger)
-            If mLoggers.Contains(Logger) Then
-                mLoggers.Remove(Logger)
-            End If
+            SyncLock mLoggers
+                If mLoggers.Contains(Logger) Then
+                    mLoggers.Remove(Logger)
+                End If
+            End SyncLock
         End Sub
 
         ''' <summary>
