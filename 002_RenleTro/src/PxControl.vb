@@ -113,15 +113,19 @@ Partial Public Class PxControl
     Public Sub Start(ByVal StartTask As PxControl.ThreadTask)
         If mIsRunning = False Then
             If mRequests Is Nothing Then mRequests = New Queue(Of ThreadTask)
-            mRequests.Enqueue(StartTask)
+            EnqueueRequest(StartTask)
+            If mShutdownEvent IsNot Nothing Then mShutdownEvent.Close()
             mShutdownEvent = New ManualResetEvent(False)
-            mISOAutoScanEvent = New ManualResetEvent(False)
-            mC270AutoScanEvent = New ManualResetEvent(False)
-            mAutoScanEvent = New ManualResetEvent(False)
+            If mISOAutoScanEvent IsNot Nothing Then mISOAutoScanEvent.Close()
+            mISOAutoScanEvent = New ManualResetEvent(mISOAutoScanning)
+            If mC270AutoScanEvent IsNot Nothing Then mC270AutoScanEvent.Close()
+            mC270AutoScanEvent = New ManualResetEvent(mC270AutoScanning)
+            If mAutoScanEvent IsNot Nothing Then mAutoScanEvent.Close()
+            mAutoScanEvent = New ManualResetEvent(mAutoScanning)
             mThread = New Thread(AddressOf ControlThreadMain)
             mThread.Name = My.Resources.ThreadName & mName
-            mThread.Start()
             mIsRunning = True
+            mThread.Start()
         End If
     End Sub
     Public Sub Start()
@@ -258,13 +262,16 @@ Partial Public Class PxControl
     ''' </summary>
     Private Sub ControlThreadMain()
         Dim PollMsgSendCounter As Integer = 0
+        Dim ResumeRequest As ThreadTask = Nothing
         Try
             While mShutdown = False
                 If mIsConnected = False Then
                     ' This dereferences mCurrentRequest, so it must already hold a request when
                     ' the thread starts.
-                    mCurrentRequest.Task = ReaderTask.Initializing
+                    If mCurrentRequest.Task <> ReaderTask.Initializing Then ResumeRequest = mCurrentRequest
+                    mCurrentRequest = New ThreadTask(ReaderTask.Initializing)
                     DoInitReader()
+                    If mIsConnected AndAlso ResumeRequest IsNot Nothing Then mCurrentRequest = ResumeRequest
                 Else
                     ' WaitOne(0) tests the flag without blocking. Auto-scan inventories run on
                     ' every pass, in addition to whatever task is current.
@@ -279,8 +286,12 @@ Partial Public Class PxControl
                     End If
                     ' Only one request is taken per pass. The current task then repeats on every
                     ' later pass until another is dequeued, so C270Inventory keeps inventorying.
-                    If mRequests.Count > 0 Then
-                        mCurrentRequest = mRequests.Dequeue
+                    Dim NextRequest As ThreadTask = Nothing
+                    SyncLock mRequests
+                        If mRequests.Count > 0 Then NextRequest = mRequests.Dequeue
+                    End SyncLock
+                    If NextRequest IsNot Nothing Then
+                        mCurrentRequest = NextRequest
                         RaiseEvent StatusChange(Me, mCurrentRequest.Task)
                     End If
                     Select Case mCurrentRequest.Task
@@ -319,24 +330,24 @@ Partial Public Class PxControl
                     If mAutoScanning Then
                         If mCurrentRequest.Task <> ReaderTask.AutoScanning Then
                             mIdleRequest.Task = ReaderTask.AutoScanning
-                            mRequests.Enqueue(mIdleRequest)
+                            EnqueueRequest(mIdleRequest)
                         End If
                     Else
                         If mC270AutoScanning Then
                             If mCurrentRequest.Task <> ReaderTask.C270AutoInventory Then
                                 mIdleRequest.Task = ReaderTask.C270AutoInventory
-                                mRequests.Enqueue(mIdleRequest)
+                                EnqueueRequest(mIdleRequest)
                             End If
                         Else
                             If mISOAutoScanning Then
                                 If mCurrentRequest.Task <> ReaderTask.ISOAutoInventory Then
                                     mIdleRequest.Task = ReaderTask.ISOAutoInventory
-                                    mRequests.Enqueue(mIdleRequest)
+                                    EnqueueRequest(mIdleRequest)
                                 End If
                             Else
                                 If mCurrentRequest.Task <> ReaderTask.Idle Then
                                     mIdleRequest.Task = ReaderTask.Idle
-                                    mRequests.Enqueue(mIdleRequest)
+                                    EnqueueRequest(mIdleRequest)
                                 End If
                             End If
                         End If
@@ -488,8 +499,14 @@ Partial Public Class PxControl
     ''' </summary>
     Public Sub StartTask(ByVal Task As ThreadTask)
         If mRequests IsNot Nothing Then
-            mRequests.Enqueue(Task)
+            EnqueueRequest(Task)
         End If
+    End Sub
+
+    Private Sub EnqueueRequest(ByVal Task As ThreadTask)
+        SyncLock mRequests
+            mRequests.Enqueue(Task)
+        End SyncLock
     End Sub
 
     Public Sub SetOutput(ByVal OutputState As Boolean)
@@ -523,12 +540,12 @@ Partial Public Class PxControl
                 detected = False
             End If
 
+        Catch ex As Exception
+            detected = False
+        Finally
             'disconnect
             newPx.Disconnect()
             newPx = Nothing
-
-        Catch ex As Exception
-            detected = False
         End Try
 
         'return result
