@@ -15,11 +15,10 @@ Namespace RFID.DalmeLix.L400
             Dim Ret As String = CmdId.ToString()
             If Ret.Contains("_") Then
                 Try
-                    ' The underscores become slashes only when the dotted form parses back to the
+                    ' The underscores become slashes only when the name parses back to the
                     ' same value. If parsing fails or gives another member, the exception is
                     ' ignored and the name keeps its underscores.
-                    Dim RetNoDots As String = Ret.Replace("_", ".")
-                    If CUShort(System.Enum.Parse(GetType(CommandId), RetNoDots)) = CmdId Then Ret = Ret.Replace("_", "/")
+                    If CUShort(System.Enum.Parse(GetType(CommandId), Ret)) = CmdId Then Ret = Ret.Replace("_", "/")
                 Catch ex As System.Exception
                 End Try
             End If
