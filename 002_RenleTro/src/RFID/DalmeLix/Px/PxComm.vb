@@ -194,7 +194,7 @@ Namespace RFID.DalmeLix.Px
       Return getio_result
     End Function
     Public Function SetIO(ByVal OutPutState As Boolean) As Boolean
-      Dim com As New PxCommand(CommandId.GetIO)
+      Dim com As New PxCommand(CommandId.Set_IO)
       Dim resp As PxResponse = Nothing
       Dim writer As New ByteWriter(False)
       writer.Write(OutPutState)
@@ -208,7 +208,8 @@ Namespace RFID.DalmeLix.Px
     ''' <summary>
     ''' Wraps an ISO command for the reader as RequestType byte, ISO flags byte, command id, then
     ''' command data. The return value reports only the reader exchange. Tag-level errors arrive in
-    ''' Response.IsError, and Response is parsed only when the reply has exactly one data field.
+    ''' Response.IsError, and Response is parsed only when the reply has exactly one data field;
+    ''' any other reply returns True only when no reply was awaited.
     ''' </summary>
     Public Function ISOCmdExec(ByVal RequestType As PxISO15693CommandFlags, ByVal ISOCmd As ISO15693.ISO15693Command, ByRef Response As ISO15693.ISO15693Response) As Boolean
       Dim isocmdexec_result As Boolean = False
@@ -226,7 +227,7 @@ Namespace RFID.DalmeLix.Px
           isocmdexec_result = True
         Else
           resp.SetData(resp.Data)
-          isocmdexec_result = True
+          isocmdexec_result = (RequestType And PxISO15693CommandFlags.WaitReply) = 0
         End If
       Else
 
@@ -662,7 +663,7 @@ Namespace RFID.DalmeLix.Px
       BlockData = Nothing
       ' Tag Buffer Max 72 bytes
       Dim BlocksPerRead As Integer = 72 \ BlockSize
-      Dim TagBuffer(BlocksToRead * BlockSize - 1) As Byte
+      Dim TagBuffer(CInt(BlocksToRead) * BlockSize - 1) As Byte
       Dim EndBlock As Integer = StartBlock + BlocksToRead - 1
 
       For BlockNumber As Integer = StartBlock To EndBlock Step BlocksPerRead
@@ -694,7 +695,7 @@ Namespace RFID.DalmeLix.Px
       BlockData = Nothing
       ' Tag Buffer Max 72 bytes
       Dim BlocksPerRead As Integer = 72 \ BlockSize
-      Dim TagBuffer(BlocksToRead * BlockSize - 1) As Byte
+      Dim TagBuffer(CInt(BlocksToRead) * BlockSize - 1) As Byte
       Dim EndBlock As Integer = StartBlock + BlocksToRead - 1
 
       For BlockNumber As Integer = StartBlock To EndBlock Step BlocksPerRead
