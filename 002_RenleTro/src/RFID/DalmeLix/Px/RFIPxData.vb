@@ -189,7 +189,6 @@ Namespace RFID.DalmeLix.Px
                 mDateLast = Date.Now
                 ReDim Preserve mUID(tagID.Length - 1)
                 Array.Copy(tagID, 0, mUID, 0, tagID.Length)
-                mUID = tagID
                 mTagType = protocol
             End If
 
