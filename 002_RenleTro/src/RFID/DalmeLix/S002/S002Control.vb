@@ -605,6 +605,14 @@ Namespace RFID.DalmeLix.S002
             Catch ex As Exception
                 ' Any exception during detection counts as no reader found.
                 ReaderFound = False
+
+                ' Close the com port so it stays useable for later attempts.
+                If tmpCom IsNot Nothing Then
+                    Try
+                        tmpCom.Disconnect()
+                    Catch
+                    End Try
+                End If
             End Try
 
             Return ReaderFound
