@@ -100,7 +100,7 @@ Public Module S002Support
                 Return "Missing LED control operand field"
             ' Unlisted codes still show their numeric value in the message.
             Case Else
-                Return "Unknown error code (" & ErrId
+                Return "Unknown error code (" & ErrId & ")"
         End Select
     End Function
 
