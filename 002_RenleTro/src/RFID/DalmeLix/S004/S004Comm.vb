@@ -233,7 +233,7 @@ Namespace RFID.DalmeLix.S004
                         RFTagType = CType(Response.Data(0)(0), TagType)
                         Select Case RFTagType
                             Case TagType.C270, TagType.ISO15693, TagType.UID, TagType.IPCISA, TagType.IPCISB, TagType.EPC
-                                Exit Function
+                                Result = True
                         End Select
                     End If
                 End If
@@ -277,8 +277,8 @@ Namespace RFID.DalmeLix.S004
             'Send the command
             If SendCommand(Cmd, S004Response) Then
 
-                ' Only a single data object is parsed. Anything else, including no data, returns
-                ' True and leaves Response as the caller passed it.
+                ' Only a single data object is parsed. Anything else, including no data, leaves
+                ' Response as the caller passed it and returns True only when no reply was awaited.
                 If S004Response.Data IsNot Nothing AndAlso _
                     S004Response.Data.Count = 1 Then
 
@@ -294,8 +294,8 @@ Namespace RFID.DalmeLix.S004
                         s_LastStatusCode = S004Response.Data(0)(0)
                     End If
                 Else
-                    'No S004 data to return is also OK
-                    Result = True
+                    'No S004 data to return is OK only when no reply was awaited
+                    Result = (CommandFlags And S004ISO15693CommandFlags.WaitReply) = 0
                 End If
             End If
 
@@ -921,8 +921,7 @@ Namespace RFID.DalmeLix.S004
             'Set up the Write to Single Block command
             S004Cmd = New RFID.ISO15693.ISO15693Command( _
                                     RFID.ISO15693.RequestFlags.OneSubCarrier Or _
-                                    RFID.ISO15693.RequestFlags.HighBitRate Or _
-                                    RFID.ISO15693.RequestFlags.Addressed, _
+                                    RFID.ISO15693.RequestFlags.HighBitRate, _
                                     RFID.ISO15693.CommandId.Write)
             ' BlockData is cut or zero-padded to exactly BlockSize bytes next. For example, 2
             ' bytes with a 4-byte block are sent as those 2 bytes plus two zeros. Only the local
