@@ -48,7 +48,7 @@ Public Class StxNG
 
   Public Sub Disconnect()
 
-    If mConnectionManager IsNot Nothing AndAlso mConnectionManager.IsConnected Then
+    If mConnectionManager IsNot Nothing Then
       RemoveHandler mConnectionManager.DataRx, AddressOf OnRxBytes
       mConnectionManager.Disconnect()
     End If
