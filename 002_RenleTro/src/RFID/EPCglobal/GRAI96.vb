@@ -88,9 +88,10 @@ Public Class GRAI96
         If ByteArray.Length <> NumBytes Then
             Throw New ArgumentException("Invalid byte array length")
         End If
-        ' Array.Reverse works in place, so the caller's array is left reversed after this call.
-        Array.Reverse(ByteArray)
-        FromBitSet(New Utility.BitSet(ByteArray))
+        ' Array.Reverse works in place, so a copy is reversed and the caller's array is left as it was.
+        Dim Reversed() As Byte = CType(ByteArray.Clone(), Byte())
+        Array.Reverse(Reversed)
+        FromBitSet(New Utility.BitSet(Reversed))
     End Sub
 
     Public Overrides ReadOnly Property Header() As Byte
