@@ -267,6 +267,9 @@ Partial Public Class SGTIN96
             Return New GS1.GTIN(item.Substring(0, 1) + comp + item.Substring(1), NumCompanyPrefixBits, False)
         End Get
         Set(ByVal value As GS1.GTIN)
+            Me.m_CompanyPrefix = 0
+            Me.m_ItemReference = 0
+            Me.PartitionValue = SGTIN96.LookupPartitionValue(value.CompanyPrefixLength)
             Me.CompanyPrefix = value.CompanyPrefix
             Me.ItemReference = value.IndicatorDigit + value.ItemReference
         End Set
