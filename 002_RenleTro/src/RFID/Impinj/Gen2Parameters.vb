@@ -83,6 +83,7 @@ Namespace RFID.Impinj
                     Case &H8 : g2p.DivideRatio = CType(reader.ReadOptFixUInt8(), DivideRatioCode)
                     Case &H9 : g2p.ModeId = CType(reader.ReadOptFixUInt16(), ModeIdCode)
                     Case &HA : g2p.InventorySearchMode = CType(reader.ReadOptFixUInt8(), InventorySearchModeCode)
+                    Case Else : Exit Do
                 End Select
             Loop
             Return g2p
