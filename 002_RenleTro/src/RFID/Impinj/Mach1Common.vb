@@ -497,43 +497,51 @@ Public Class Mach1ParamWriter
 #Region "Optional, variable length"
 
     Public Sub WriteOptVar(ByVal ParamId As Byte, ByVal values() As Byte)
-        ' The id is written before WriteManVar runs its length check, so an ArgumentException
-        ' leaves the id byte already in Data with no length or values after it.
+        ' The length is checked before the id is written, so a rejected array adds no bytes
+        ' to Data.
+        If values.Length * 1 > DataLengthMax Then Throw New ArgumentException(String.Format("Length must be {0} bytes or less", DataLengthMax))
         mWriter.Write(ParamId)
         WriteManVar(values)
     End Sub
 
     Public Sub WriteOptVar(ByVal ParamId As Byte, ByVal values() As UInt16)
+        If values.Length * 2 > DataLengthMax Then Throw New ArgumentException(String.Format("Length must be {0} bytes or less", DataLengthMax))
         mWriter.Write(ParamId)
         WriteManVar(values)
     End Sub
 
     Public Sub WriteOptVar(ByVal ParamId As Byte, ByVal values() As UInt32)
+        If values.Length * 4 > DataLengthMax Then Throw New ArgumentException(String.Format("Length must be {0} bytes or less", DataLengthMax))
         mWriter.Write(ParamId)
         WriteManVar(values)
     End Sub
 
     Public Sub WriteOptVar(ByVal ParamId As Byte, ByVal values() As UInt64)
+        If values.Length * 8 > DataLengthMax Then Throw New ArgumentException(String.Format("Length must be {0} bytes or less", DataLengthMax))
         mWriter.Write(ParamId)
         WriteManVar(values)
     End Sub
 
     Public Sub WriteOptVar(ByVal ParamId As Byte, ByVal values() As SByte)
+        If values.Length * 1 > DataLengthMax Then Throw New ArgumentException(String.Format("Length must be {0} bytes or less", DataLengthMax))
         mWriter.Write(ParamId)
         WriteManVar(values)
     End Sub
 
     Public Sub WriteOptVar(ByVal ParamId As Byte, ByVal values() As Int16)
+        If values.Length * 2 > DataLengthMax Then Throw New ArgumentException(String.Format("Length must be {0} bytes or less", DataLengthMax))
         mWriter.Write(ParamId)
         WriteManVar(values)
     End Sub
 
     Public Sub WriteOptVar(ByVal ParamId As Byte, ByVal values() As Int32)
+        If values.Length * 4 > DataLengthMax Then Throw New ArgumentException(String.Format("Length must be {0} bytes or less", DataLengthMax))
         mWriter.Write(ParamId)
         WriteManVar(values)
     End Sub
 
     Public Sub WriteOptVar(ByVal ParamId As Byte, ByVal values() As Int64)
+        If values.Length * 8 > DataLengthMax Then Throw New ArgumentException(String.Format("Length must be {0} bytes or less", DataLengthMax))
         mWriter.Write(ParamId)
         WriteManVar(values)
     End Sub
