@@ -35,8 +35,9 @@ Public MustInherit Class ThreadManager
 
 	'flag the thread to shutdown
 	Public Sub Shutdown()
-		If (mShutdownEvent IsNot Nothing) Then
-			mShutdownEvent.Set()
+		Dim evt As ManualResetEvent = mShutdownEvent
+		If (evt IsNot Nothing) Then
+			evt.Set()
 			OnShutdownEventSet()
 			AppLogger.LogMsg(LogLevel.Information, "[Thread: {0}] Shutdown Flagged.", mThread.Name)
 		End If
