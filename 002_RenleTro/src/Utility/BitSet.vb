@@ -152,12 +152,16 @@ Public Class BitSet
   ''' <param name="NumBits">The new size of the set.</param>
   ''' <remarks></remarks>
   Public Sub Resize(ByVal NumBits As Integer)
+    Dim OldSize As Integer = Me.aSize
     Me.aSize = NumBits
     ' Shrinking removes whole high bytes only. Any bits past the new Size inside the kept last
     ' byte stay as they were.
     Dim Bytes As Integer = ((NumBits + 7) \ 8)
     'Note: if Bytes > Length of original array, the new bytes should be 0 (False)
     ReDim Preserve aBytes(Bytes - 1)
+    For i As Integer = OldSize To Math.Min(NumBits, ((OldSize + 7) \ 8) * 8) - 1
+      Me.Reset(i)
+    Next i
   End Sub
 
   ''' <summary>
@@ -198,7 +202,7 @@ Public Class BitSet
         For i As Integer = (Me.aBytes.Length - 1) To ShiftBytes Step -1
           Me.aBytes(i) = Me.aBytes(i - ShiftBytes)
         Next i
-        For i As Integer = (ShiftBytes - 1) To 0 Step -1
+        For i As Integer = (Math.Min(ShiftBytes, Me.aBytes.Length) - 1) To 0 Step -1
           Me.aBytes(i) = 0
         Next i
       End If
@@ -237,7 +241,7 @@ Public Class BitSet
         For i As Integer = 0 To (Me.aBytes.Length - 1 - ShiftBytes)
           Me.aBytes(i) = Me.aBytes(i + ShiftBytes)
         Next i
-        For i As Integer = Me.aBytes.Length - ShiftBytes To Me.aBytes.Length - 1
+        For i As Integer = Math.Max(Me.aBytes.Length - ShiftBytes, 0) To Me.aBytes.Length - 1
           Me.aBytes(i) = 0
         Next i
       End If
