@@ -99,34 +99,43 @@ Public Class BlockingQueue(Of T)
     ' The check is repeated because a ManualResetEvent releases every waiter at once. The time
     ' already waited is subtracted from the timeout on each pass. For example, with 1000 ms and a
     ' wake after 300 ms, the next wait is at most 700 ms.
-    While (mCount = mSize)
+    Do
+      SyncLock mSyncRoot
+        If (mCount < mSize) Then
+          PutObject(Item)
+          Return
+        End If
+      End SyncLock
       'Queue full -- block until dequeue
       If (WaitOnManualResetEvent(mWaitEnqueue, millisecondsTimeout) = False) Then
         Throw New TimeoutException
       End If
-    End While
-
-    PutObject(Item)
+    Loop
   End Sub
 
   Public Overridable Function TryEnqueue(ByVal Item As T) As Boolean
-    If (mCount < mSize) Then
-      PutObject(Item)
-      Return True
-    End If
+    SyncLock mSyncRoot
+      If (mCount < mSize) Then
+        PutObject(Item)
+        Return True
+      End If
+    End SyncLock
     Return False
   End Function
 
   Public Overridable Function TryEnqueue(ByVal Item As T, ByVal millisecondsTimeout As Integer) As Boolean
-    While (mCount >= mSize)
+    Do
+      SyncLock mSyncRoot
+        If (mCount < mSize) Then
+          PutObject(Item)
+          Return True
+        End If
+      End SyncLock
       'Queue full -- block until dequeue
       If (WaitOnManualResetEvent(mWaitEnqueue, millisecondsTimeout) = False) Then
         Return False
       End If
-    End While
-
-    PutObject(Item)
-    Return True
+    Loop
   End Function
 
 #End Region
@@ -138,21 +147,24 @@ Public Class BlockingQueue(Of T)
   End Function
 
   Public Function Dequeue(ByVal millisecondsTimeout As Integer) As T
-    While (mCount = 0)
+    Do
+      SyncLock mSyncRoot
+        If (mCount > 0) Then Return GetObject()
+      End SyncLock
       'Queue empty -- block until enqueue
       If (WaitOnManualResetEvent(mWaitDequeue, millisecondsTimeout) = False) Then
         Throw New TimeoutException
       End If
-    End While
-
-    Return GetObject()
+    Loop
   End Function
 
   Public Function TryDequeue(ByRef Item As T) As Boolean
-    If (mCount > 0) Then
-      Item = GetObject()
-      Return True
-    End If
+    SyncLock mSyncRoot
+      If (mCount > 0) Then
+        Item = GetObject()
+        Return True
+      End If
+    End SyncLock
 
     ' Item becomes the default value of T.
     Item = Nothing
@@ -160,16 +172,19 @@ Public Class BlockingQueue(Of T)
   End Function
 
   Public Function TryDequeue(ByRef Item As T, ByVal millisecondsTimeout As Integer) As Boolean
-    While (mCount = 0)
+    Do
+      SyncLock mSyncRoot
+        If (mCount > 0) Then
+          Item = GetObject()
+          Return True
+        End If
+      End SyncLock
       'Queue empty -- block until enqueue
       If (WaitOnManualResetEvent(mWaitDequeue, millisecondsTimeout) = False) Then
         Item = Nothing
         Return False
       End If
-    End While
-
-    Item = GetObject()
-    Return True
+    Loop
   End Function
 
 #End Region
@@ -201,12 +216,16 @@ Public Class BlockingQueue(Of T)
 #Region " * Clear Method * "
 
   Public Sub Clear()
-    Me.mCount = 0
-    Me.mHead = 0
-    Me.mTail = 0
-    For i As Integer = 0 To mBuffer.Length - 1
-      mBuffer(i) = Nothing
-    Next i
+    SyncLock mSyncRoot
+      Me.mCount = 0
+      Me.mHead = 0
+      Me.mTail = 0
+      For i As Integer = 0 To mBuffer.Length - 1
+        mBuffer(i) = Nothing
+      Next i
+      mWaitDequeue.Reset()
+      mWaitEnqueue.Set()
+    End SyncLock
   End Sub
 
 #End Region
@@ -222,7 +241,8 @@ Public Class BlockingQueue(Of T)
       If ((mCount = 1)) Then
         'Queue was empty -- release all blocked dequeue callers
         mWaitDequeue.Set()
-      ElseIf ((mCount = mSize)) Then
+      End If
+      If ((mCount = mSize)) Then
         'Queue now full -- block incoming enqueue callers
         mWaitEnqueue.Reset()
       End If
@@ -244,7 +264,8 @@ Public Class BlockingQueue(Of T)
       If ((mCount = (mSize - 1))) Then
         'Queue was full -- release all blocked enqueue
         mWaitEnqueue.Set()
-      ElseIf ((mCount = 0)) Then
+      End If
+      If ((mCount = 0)) Then
         'Queue empty -- block all dequeue
         mWaitDequeue.Reset()
       End If
