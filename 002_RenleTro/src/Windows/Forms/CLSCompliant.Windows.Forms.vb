@@ -859,7 +859,12 @@ Namespace Windows.Forms
 				' The pattern check runs first so that CUInt is reached only for text the pattern
 				' accepts. CUInt throws, rather than returning a flag, on text it cannot convert.
 				If Not Regex.IsMatch(test, RegExPatterns.NotNegativeNumber) Then Return False
-				Dim Value As UInt32 = CUInt(test)
+				Dim Value As UInt32
+				Try
+					Value = CUInt(test)
+				Catch ex As OverflowException
+					Return False
+				End Try
 				' Check value is within range of acceptable values...
 				If (Me.MinValue <= Value) AndAlso (Value <= Me.MaxValue) Then
 					Return True
@@ -904,9 +909,9 @@ Namespace Windows.Forms
 			End Sub
 
 			Public Overrides Sub DoKeyPress(ByVal Ctrl As Control, ByVal e As KeyPressEventArgs)
-                ' Only digits and control characters are let through; pasted text skips this
-                ' filter and is caught by PerformValidation.
-                e.Handled = ((Not Char.IsControl(e.KeyChar)) AndAlso (Not Char.IsDigit(e.KeyChar)))
+                ' Only digits, control characters and, when MinValue is negative, the minus sign
+                ' are let through; pasted text skips this filter and is caught by PerformValidation.
+                e.Handled = ((Not Char.IsControl(e.KeyChar)) AndAlso (Not Char.IsDigit(e.KeyChar)) AndAlso Not (e.KeyChar = "-"c AndAlso Me.MinValue < 0))
 			End Sub
 
 			Public Overrides Function PerformValidation(ByVal Ctrl As Control) As Boolean
@@ -917,10 +922,10 @@ Namespace Windows.Forms
 				End If
 
 				Dim test As String = Ctrl.Text
-				' The pattern check runs first so that CLng is reached only for text the pattern
-				' accepts. CLng throws on text it cannot convert.
-				If Not Regex.IsMatch(test, RegExPatterns.NotNegativeNumber) Then Return False
-				Dim Value As Int64 = CLng(test)
+				' TryParse accepts an optional leading sign and returns False, rather than
+				' throwing, on text it cannot convert.
+				Dim Value As Int64
+				If Not Int64.TryParse(test, Value) Then Return False
 				' Check value is within range of acceptable values...
 				If (Me.MinValue <= Value) AndAlso (Value <= Me.MaxValue) Then
 					Return True
@@ -981,7 +986,12 @@ Namespace Windows.Forms
 				' The pattern check runs first so that CULng is reached only for text the pattern
 				' accepts. CULng throws on text it cannot convert.
 				If Not Regex.IsMatch(test, RegExPatterns.NotNegativeNumber) Then Return False
-				Dim Value As UInt64 = CULng(test)
+				Dim Value As UInt64
+				Try
+					Value = CULng(test)
+				Catch ex As OverflowException
+					Return False
+				End Try
 				' Check value is within range of acceptable values...
 				If (Me.MinValue <= Value) AndAlso (Value <= Me.MaxValue) Then
 					Return True
