@@ -200,12 +200,12 @@ Public Module Globals
                     Dim instance As String = New ENA.GRAI96(GRAI96FilterValue, GRAI96Partitionvalue, GRAI96CompanyPrefix, GRAI96AssetType, 0UL).GetEncodingString
 
                     ' Trim off the serial number and replace it with RFID URN wildcard character
-                    Return instance.Substring(0, instance.Length - 1) & ChrW(&H7A70)
+                    Return instance.Substring(0, instance.Length - 1) & "*"
                 Catch ex As Exception
                     ' Any failure building the code returns this text instead of throwing, so
                     ' the property and ToString never raise here. Callers cannot tell an error
                     ' from a pattern by type.
-                    Return String.Format("Invalid GRAI96 codes in product record {0}: filter={1}, part={2}, cp={3}, type={4}", GRAI96FilterValue, GRAI96Partitionvalue, GRAI96CompanyPrefix, GRAI96AssetType)
+                    Return String.Format("Invalid GRAI96 codes in product record {0}: filter={1}, part={2}, cp={3}, type={4}", ProductId, GRAI96FilterValue, GRAI96Partitionvalue, GRAI96CompanyPrefix, GRAI96AssetType)
                 End Try
             End Get
         End Property
