@@ -53,6 +53,10 @@ Public Class RabbitIOBase_OLD
 
     Public Overridable Sub Connect(ByVal IPAddress As String)
         Try
+            If m_Client IsNot Nothing Then
+                RemoveHandler m_Client.DataReceived, AddressOf m_Client_DataReceived
+                m_Client.Stop()
+            End If
             m_Client = New RENTAVIKControl(Net.IPAddress.Parse(IPAddress))
 
             AddHandler m_Client.DataReceived, AddressOf m_Client_DataReceived
@@ -98,8 +102,14 @@ Public Class RabbitIOBase_OLD
             Return (m_OutputState And (1 << Index)) <> 0
         End Get
         Set(ByVal value As Boolean)
-            ' The send result is discarded, so the caller gets no sign of failure.
-            SendSetOutputCommand(Index, value)
+            ' The stored state changes only when the command was sent; failures are logged.
+            If SendSetOutputCommand(Index, value) Then
+                If value Then
+                    m_OutputState = m_OutputState Or (1UI << Index)
+                Else
+                    m_OutputState = m_OutputState And Not (1UI << Index)
+                End If
+            End If
         End Set
     End Property
 
@@ -132,10 +142,9 @@ Public Class RabbitIOBase_OLD
                 Dim bState As Boolean
 
                 If ParseInputStateChanged(xml, iOutputIdx, bState) Then
-                    ' Indices 0 to 30 give a valid mask. The shift count wraps modulo 32, so
-                    ' 32 maps to bit 0. Index 31 makes a negative Integer whose conversion to
-                    ' UInt32 throws; the handler in m_Client_DataReceived logs it.
-                    Dim intMask As UInt32 = CType(1 << iOutputIdx, UInt32)
+                    ' Indices 0 to 31 give a valid mask. The shift count wraps modulo 32, so
+                    ' 32 maps to bit 0.
+                    Dim intMask As UInt32 = 1UI << iOutputIdx
 
                     Dim oldState As Boolean = (m_InputState And intMask) <> 0
                     ' Only real changes raise events, so repeated notices of the same state
@@ -206,6 +215,7 @@ Public Class RabbitIOBase_OLD
             m_Client.SendPacket("IOCNTRL", 1, sb.ToString)
             Return True
         Catch ex As Exception
+            AppLogger.LogMsg(LogLevel.Error, "Set output error: {0}", ex.Message)
             Return False
         End Try
     End Function
@@ -220,9 +230,8 @@ Public Class RabbitIOBase_OLD
 
             xml.WriteStartElement("SetAnalogOutp")
             xml.WriteElementString("ChannelIndex", ChannelIdx.ToString)
-            ' Formats with the current culture, so 2.5 is sent as "2,5" where the comma is the
-            ' decimal separator.
-            xml.WriteElementString("Voltage", Value.ToString)
+            ' Formats with the invariant culture, so 2.5 is always sent as "2.5".
+            xml.WriteElementString("Voltage", Value.ToString(Globalization.CultureInfo.InvariantCulture))
             xml.WriteEndElement()
 
             xml.Close()
@@ -230,6 +239,7 @@ Public Class RabbitIOBase_OLD
             m_Client.SendPacket("IOCNTRL", 1, sb.ToString)
             Return True
         Catch ex As Exception
+            AppLogger.LogMsg(LogLevel.Error, "Set analog output error: {0}", ex.Message)
             Return False
         End Try
 
