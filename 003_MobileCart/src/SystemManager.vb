@@ -416,6 +416,9 @@ Public Class SystemManager
             'If the LLRP reader exists, shut it down.
 
             If Not (mImpinj Is Nothing) Then
+                RemoveHandler mImpinj.ConnectionStatusChanged, AddressOf ConnectionStatusChanged
+                RemoveHandler mImpinj.StatusChange, AddressOf ReaderStatusChanged
+                RemoveHandler mImpinj.TagsObserved, AddressOf tagsObserved
                 mImpinj.Shutdown()
                 mImpinj = Nothing
             End If
@@ -560,10 +563,10 @@ Public Class SystemManager
 
                 SetReaderAntennaConfiguration()
 
-                ' The state is changed directly rather than through the queue, so this bypasses
+                ' The change is queued as a ReInitialize, so it runs on the worker thread through
                 ' SM_ProcessEvent and its lock. A lost connection does nothing here; the main loop
                 ' queues ReaderOffLine instead.
-                SMChangeState(SysState.Idle)
+                If Not (mEventQueue Is Nothing) Then CreateEvent(SysEventCode.ReInitialize)
 
             End If
 
@@ -764,7 +767,7 @@ Public Class SystemManager
                 Return _startState
             End Get
             Set(value As Boolean)
-                _startState = False
+                _startState = value
             End Set
         End Property
 
@@ -987,6 +990,7 @@ Public Class SystemManager
         If (perr <> 0) Then
             SMSetError("No I/O connected. Error code {0}.", perr)
             SMChangeToFault(SysState.Fault)
+            Exit Sub
         End If
 
         perr = SetReaderAntennaConfiguration()
@@ -1113,7 +1117,7 @@ Public Class SystemManager
 #Region "DB Check"
 
     Public Sub CheckDB()
-        Dim str As String = My.Settings.SQLConnectionString
+        Dim str As String = mSQLConnectionString
 
         Dim RestartDB As Boolean = False
         Try
@@ -1142,9 +1146,11 @@ Public Class SystemManager
             mDBCheckInterval = 10000
             ' Clearing mDB makes the main loop queue DatabaseClosed, and the next successful check
             ' builds a new DBManager.
+            If Not (mDB Is Nothing) AndAlso mDB.IsOpen Then mDB.CloseDatabase()
             mDB = Nothing
         Catch exc As Exception
             mDBCheckInterval = 10000
+            If Not (mDB Is Nothing) AndAlso mDB.IsOpen Then mDB.CloseDatabase()
             mDB = Nothing
         End Try
 
