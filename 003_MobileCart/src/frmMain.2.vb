@@ -266,6 +266,7 @@ Partial Public Class frmMain
             ' means pressed.
             If scanOnSensor AndAlso InputIndex = 0 Then '0=Trigger
                 If State = 0 Then  '0=Pressed
+                    tmrDisableReadDelay.Enabled = False
                     mSensorTagCnt = 0
                     mSysMgr.mImpinj.EnableRead(LLRPControl.CtrlEventId.EnableRead)
 
