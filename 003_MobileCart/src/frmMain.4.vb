@@ -186,11 +186,10 @@ Partial Public Class frmMain
             AppLogger.LogMsgUncond(LogLevel.ERROR, "WriteTagsToDatabase failed: {0}", _
                                     getFullErrorMessage(ex))
             MsgBox(getFullErrorMessage(ex))
+            tag_entry_date = ""
         Finally
-            ' A failed write still returns the group timestamp, because the Catch has no Return
-            ' and this assignment sets the result. A non-empty result therefore does not by itself
-            ' mean the inserts succeeded. It is empty only if the failure came before the
-            ' timestamp was formatted.
+            ' A failed write returns an empty string, because the Catch clears the timestamp
+            ' before this assignment sets the result.
             WriteTagsToDatabase = tag_entry_date
         End Try
 
