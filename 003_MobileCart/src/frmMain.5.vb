@@ -139,10 +139,8 @@ ProcessDataFiles:
                     'Pull the file down
                     TagAssociationRecordsCopied.Add(mAsyncMgr.CopyFileToDesktop(TagAssociationRecord, False))
 
-                    ' The handheld copy is deleted as soon as it is pulled down, before any
-                    ' database insert, so from here on the cart copy is the only one left.
-                    mAsyncMgr.DeleteFileFromHandHeld(TagAssociationRecord)
-
+                    ' The handheld copy is deleted only after its cart copy has been processed,
+                    ' so a file not yet handled is pulled again on the next sync.
                     ErrorMessage &= vbTab & vbTab & TagAssociationRecord & vbNewLine
                 Next
                 'Tag Association Records were added, and we are going to create a new set of data file on the cart
@@ -204,6 +202,7 @@ ProcessDataFiles:
                     ' ".processed" is appended, so "a.xml" becomes "a.xml" followed by the digits
                     ' and ".processed". The name no longer ends in the original extension.
                     File.Move(TagAssociationRecord, TagAssociationRecord & Format(Now, "yyyyMMddHHmmss") & ".processed")
+                    mAsyncMgr.DeleteFileFromHandHeld(TagAssociationFilesOnDevice(TagAssociationRecordsCopied.IndexOf(TagAssociationRecord)))
                 Next
 
                 AppLogger.LogMsgUncond(LogLevel.INFO, "Done associating tags with gloves")
