@@ -248,7 +248,7 @@ Public MustInherit Class ODBCConnectionManager
         Return (ULongVal.ToString())
     End Function
     Public Shared Function AsValueString(ByVal DateTimeVal As DateTime, Optional ByVal DateFmt As String = FULL_DATETIME_FORMAT) As String
-        Return "'" & DateTimeVal.ToString(format:=DateFmt) & "'"
+        Return "'" & DateTimeVal.ToString(DateFmt, System.Globalization.CultureInfo.InvariantCulture) & "'"
     End Function
 
     ''=========================================================================
