@@ -46,7 +46,7 @@ Public Class StxE2
 
   Public Sub Disconnect()
 
-    If mConnectionManager IsNot Nothing AndAlso mConnectionManager.IsConnected Then
+    If mConnectionManager IsNot Nothing Then
       RemoveHandler mConnectionManager.DataRx, AddressOf OnRxBytes
       mConnectionManager.Disconnect()
     End If
