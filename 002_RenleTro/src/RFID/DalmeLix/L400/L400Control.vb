@@ -891,6 +891,14 @@ Partial Public Class L400Control
         Catch ex As Exception
             'If we failed, then we're gone
             bRC = False
+
+            ' Close the com port so it stays useable for later attempts.
+            If objComm IsNot Nothing Then
+                Try
+                    objComm.Disconnect()
+                Catch
+                End Try
+            End If
         End Try
 
         Return bRC
