@@ -116,9 +116,10 @@ Partial Public Class SGTIN96
         If ByteArray.Length <> NumBytes Then
             Throw New ArgumentException("byteArray is invalid.")
         Else
-            ' Reverses the caller's array in place, so the caller sees its bytes reordered.
-            Array.Reverse(ByteArray)
-            Me.SetFromBitSet(New BitSet(ByteArray))
+            ' Reverses a copy, so the caller's array keeps its byte order.
+            Dim Reversed() As Byte = CType(ByteArray.Clone(), Byte())
+            Array.Reverse(Reversed)
+            Me.SetFromBitSet(New BitSet(Reversed))
         End If
     End Sub 'New
 

@@ -167,10 +167,11 @@ Namespace RFID.EPCglobal
 
         Public Sub New(ByVal ByteArray() As Byte)
             If ByteArray.Length <> NumBytes Then Throw New ArgumentException("Invalid ByteArray length.")
-            ' Array.Reverse works in place, so the caller's array is left reversed. The BitSet
-            ' gets the bytes in the opposite order to the one given.
-            Array.Reverse(ByteArray)
-            ParseBitSet(New BitSet(ByteArray))
+            ' Array.Reverse works in place, so a copy is reversed and the caller's array is left as
+            ' it was. The BitSet gets the bytes in the opposite order to the one given.
+            Dim Reversed() As Byte = CType(ByteArray.Clone(), Byte())
+            Array.Reverse(Reversed)
+            ParseBitSet(New BitSet(Reversed))
         End Sub
 
 #End Region
