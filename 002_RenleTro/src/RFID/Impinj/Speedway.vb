@@ -468,7 +468,7 @@ Namespace RFID.Impinj
                         Select Case GetFlushResponseParams.PeekOptParamId
                             Case 1
                                 MessageFlushBehavior = GetFlushResponseParams.ReadOptFixUInt8
-
+                            Case Else : Exit Do
                         End Select
                     Loop
 
@@ -573,6 +573,7 @@ Namespace RFID.Impinj
                         Select Case GetTxPowerResponsetParams.PeekOptParamId
                             Case 1
                                 TxPowerPerAntenna = GetTxPowerResponsetParams.ReadOptVarUInt8
+                            Case Else : Exit Do
                         End Select
                     Loop
 
