@@ -124,12 +124,13 @@ Public Class DalmeLixSerialTests
                 Dim tags As List(Of ULong) = Nothing
                 Assert.True(comm.ISOInventory(tags))
                 Assert.Equal({SerialReader.TAG1, SerialReader.TAG2}, tags)
+                Assert.True(comm.ISOWriteSingleBlock(3, {1, 2, 3, 4}, 4, False))
                 Assert.True(comm.ISOWriteSingleBlock(SerialReader.TAG1, 3, {5, 6, 7, 8}, 4, False))
                 Dim blocks As Byte() = Nothing
                 Assert.True(comm.ISOReadMultipleBlocks(SerialReader.TAG1, 2, 2, blocks, 4))
                 Assert.Equal(New Byte() {&H88, &H99, &HAA, &HBB, 5, 6, 7, 8}, blocks)
                 Dim chip As S004.TagType
-                comm.DetectChipType(S004.DetectionMode.TagAndId, chip)
+                Assert.True(comm.DetectChipType(S004.DetectionMode.TagAndId, chip))
                 Assert.Equal(S004.TagType.ISO15693, chip)
             Finally
                 comm.Disconnect()

@@ -6,6 +6,7 @@ Public Class GS1Tests
     Public Sub CheckDigitsFollowTheGS1Weights()
         Assert.Equal("7"c, GTIN.CalcCheckDigit("0000000000001"))
         Assert.Equal("4"c, RenleTro.GS1.Functions.CalcCheckDigit("9638507"))
+        Assert.Equal("1"c, RenleTro.GS1.Functions.CalcCheckDigit("400638133393"))
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() GTIN.CalcCheckDigit("123"))
     End Sub
 

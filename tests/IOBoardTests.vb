@@ -215,6 +215,7 @@ Public Class IOBoardTests
 
                 rabbit.Output(3) = True
                 Assert.True(WaitFor(Function() LogText(logFile).Contains("OUTPUT 3 1"), 5000))
+                Assert.True(rabbit.Output(3))
             End Using
             Assert.True(WaitFor(Function() Not rabbit.IsConnected, 5000))
             Using board = StartBoard(logFile)

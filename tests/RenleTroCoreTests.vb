@@ -123,6 +123,9 @@ Public Class RenleTroUtilityTests
         Assert.Equal(&H30UL, bs.GetBits(95, 88))
         Assert.Equal(6789UL, bs.GetBits(37, 0))
         Assert.Equal(New Byte() {&H34, &H12}, New BitSet("1234").GetBytes())
+        Dim wide As New BitSet("FF")
+        wide.LeftShift(16)
+        Assert.Equal("00", wide.GetHexString())
     End Sub
 
     <Fact>
@@ -143,6 +146,9 @@ Public Class RenleTroUtilityTests
         t.Start()
         Assert.Equal(9, q.Dequeue(2000))
         t.Join()
+        q.Enqueue(4)
+        q.Clear()
+        Assert.True(System.Threading.Tasks.Task.Run(Sub() Assert.Throws(Of TimeoutException)(Function() q.Dequeue(20))).Wait(2000))
     End Sub
 
     <Fact>
@@ -245,12 +251,18 @@ Public Class RenleTroEpcTests
         Assert.Equal(hex, back.GetHexString())
         Assert.True(back.Equals(epc))
         Assert.Equal(hex, EPCAbstract.ParseByteArray(epc.GetBytes()).GetHexString())
+        Dim bytes As Byte() = epc.GetBytes()
+        EPCAbstract.ParseByteArray(bytes)
+        Assert.Equal(hex, EPCAbstract.ParseByteArray(bytes).GetHexString())
     End Sub
 
     <Fact>
     Public Sub TypedParsersAndGs1ValuesAgree()
         Dim sg As SGTIN96 = SGTIN96.ParseHexString("3074257BF7194E4000001A85")
         Assert.Equal("80614141123458", sg.GTINValue.Data)
+        Dim fromGtin As New SGTIN96(3, 0, 0, 0, 6789)
+        fromGtin.GTINValue = New RenleTro.GS1.GTIN("80614141123458", 7, True)
+        Assert.Equal("3074257BF7194E4000001A85", fromGtin.GetHexString())
         Dim ss As SSCC96 = SSCC96.ParseHexString("3174257BF4499602D2000000")
         Assert.Equal("106141412345678908", ss.SSCCValue.Text)
         Assert.Equal("3374257BF40C0E4000000190", GRAI96.ParseHexString("3374257BF40C0E4000000190").GetHexString())

@@ -46,7 +46,7 @@ End Class
 Public Class RenleTroFormValidatorTests
     <Fact>
     Public Sub ControlsAreValidatedAsTheirTextChanges()
-        Using ip As New TextBox(), port As New TextBox()
+        Using ip As New TextBox(), port As New TextBox(), count As New TextBox(), offset As New TextBox()
             Dim v As New FormValidator()
             Dim events As New List(Of Boolean)
             AddHandler v.ControlValidated, Sub(c, ok) If c Is ip Then events.Add(ok)
@@ -68,6 +68,13 @@ Public Class RenleTroFormValidatorTests
             Assert.False(v.IsControlValid(port))
             v.RemoveControl(port)
             Assert.True(v.AllControlsAreValid())
+
+            v.AddUInteger(count, CUInt(0), CUInt(0), UInteger.MaxValue)
+            count.Text = "9999999999"
+            Assert.False(v.IsControlValid(count))
+            v.AddLong(offset, 0L, -100L, 100L)
+            offset.Text = "-5"
+            Assert.True(v.IsControlValid(offset))
         End Using
     End Sub
 End Class
