@@ -105,9 +105,9 @@ Public Class DataAccess
             ' DataSet.
             Select Case DataBaseType
                 Case enumDBType.ODBC
-                    ds = ReadRecords(ConnectionString, SqlStatement, DSName)
+                    ds = ReadRecordsODBC(ConnectionString, SqlStatement, DSName)
                 Case enumDBType.SqlServer
-                    ds = ReadRecords2(ConnectionString, SqlStatement, DSName)
+                    ds = ReadRecordsSqlServer(ConnectionString, SqlStatement, DSName)
                 Case enumDBType.SQLServerCE
                     ds = ReadRecordsSqlServerCE(ConnectionString, SqlStatement, DSName)
             End Select
@@ -138,11 +138,11 @@ Public Class DataAccess
             ' A DataBaseType outside the three known values runs nothing and returns 0.
             Select Case DataBaseType
                 Case enumDBType.ODBC
-                    RecordCount = ExecGndNonQuery(ConnectionString, SqlStatement)
+                    RecordCount = ExecNonQueryODBC(ConnectionString, SqlStatement)
                 Case enumDBType.SqlServer
-                    RecordCount = ExecGndNonQuery2(ConnectionString, SqlStatement)
+                    RecordCount = ExecNonQuerySqlServer(ConnectionString, SqlStatement)
                 Case enumDBType.SQLServerCE
-                    RecordCount = ExecGndNonQuerySQLServerCE(ConnectionString, SqlStatement)
+                    RecordCount = ExecNonQuerySqlServerCE(ConnectionString, SqlStatement)
             End Select
 
         Catch ex As Exception
@@ -226,10 +226,10 @@ Public Class DataAccess
                     value = ODBCReadOneRow(ConnectionString, sqlStatement)
 
                 Case enumDBType.SqlServer
-                    value = ReadOneRow(ConnectionString, sqlStatement)
+                    value = ReadOneRowSqlServer(ConnectionString, sqlStatement)
 
                 Case enumDBType.SQLServerCE
-                    value = SQLEngineerReadOneRow(ConnectionString, sqlStatement)
+                    value = SqlServerCEReadOneRow(ConnectionString, sqlStatement)
             End Select
 
         Catch ex As Exception
@@ -252,7 +252,7 @@ Public Class DataAccess
 
         Try
 
-            Conn = GetJoConn(ConnectionString)
+            Conn = GetSqlServerConn(ConnectionString)
             Return GetDataSet(Conn, spName, DataSetName, Args)
 
         Catch ex As Exception
@@ -355,8 +355,8 @@ Public Class DataAccess
 
         Try
 
-            Conn = GetJoConn(ConnectionString)
-            Return ExecNonQuery(Conn, spName, Args)
+            Conn = GetSqlServerConn(ConnectionString)
+            Return ExecSPNonQuery(Conn, spName, Args)
 
         Catch ex As Exception
             Throw ex
@@ -379,7 +379,7 @@ Public Class DataAccess
     End Function
 
 
-    Private Shared Function ExecNonQuery(ByRef Conn As SqlConnection, ByVal spName As String, ByVal Args() As SqlParameter) As Integer
+    Private Shared Function ExecSPNonQuery(ByRef Conn As SqlConnection, ByVal spName As String, ByVal Args() As SqlParameter) As Integer
 
         Dim Cmd As SqlCommand = Nothing
 
@@ -440,7 +440,7 @@ Public Class DataAccess
 
         Try
 
-            Conn = GetJoConn(ConnectionString)
+            Conn = GetSqlServerConn(ConnectionString)
             Return ExecuteOneRowSP(Conn, spName, Args)
 
         Catch ex As Exception
@@ -511,7 +511,7 @@ Public Class DataAccess
 
     End Function
 
-    Private Shared Function ReadRecords(ByVal ConnectionString As String, ByVal SqlStatement As String, ByVal DataSetName As String) As DataSet
+    Private Shared Function ReadRecordsODBC(ByVal ConnectionString As String, ByVal SqlStatement As String, ByVal DataSetName As String) As DataSet
 
         Dim Conn As Odbc.OdbcConnection
 
@@ -601,7 +601,7 @@ Public Class DataAccess
 
     End Function
 
-    Private Shared Function ExecGndNonQuery(ByVal ConnectionString As String, ByVal SqlStatement As String) As Integer
+    Private Shared Function ExecNonQueryODBC(ByVal ConnectionString As String, ByVal SqlStatement As String) As Integer
         Dim Conn As Odbc.OdbcConnection = Nothing
         Try
             Conn = GetODBCConn(ConnectionString)
@@ -740,16 +740,16 @@ Public Class DataAccess
         Try
 
             Conn = GetSQLServerCEConn(ConnectionString)
-            Return SQLEngineerExecSQLQuery(Conn, SqlStatement, DataSetName)
+            Return SqlServerCEExecSQLQuery(Conn, SqlStatement, DataSetName)
 
         Catch ex As Exception
             Throw ex
         Finally
 
             Try
-                ' DisconnectSQLEngineer checks for Nothing itself. A failed open leaves Conn as
+                ' DisconnectSqlServerCE checks for Nothing itself. A failed open leaves Conn as
                 ' Nothing, and that is still handled.
-                DisconnectSQLEngineer(Conn)
+                DisconnectSqlServerCE(Conn)
             Catch
 
             End Try
@@ -760,7 +760,7 @@ Public Class DataAccess
 
     End Function
 
-    Private Shared Function SQLEngineerExecSQLQuery(ByRef Conn As SqlServerCe.SqlCeConnection, ByVal sqlText As String, ByVal DataSetName As String) As DataSet
+    Private Shared Function SqlServerCEExecSQLQuery(ByRef Conn As SqlServerCe.SqlCeConnection, ByVal sqlText As String, ByVal DataSetName As String) As DataSet
 
         Dim Cmd As SqlServerCe.SqlCeCommand
         Dim da As SqlServerCe.SqlCeDataAdapter
@@ -810,19 +810,19 @@ Public Class DataAccess
 
     End Function
 
-    Private Shared Function ExecGndNonQuerySQLServerCE(ByVal ConnectionString As String, ByVal SqlStatement As String) As Integer
+    Private Shared Function ExecNonQuerySqlServerCE(ByVal ConnectionString As String, ByVal SqlStatement As String) As Integer
         Dim Conn As SqlServerCe.SqlCeConnection
 
         Try
             Conn = GetSQLServerCEConn(ConnectionString)
-            Return SQLEngineerExecSQLNonQuery(Conn, SqlStatement)
+            Return SqlServerCEExecSQLNonQuery(Conn, SqlStatement)
 
         Catch ex As Exception
             Throw ex
         Finally
             Try
                 If Conn IsNot Nothing Then
-                    DisconnectSQLEngineer(Conn)
+                    DisconnectSqlServerCE(Conn)
                 End If
             Catch
 
@@ -833,7 +833,7 @@ Public Class DataAccess
 
     End Function
 
-    Private Shared Function SQLEngineerExecSQLNonQuery(ByRef Conn As SqlServerCe.SqlCeConnection, ByVal sqlText As String) As Integer
+    Private Shared Function SqlServerCEExecSQLNonQuery(ByRef Conn As SqlServerCe.SqlCeConnection, ByVal sqlText As String) As Integer
 
         Dim Cmd As SqlServerCe.SqlCeCommand
 
@@ -865,7 +865,7 @@ Public Class DataAccess
 
     End Function
 
-    Private Shared Function SQLEngineerReadOneRow( _
+    Private Shared Function SqlServerCEReadOneRow( _
             ByVal ConnectionString As String, ByVal SqlStatement As String) As String
 
         Dim Conn As SqlServerCe.SqlCeConnection
@@ -873,7 +873,7 @@ Public Class DataAccess
 
         Try
             Conn = GetSQLServerCEConn(ConnectionString)
-            Return SQLEngineerExecSQLQueryOneRow(Conn, SqlStatement)
+            Return SqlServerCEExecSQLQueryOneRow(Conn, SqlStatement)
 
         Catch ex As Exception
             Throw ex
@@ -881,7 +881,7 @@ Public Class DataAccess
 
             Try
                 If Conn IsNot Nothing Then
-                    DisconnectSQLEngineer(Conn)
+                    DisconnectSqlServerCE(Conn)
                 End If
             Catch
 
@@ -893,7 +893,7 @@ Public Class DataAccess
 
     End Function
 
-    Private Shared Function SQLEngineerExecSQLQueryOneRow(ByRef Conn As SqlServerCe.SqlCeConnection, ByVal sqlText As String) As String
+    Private Shared Function SqlServerCEExecSQLQueryOneRow(ByRef Conn As SqlServerCe.SqlCeConnection, ByVal sqlText As String) As String
 
         Dim Cmd As SqlServerCe.SqlCeCommand
 
@@ -937,7 +937,7 @@ Public Class DataAccess
     ''' <summary>
     ''' SQL Server query path, the only one that retries.
     ''' </summary>
-    Private Shared Function ReadRecords2(ByVal ConnectionString As String, ByVal SqlStatement As String, ByVal DataSetName As String) As DataSet
+    Private Shared Function ReadRecordsSqlServer(ByVal ConnectionString As String, ByVal SqlStatement As String, ByVal DataSetName As String) As DataSet
 
         Dim Conn As SqlClient.SqlConnection
         Dim RetryAttempt As Integer = 0
@@ -950,8 +950,8 @@ Public Class DataAccess
 
             Try
 
-                Conn = GetJoConn(ConnectionString)
-                ds = ExecSQLQuery2(Conn, SqlStatement, DataSetName)
+                Conn = GetSqlServerConn(ConnectionString)
+                ds = ExecSQLQuerySqlServer(Conn, SqlStatement, DataSetName)
                 success = True
 
             Catch sqlEx As Exception When TypeOf sqlEx.GetBaseException() Is SqlException
@@ -959,7 +959,7 @@ Public Class DataAccess
                 'test to see if it is a lock problem
                 If sqlEx.GetBaseException().Message.StartsWith("Cannot continue the execution") Then
                     ' Counts this attempt and goes round again. The Finally below releases this
-                    ' connection first, so the next attempt opens a new one through GetJoConn.
+                    ' connection first, so the next attempt opens a new one through GetSqlServerConn.
                     RetryAttempt = RetryAttempt + 1
                 Else
                     ' A bare Throw rethrows the same exception with its original stack trace.
@@ -991,7 +991,7 @@ Public Class DataAccess
     ''' <summary>
     ''' Same rule as the ODBC query: plain text, no parameters, values must already be escaped.
     ''' </summary>
-    Private Shared Function ExecSQLQuery2(ByRef Conn As SqlClient.SqlConnection, ByVal sqlText As String, ByVal DataSetName As String) As DataSet
+    Private Shared Function ExecSQLQuerySqlServer(ByRef Conn As SqlClient.SqlConnection, ByVal sqlText As String, ByVal DataSetName As String) As DataSet
 
         Dim Cmd As SqlClient.SqlCommand
         Dim da As SqlClient.SqlDataAdapter
@@ -1045,13 +1045,13 @@ Public Class DataAccess
 
     End Function
 
-    Private Shared Function ExecGndNonQuery2(ByVal ConnectionString As String, ByVal SqlStatement As String) As Integer
+    Private Shared Function ExecNonQuerySqlServer(ByVal ConnectionString As String, ByVal SqlStatement As String) As Integer
 
         Dim Conn As SqlClient.SqlConnection
 
         Try
-            Conn = GetJoConn(ConnectionString)
-            Return ExecSQLNonQuery2(Conn, SqlStatement)
+            Conn = GetSqlServerConn(ConnectionString)
+            Return ExecSQLNonQuerySqlServer(Conn, SqlStatement)
 
         Catch ex As Exception
             Throw ex
@@ -1070,7 +1070,7 @@ Public Class DataAccess
     End Function
 
 
-    Private Shared Function ExecSQLNonQuery2(ByRef Conn As SqlClient.SqlConnection, ByVal sqlText As String) As Integer
+    Private Shared Function ExecSQLNonQuerySqlServer(ByRef Conn As SqlClient.SqlConnection, ByVal sqlText As String) As Integer
 
         Dim Cmd As SqlClient.SqlCommand
 
@@ -1103,13 +1103,13 @@ Public Class DataAccess
 
     End Function
 
-    Private Shared Function ReadOneRow(ByVal ConnectionString As String, ByVal SqlStatement As String) As String
+    Private Shared Function ReadOneRowSqlServer(ByVal ConnectionString As String, ByVal SqlStatement As String) As String
 
         Dim Conn As SqlClient.SqlConnection
 
         Try
-            Conn = GetJoConn(ConnectionString)
-            Return ExecSQLQueryOneRow2(Conn, SqlStatement)
+            Conn = GetSqlServerConn(ConnectionString)
+            Return ExecSQLQueryOneRowSqlServer(Conn, SqlStatement)
 
         Catch ex As Exception
             Throw ex
@@ -1129,7 +1129,7 @@ Public Class DataAccess
 
 
     End Function
-    Private Shared Function ExecSQLQueryOneRow2(ByRef Conn As SqlClient.SqlConnection, ByVal sqlText As String) As String
+    Private Shared Function ExecSQLQueryOneRowSqlServer(ByRef Conn As SqlClient.SqlConnection, ByVal sqlText As String) As String
 
         Dim Cmd As SqlClient.SqlCommand
 
@@ -1234,7 +1234,7 @@ Public Class DataAccess
 
     ''' <summary>
     ''' Returns a newly opened compact connection. The caller owns it and must pass it to
-    ''' DisconnectSQLEngineer.
+    ''' DisconnectSqlServerCE.
     ''' </summary>
     Private Shared Function GetSQLServerCEConn(ByVal ConnectionString As String) As SqlServerCe.SqlCeConnection
 
@@ -1271,7 +1271,7 @@ Public Class DataAccess
     ''' Returns a newly opened connection on each call. The caller owns it and must pass it to
     ''' Disconnect.
     ''' </summary>
-    Private Shared Function GetJoConn(ByVal ConnectionString As String) As SqlConnection
+    Private Shared Function GetSqlServerConn(ByVal ConnectionString As String) As SqlConnection
 
         Dim tmpConn As SqlClient.SqlConnection
 
@@ -1333,7 +1333,7 @@ Public Class DataAccess
 
     End Sub
 
-    Private Shared Sub DisconnectSQLEngineer(ByVal Conn As SqlServerCe.SqlCeConnection)
+    Private Shared Sub DisconnectSqlServerCE(ByVal Conn As SqlServerCe.SqlCeConnection)
 
         Try
             If m_keepConnectionOpen Then
