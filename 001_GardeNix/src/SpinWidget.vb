@@ -113,11 +113,11 @@ Public Class SpinWidget
         End Set
     End Property
 
-    Private Sub SpinWidget_Controls(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
+    Private Sub SpinWidget_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
 
     End Sub
 
-    Private Sub SpinWidget_Controls1(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.VisibleChanged
+    Private Sub SpinWidget_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.VisibleChanged
 
     End Sub
     Private Sub PaintNextImage(ByVal index As Integer)
@@ -139,7 +139,7 @@ Public Class SpinWidget
     End Sub
 
 
-    Private Sub SpinWidget_Controls2(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.EnabledChanged
+    Private Sub SpinWidget_EnabledChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.EnabledChanged
 
     End Sub
 
@@ -147,7 +147,7 @@ Public Class SpinWidget
 
     End Sub
 
-    Private Sub SpinWidget_Controls5(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load, MyBase.Enter
+    Private Sub SpinWidget_LoadOrEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load, MyBase.Enter
         Try
             imgAttr = New ImageAttributes()
             ' Pure white pixels are drawn transparent. This is rebuilt on every Load and Enter.
@@ -169,7 +169,7 @@ Public Class SpinWidget
 
     End Sub
 
-    Private Sub SpinWidget_Controls6(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
+    Private Sub SpinWidget_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
         If Not t Is Nothing Then
             Try
                 Try

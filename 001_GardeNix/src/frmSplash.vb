@@ -17,7 +17,7 @@ Partial Public NotInheritable Class frmSplash
     End Sub
 
     Public Shared opacityRate As Double
-    Dim donex As Boolean
+    Dim splashDone As Boolean
     Public Shared maximizeRate As Boolean
     Public Shared minimizeRate As Boolean
     Private Sub frmSplash_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -44,16 +44,16 @@ Partial Public NotInheritable Class frmSplash
         Version.Text = System.String.Format(Version.Text, My.Application.Info.Version.ToString)
 
         Copyright.Text = My.Application.Info.Copyright
-        ' Blocks Load until donex is set. DoEvents lets timer ticks and clicks run meanwhile, so
+        ' Blocks Load until splashDone is set. DoEvents lets timer ticks and clicks run meanwhile, so
         ' without it startup would hang.
         Do
             Application.DoEvents()
-        Loop Until donex = True
+        Loop Until splashDone = True
 
 
     End Sub
 
-    Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerSplash.Tick
+    Private Sub TimerSplash_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerSplash.Tick
         If (IsDesignMode()) Then
             Exit Sub
         End If
@@ -92,7 +92,7 @@ Partial Public NotInheritable Class frmSplash
                 TimerSplash.Enabled = False
                 TimerSplash.Dispose()
                 ' Ends the wait loop in Load.
-                donex = True
+                splashDone = True
             End If
         End If
     End Sub
@@ -113,7 +113,7 @@ Partial Public NotInheritable Class frmSplash
     End Function
 
     Private Sub frmSplash_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Click
-        donex = True
+        splashDone = True
     End Sub
 
     Private Sub HookClicks(ByVal parent As Control)
