@@ -203,9 +203,9 @@ Public Class ActiveSyncManager
             Files = mRAPI.EnumFiles(DevicePath(FilePattern))
             ' A Nothing result is treated as no matching files, and an empty list is returned.
             If Not IsNothing(Files) Then
-                For Each File As FileInformation In Files
+                For Each FileInfo As FileInformation In Files
                     ' Only the file names are collected, not full device paths.
-                    ListHHFiles.Add(File.FileName)
+                    ListHHFiles.Add(FileInfo.FileName)
                 Next
             End If
             Return ListHHFiles

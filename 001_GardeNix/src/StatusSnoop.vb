@@ -156,9 +156,7 @@ Public Class StatusSnoop
     End Function
 
     Private Shared Function sPacket_to_bytes(ByVal sPacket As String) As Byte()
-        Dim objByte() As Byte = System.Text.Encoding.ASCII.GetBytes(sPacket)
-
-        Return objByte
+        Return System.Text.Encoding.ASCII.GetBytes(sPacket)
     End Function
 
     Private Shared Function bytes_to_string(ByVal objByte() As Byte) As String
@@ -205,8 +203,8 @@ Public Class StatusSnoop
 
             If ts.Pending Then
                 Try
-                    Dim socket As Integer = get_next_available_socket()
-                    Sockets(socket) = ts.AcceptSocket
+                    Dim socketIndex As Integer = get_next_available_socket()
+                    Sockets(socketIndex) = ts.AcceptSocket
 
                     If Not m_SendDataOnConnect Is Nothing Then
                         m_SendDataOnConnect.Invoke()

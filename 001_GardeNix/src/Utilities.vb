@@ -352,7 +352,7 @@ Public Class Utilities
     End Class
 
     Public Class FreeThreadMsgbox
-        Private Shared bwMsgbox As System.Threading.Thread
+        Private Shared msgBoxThread As System.Threading.Thread
         Private Shared vPrompt As String
         Private Shared vButtons As MsgBoxStyle
         Private Shared vTitle As String
@@ -362,15 +362,15 @@ Public Class Utilities
             vButtons = Buttons
             vTitle = Title
 
-            bwMsgbox = New System.Threading.Thread(AddressOf ShowMsgBox)
-            bwMsgbox.Start()
+            msgBoxThread = New System.Threading.Thread(AddressOf ShowMsgBox)
+            msgBoxThread.Start()
         End Sub
 
         Private Shared Sub ShowMsgBox()
             MsgBox(vPrompt, vButtons, vTitle)
             Try
-                bwMsgbox.Abort()
-                bwMsgbox = Nothing
+                msgBoxThread.Abort()
+                msgBoxThread = Nothing
             Catch
                 'Prevent exit when manually aborting thread
             End Try
