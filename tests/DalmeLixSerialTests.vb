@@ -61,7 +61,6 @@ End Class
 <Collection("DalmeLix serial")>
 Public Class DalmeLixSerialTests
 
-    ' R9
     <Fact>
     Public Sub S002ReadsIdentityTagsBlocksAndIO()
         Using reader As New SerialReader("S002")
@@ -108,7 +107,6 @@ Public Class DalmeLixSerialTests
         End Using
     End Sub
 
-    ' R10
     <Fact>
     Public Sub S004ReadsIdentityTagsAndBlocks()
         Using reader As New SerialReader("S004")
@@ -138,7 +136,6 @@ Public Class DalmeLixSerialTests
         End Using
     End Sub
 
-    ' R11
     <Fact>
     Public Sub PxReadsIdentityTagsBlocksAndC270Chips()
         Using reader As New SerialReader("Px")
@@ -168,7 +165,7 @@ Public Class DalmeLixSerialTests
         End Using
     End Sub
 
-    ' R9: the S002Control auto-inventory thread (behind its trial gate, opened by this test only)
+    ' The S002Control auto-inventory thread (behind its trial gate, opened by this test only)
     <Fact>
     Public Sub S002ControlAutoInventoryRaisesTags()
         Using reader As New SerialReader("S002")
@@ -191,7 +188,7 @@ Public Class DalmeLixSerialTests
         End Using
     End Sub
 
-    ' R9: with the trial gate closed S002Control's thread ends at once, without touching the port
+    ' With the trial gate closed S002Control's thread ends at once, without touching the port
     <Fact>
     Public Sub S002ControlStaysShutBehindItsTrialGate()
         Dim control As New S002.S002Control("/nonexistent/dalmelix-port")
@@ -207,7 +204,7 @@ Public Class DalmeLixSerialTests
         End Try
     End Sub
 
-    ' R11: the PxControl polling thread
+    ' The PxControl polling thread
     <Fact>
     Public Sub PxControlAutoInventoryRaisesTags()
         Using reader As New SerialReader("Px")
@@ -228,7 +225,7 @@ Public Class DalmeLixSerialTests
         End Using
     End Sub
 
-    ' R11: SetOutput's IO frame reaches the reader, which then reports that output
+    ' SetOutput's IO frame reaches the reader, which then reports that output
     <Fact>
     Public Sub PxControlSetOutputWritesTheReadersIO()
         Using reader As New SerialReader("Px")

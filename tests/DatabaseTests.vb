@@ -44,7 +44,7 @@ Public Class DataAccessTests
         Return If(type = DataAccess.enumDBType.SqlServer, Db.SqlConnectionString, If(type = DataAccess.enumDBType.ODBC, Db.OdbcConnectionString, Db.CeConnectionString))
     End Function
 
-    ' G1: the program's product query, a non-query and a scalar on each database type.
+    ' The program's product query, a non-query and a scalar on each database type.
     <Theory>
     <InlineData(DataAccess.enumDBType.SqlServer)>
     <InlineData(DataAccess.enumDBType.ODBC)>
@@ -62,7 +62,7 @@ Public Class DataAccessTests
         Assert.Equal("Pallet " & CInt(type), da.executeScalar("SELECT DESCRIPTION FROM PRODUCT WHERE PRODUCT_ID = '" & id & "'"))
     End Sub
 
-    ' G1: stored procedures by name with parameters (SQL Server only).
+    ' Stored procedures by name with parameters (SQL Server only).
     <Fact>
     Public Sub StoredProcedures()
         Dim da As New DataAccess(DataAccess.enumDBType.SqlServer, Db.SqlConnectionString)
@@ -108,7 +108,7 @@ Public Class ConnectionManagerTests
         Db = fixture
     End Sub
 
-    ' R16: open the shared connection, write a row built with AsValueString, read it back.
+    ' Open the shared connection, write a row built with AsValueString, read it back.
     <Fact>
     Public Sub SqlConnectionManagerWritesAndReadsBack()
         Dim mgr As New StationDb
@@ -125,7 +125,7 @@ Public Class ConnectionManagerTests
         Assert.False(mgr.IsOpen)
     End Sub
 
-    ' R16: a write that meets a locked database (error 1205) is tried once more and then succeeds.
+    ' A write that meets a locked database (error 1205) is tried once more and then succeeds.
     <Fact>
     Public Sub SqlConnectionManagerRetriesAfterDeadlock()
         Dim mgr As New StationDb
@@ -153,7 +153,7 @@ Public Class ConnectionManagerTests
         Assert.Equal(100, mgr.ExecuteCountQuery("SELECT LAST_GRAI_96_SERIAL_NUMBER FROM PRODUCTION_STATUS WHERE GRAI_96_ASSET_TYPE = 9"))
     End Sub
 
-    ' R17: the same over ODBC (SQLite ODBC driver on the stand-in's database file).
+    ' The same over ODBC (SQLite ODBC driver on the stand-in's database file).
     <Fact>
     Public Sub OdbcConnectionManagerWritesAndReadsBack()
         Dim mgr As New StationOdbc

@@ -13,7 +13,7 @@ Public Class GardeNixTests
     End Function
 
     <Fact>
-    Public Sub G3_StatusSnoopSendsPairsToConnectedClientsUnlessMasked()
+    Public Sub StatusSnoopSendsPairsToConnectedClientsUnlessMasked()
         StatusSnoop.Initialize()
         StatusSnoop.Start()
         Try
@@ -52,7 +52,7 @@ Public Class GardeNixTests
     End Sub
 
     <Fact>
-    Public Sub G4_RegistryAndExceptionHelpers()
+    Public Sub RegistryAndExceptionHelpers()
         Assert.True(Utilities.RegCreateKey("Software\GardeNixTests"))
         Assert.True(Utilities.RegSetValue("Software\GardeNixTests", "Colour", "blue"))
         Assert.Equal("blue", Utilities.RegGetValue("Software\GardeNixTests", "Colour"))
@@ -104,7 +104,7 @@ Public Class GardeNixTests
     End Function
 
     <Fact>
-    Public Sub G5_SplashShowsTitleAndEndsWhenItsFadeIsDone()
+    Public Sub SplashShowsTitleAndEndsWhenItsFadeIsDone()
         ' Gives this thread its message queue first: Mono attaches a timer started on a thread
         ' without one only when a window is activated, and Load's wait comes before that.
         Application.DoEvents()
@@ -125,7 +125,7 @@ Public Class GardeNixTests
     End Sub
 
     <Fact>
-    Public Sub G6_SpinWidgetStartsStopsAndResets()
+    Public Sub SpinWidgetStartsStopsAndResets()
         Using host As New Form(), spin As New SpinWidget With {.Interval = 20}
             host.Controls.Add(spin)
             host.Show()
@@ -140,7 +140,7 @@ Public Class GardeNixTests
     End Sub
 
     <Fact>
-    Public Sub G7_FrontEndOpens()
+    Public Sub FrontEndOpens()
         Using f As New frmFrontEnd()
             f.Show()
             Application.DoEvents()
@@ -154,7 +154,7 @@ End Class
 <Collection("HandHeld")>
 Public Class HandHeldTests
     <Fact>
-    Public Sub G2_HandHeldFilesGoBothWaysAndStateEventsAreRaised()
+    Public Sub HandHeldFilesGoBothWaysAndStateEventsAreRaised()
         Dim device = GardeNixTests.TempDir()
         Directory.CreateDirectory(Path.Combine(device, "HD"))
         Environment.SetEnvironmentVariable(RAPI.DeviceFolderVariable, device)

@@ -6,7 +6,7 @@ Imports OpenNETCF.Desktop.Communication
 Imports Xunit
 
 ''' <summary>
-''' M10 through the program's window (CartFixture): "Sync With Handheld" against the handheld stand-in's
+''' The handheld sync through the program's window (CartFixture): "Sync With Handheld" against the handheld stand-in's
 ''' device folder. Shares the fixed ports of the MobileCart tests, hence the Port14220 collection.
 ''' </summary>
 <Collection("Port14220")>
@@ -47,7 +47,7 @@ Public Class HandHeldSyncTests
         Return texts
     End Function
 
-    ' M10: the commission file (in \HD\CollectionData\) and the association file (in \HD\) are pulled
+    ' The commission file (in \HD\CollectionData\) and the association file (in \HD\) are pulled
     ' and removed from the handheld; their tags are written to TAG_COMMISSION_LOG, repeated scans
     ' counted; the commission file is kept in the collection directory and the association file
     ' renamed as processed. With no handheld docked the not-found message is shown.

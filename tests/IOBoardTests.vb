@@ -32,7 +32,7 @@ Public Class IOBoardTests
         Return If(File.Exists(logFile), File.ReadAllText(logFile), "")
     End Function
 
-    ' R15: a session as initiator and one as listener start a channel, exchange a MSG and its RPY,
+    ' A session as initiator and one as listener start a channel, exchange a MSG and its RPY,
     ' and closing the initiator closes the listener.
     <Fact>
     Public Sub SessionsExchangeMessageAndReplyOnAChannel()
@@ -135,7 +135,7 @@ Public Class IOBoardTests
         End Try
     End Sub
 
-    ' M5/M15: G400_IO connects to the board, an input change fed to the board raises InputChanged
+    ' G400_IO connects to the board, an input change fed to the board raises InputChanged
     ' with its index and state, and the ready output reaches the board.
     <Fact>
     Public Sub G400IOReportsInputsAndSetsOutputs()
@@ -166,7 +166,7 @@ Public Class IOBoardTests
         File.Delete(logFile)
     End Sub
 
-    ' M14: G400_IO reports a board that goes away and reconnects when it is back, sending the
+    ' G400_IO reports a board that goes away and reconnects when it is back, sending the
     ' ready state it was last given.
     <Fact>
     Public Sub G400IOReconnectsToARestartedBoard()

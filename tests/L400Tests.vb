@@ -31,7 +31,7 @@ Public Class L400ReaderCollection
     Implements ICollectionFixture(Of L400ReaderFixture)
 End Class
 
-' R12: DalmeLix L400 reader through L400Comm and the L400Control scan thread
+' DalmeLix L400 reader through L400Comm and the L400Control scan thread
 <Collection("L400 reader")>
 Public Class L400Tests
 
@@ -43,7 +43,7 @@ Public Class L400Tests
     End Function
 
     <Fact>
-    Public Sub R12_ReadsSystemInformationAndConfigurationAndWritesTheLcd()
+    Public Sub ReadsSystemInformationAndConfigurationAndWritesTheLcd()
         Dim comm = Connect()
         Try
             Dim info As SystemInformation = Nothing
@@ -78,7 +78,7 @@ Public Class L400Tests
     End Sub
 
     <Fact>
-    Public Sub R12_LoginWithThePasswordAndRefusalOfAWrongOne()
+    Public Sub LoginWithThePasswordAndRefusalOfAWrongOne()
         Dim comm = Connect()
         Try
             Dim level As AccessLevel
@@ -96,7 +96,7 @@ Public Class L400Tests
     End Sub
 
     <Fact>
-    Public Sub R12_TagReadingQueuesEventsThatPollsHandBack()
+    Public Sub TagReadingQueuesEventsThatPollsHandBack()
         Dim comm = Connect()
         Try
             Assert.True(comm.TurnRFOn())
@@ -124,7 +124,7 @@ Public Class L400Tests
     End Sub
 
     <Fact>
-    Public Sub R12_WritesAndReadsIso15693Blocks()
+    Public Sub WritesAndReadsIso15693Blocks()
         Dim comm = Connect()
         Try
             Assert.True(comm.TurnRFOn())
@@ -148,7 +148,7 @@ Public Class L400Tests
     End Sub
 
     <Fact>
-    Public Sub R12_ControlScanThreadRaisesTagEvents()
+    Public Sub ControlScanThreadRaisesTagEvents()
         Dim control As New L400Control("127.0.0.1", New RFConfiguration())
         Dim seen As New System.Collections.Concurrent.ConcurrentBag(Of String)
         Dim info As SystemInformation = Nothing

@@ -204,7 +204,7 @@ Public Class MobileCartTests
         Return New DataAccess(DataAccess.enumDBType.SqlServer, C.SqlConnectionString).ExecuteQuery(sql).Tables(0).Rows
     End Function
 
-    ' M1: the window shows station id, date, Reader and Database ONLINE and state Idle.
+    ' The window shows station id, date, Reader and Database ONLINE and state Idle.
     <Fact>
     Public Sub StartShowsStationDateOnlineLinksAndIdle()
         Assert.Equal(Mobile_Cart.My.MySettings.Default.StationId, C.Run(Function() C.Form.lblStationIdValue.Text))
@@ -215,7 +215,7 @@ Public Class MobileCartTests
         Assert.Contains("PALLET-A", C.Run(Function() C.Form.cboProduct.Items.Cast(Of Object).Select(Function(o) o.ToString()).ToList()))
     End Sub
 
-    ' M2: an empty order number is refused with its message; the EuropeanUni item then starts the
+    ' An empty order number is refused with its message; the EuropeanUni item then starts the
     ' shipment and the system waits for the sensor.
     <Fact>
     Public Sub EuropeanUniItemStartsShipmentAndEmptyOrderIsRefused()
@@ -231,7 +231,7 @@ Public Class MobileCartTests
         C.CancelShipment()
     End Sub
 
-    ' M3 and the prefix rule: in Amazon mode reads are decoded as text; one without an allowed
+    ' The prefix rule: in Amazon mode reads are decoded as text; one without an allowed
     ' prefix is listed red as a bad tag.
     <Fact>
     Public Sub AmazonShipmentKeepsPrefixedTagsAndMarksOthersBad()
@@ -248,7 +248,7 @@ Public Class MobileCartTests
         C.CancelShipment()
     End Sub
 
-    ' M4 and the product match: the reader's tags (sensor box ticked) are listed once each with the
+    ' The product match: the reader's tags (sensor box ticked) are listed once each with the
     ' counts; a tag of another product is marked red.
     <Fact>
     Public Sub ScannedTagsAreListedOnceWithCountsAndOtherProductMarked()
@@ -269,7 +269,7 @@ Public Class MobileCartTests
         End Try
     End Sub
 
-    ' M5 and M15: input 0 going active while the shipment waits starts reading (Scanning, lamp 3);
+    ' Input 0 going active while the shipment waits starts reading (Scanning, lamp 3);
     ' its release stops reading after RFID_DisableReadDelay (Waiting, lamp 2).
     <Fact>
     Public Sub SensorInputStartsAndStopsReading()
@@ -286,7 +286,7 @@ Public Class MobileCartTests
         C.CancelShipment()
     End Sub
 
-    ' M6 and M7: Save Shipment writes one readergroup row and one tag row per listed tag; a tag
+    ' Save Shipment writes one readergroup row and one tag row per listed tag; a tag
     ' removed before saving is not saved.
     <Fact>
     Public Sub SaveWritesGroupAndTagRowsWithoutRemovedTag()
@@ -313,7 +313,7 @@ Public Class MobileCartTests
         Assert.DoesNotContain(uri(12), saved)
     End Sub
 
-    ' M8: a single read lists each tag once; OK selects the chosen tag in the shipment list.
+    ' A single read lists each tag once; OK selects the chosen tag in the shipment list.
     <Fact>
     Public Sub SingleReadListsDistinctTagsAndOkSelectsThem()
         C.StartShipment(C.Form.EuropeanUniTagsToolStripMenuItem)
@@ -336,7 +336,7 @@ Public Class MobileCartTests
         C.CancelShipment()
     End Sub
 
-    ' M9: cancel clears the staging and stops the order; the tags are not kept for a save.
+    ' Cancel clears the staging and stops the order; the tags are not kept for a save.
     <Fact>
     Public Sub CancelClearsStagingAndStopsOrder()
         C.StartShipment(C.Form.EuropeanUniTagsToolStripMenuItem)
@@ -363,7 +363,7 @@ Public Class MobileCartTests
         Assert.True(CartFixture.WaitFor(Function() C.SysMgr.IsReady))
     End Sub
 
-    ' M11: Options shows the panel of the chosen node, refuses a blank station id and saves a good
+    ' Options shows the panel of the chosen node, refuses a blank station id and saves a good
     ' one; the system manager is restarted with it.
     <Fact>
     Public Sub OptionsShowPanelsValidateAndRestartSystemManager()
@@ -395,7 +395,7 @@ Public Class MobileCartTests
         C.WaitForIdle()
     End Sub
 
-    ' M12: the View menu changes the list view and keeps the choice in My.Settings.View.
+    ' The View menu changes the list view and keeps the choice in My.Settings.View.
     <Fact>
     Public Sub ViewMenuChangesAndKeepsListView()
         C.Run(Sub() C.Form.SmallIconToolStripMenuItem.PerformClick())
@@ -406,7 +406,7 @@ Public Class MobileCartTests
         Assert.Equal("Details", Mobile_Cart.My.MySettings.Default.View)
     End Sub
 
-    ' M13: clicking the status re-checks the reader: connected, nothing to report.
+    ' Clicking the status re-checks the reader: connected, nothing to report.
     <Fact>
     Public Sub StatusClickRechecksReader()
         Assert.Equal(CInt(SystemManager.eInitErrMsg.InitESuccess), C.SysMgr.Initialize())
@@ -414,7 +414,7 @@ Public Class MobileCartTests
         Assert.Empty(C.Run(Function() Application.OpenForms.OfType(Of Form)().Where(Function(f) f IsNot C.Form).ToList()))
     End Sub
 
-    ' M14, M15 and M13: a lost reader gives Fault (lamp 4) and clicking the status reports it; Reset
+    ' A lost reader gives Fault (lamp 4) and clicking the status reports it; Reset
     ' Fault with the reader back returns to Idle.
     <Fact>
     Public Sub LostReaderGivesFaultAndResetReturnsToIdle()
@@ -436,7 +436,7 @@ Public Class MobileCartTests
         Assert.True(CartFixture.WaitFor(Function() File.ReadAllLines(C.OutputLog).Last(Function(l) l.StartsWith("OUTPUT 1")) = "OUTPUT 1 1"))
     End Sub
 
-    ' M16: the logo opens the About box with the program's version; Exit asks first and No keeps
+    ' The logo opens the About box with the program's version; Exit asks first and No keeps
     ' the window open.
     <Fact>
     Public Sub AboutShowsVersionAndExitAsksFirst()
@@ -449,7 +449,7 @@ Public Class MobileCartTests
         Assert.True(C.Run(Function() C.Form.Visible))
     End Sub
 
-    ' M17: the application log fills the log list and the day's log file.
+    ' The application log fills the log list and the day's log file.
     <Fact>
     Public Sub LogListAndDayFileFill()
         Assert.Contains("System Started", C.Run(Function() String.Join(vbLf, C.Form.lvwAppLog.Items.Cast(Of ListViewItem).Select(Function(i) String.Join(" ", i.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))))))

@@ -7,7 +7,7 @@ Imports RenleTro.Utility
 Imports RenleTro.RFID.EPCglobal
 Imports Xunit
 
-' R1: logging fan-out by level
+' Logging fan-out by level
 Public Class RenleTroLoggerTests
     <Fact>
     Public Sub FileLoggerWritesTheDailyFileForMessagesAtOrAboveItsLevel()
@@ -59,7 +59,7 @@ Public Class RenleTroLoggerTests
     End Sub
 End Class
 
-' R2: named worker thread with shutdown
+' Named worker thread with shutdown
 Public Class RenleTroThreadTests
     Private Class Worker
         Inherits RenleTro.Threading.ThreadManager
@@ -92,7 +92,7 @@ Public Class RenleTroThreadTests
     End Sub
 End Class
 
-' R3: array helpers, bit set, blocking queue, endian-aware reader/writer
+' Array helpers, bit set, blocking queue, endian-aware reader/writer
 Public Class RenleTroUtilityTests
     <Fact>
     Public Sub ByteWriterAndReaderAgreeOnByteOrder()
@@ -162,7 +162,7 @@ Public Class RenleTroUtilityTests
     End Sub
 End Class
 
-' R4: byte streams over TCP with DataRx/LineRx events
+' Byte streams over TCP with DataRx/LineRx events
 Public Class RenleTroCommunicationsTests
     <Fact>
     Public Sub EthernetConnectionSendsAndSplitsReceivedLines()
@@ -235,7 +235,7 @@ Public Class RenleTroCommunicationsTests
     End Sub
 End Class
 
-' R6: EPC SGTIN-96, SSCC-96, GRAI-96
+' EPC SGTIN-96, SSCC-96, GRAI-96
 Public Class RenleTroEpcTests
     <Theory>
     <InlineData("3074257BF7194E4000001A85", "urn:epc:tag:sgtin-96:3.0614141.812345.6789", "urn:epc:id:sgtin:0614141.812345.6789")>

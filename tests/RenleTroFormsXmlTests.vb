@@ -2,7 +2,7 @@ Imports RenleTro.ADP
 Imports RenleTro.Windows.Forms
 Imports Xunit
 
-' R18: DMS XML requests
+' DMS XML requests
 Public Class RenleTroXmlRequestTests
     Private Function NewHelper() As XMLRequestHelper
         Dim c As New Connection()
@@ -42,7 +42,7 @@ Public Class RenleTroXmlRequestTests
     End Sub
 End Class
 
-' R19: WinForms input validation
+' WinForms input validation
 Public Class RenleTroFormValidatorTests
     <Fact>
     Public Sub ControlsAreValidatedAsTheirTextChanges()

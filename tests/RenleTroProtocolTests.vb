@@ -3,7 +3,7 @@ Imports RenleTro.RFID.ISO15693
 Imports RenleTro.RFID.KSW
 Imports Xunit
 
-' R7: ISO 15693 command/response model and code texts
+' ISO 15693 command/response model and code texts
 Public Class RenleTroIso15693Tests
     <Fact>
     Public Sub ResponsesParseDataOrErrorAndCodesHaveTexts()
@@ -30,7 +30,7 @@ Public Class RenleTroIso15693Tests
     End Sub
 End Class
 
-' R8: DalmeLix StxE2 and StxNG framing
+' DalmeLix StxE2 and StxNG framing
 Public Class RenleTroStxFrameTests
     <Fact>
     Public Sub StxE2CrcIsTheReflectedCcittCrc()
@@ -104,7 +104,7 @@ Public Class RenleTroStxFrameTests
     End Sub
 End Class
 
-' R14: KSW VarioSens custom commands
+' KSW VarioSens custom commands
 Public Class RenleTroVarioSensTests
     <Fact>
     Public Sub CommandsCarryManufacturerUidAndArgumentsAndRepliesParse()
