@@ -5,8 +5,8 @@ Imports RenleTro.Threading
 Imports RenleTro.RFID.Impinj
 Imports RenleTro.RFID.Impinj.LLRP
 
-' In the global namespace, outside the root namespace, so that "Imports LLRPControl" (frmMain.3,
-' frmMain.5) finds it and brings its nested types in unqualified.
+' In the global namespace, outside the root namespace, so that "Imports LLRPControl" (frmMain.OrderScanning,
+' frmMain.HandHeldAndMenus) finds it and brings its nested types in unqualified.
 Namespace Global
 
 ''' <summary>
