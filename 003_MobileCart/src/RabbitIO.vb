@@ -121,7 +121,7 @@ Public Class RabbitIOBase_OLD
 
     End Sub
 
-    Private Sub m_Client_DataReceived(ByVal client As RENTAVIKControl, ByVal IP As String, ByVal Port As Integer, ByVal msg As String)
+    Private Sub m_Client_DataReceived(ByVal client As RENTAVIKControl, ByVal PacketType As String, ByVal ChanNum As Integer, ByVal msg As String)
         Try
             HandleResponse(msg)
         Catch ex As Exception
@@ -138,13 +138,13 @@ Public Class RabbitIOBase_OLD
         ' Root elements other than InpStateChnd are ignored.
         Select Case xml.DocumentElement.Name
             Case "InpStateChnd"
-                Dim iOutputIdx As Integer
+                Dim iInputIdx As Integer
                 Dim bState As Boolean
 
-                If ParseInputStateChanged(xml, iOutputIdx, bState) Then
+                If ParseInputStateChanged(xml, iInputIdx, bState) Then
                     ' Indices 0 to 31 give a valid mask. The shift count wraps modulo 32, so
                     ' 32 maps to bit 0.
-                    Dim intMask As UInt32 = 1UI << iOutputIdx
+                    Dim intMask As UInt32 = 1UI << iInputIdx
 
                     Dim oldState As Boolean = (m_InputState And intMask) <> 0
                     ' Only real changes raise events, so repeated notices of the same state
@@ -159,8 +159,8 @@ Public Class RabbitIOBase_OLD
 
                         ' Subscribers to InputStateChanged run before the derived-class
                         ' override.
-                        RaiseEvent InputStateChanged(iOutputIdx, bState)
-                        OnInputStateChanged(iOutputIdx, bState)
+                        RaiseEvent InputStateChanged(iInputIdx, bState)
+                        OnInputStateChanged(iInputIdx, bState)
                     End If
                 End If
         End Select
@@ -168,17 +168,17 @@ Public Class RabbitIOBase_OLD
 
     Private Function ParseInputStateChanged(ByVal xml As XmlDocument, ByRef InputIdx As Integer, ByRef State As Boolean) As Boolean
 
-        Dim busbar As XmlNode = xml.DocumentElement
-        If busbar.Name <> "InpStateChnd" Then Return False
+        Dim root As XmlNode = xml.DocumentElement
+        If root.Name <> "InpStateChnd" Then Return False
 
         Try
             Dim Node As XmlNode
 
-            Node = busbar.SelectSingleNode("InputIndex")
+            Node = root.SelectSingleNode("InputIndex")
             If Node Is Nothing Then Return False
             InputIdx = CInt(Node.InnerText)
 
-            Node = busbar.SelectSingleNode("State")
+            Node = root.SelectSingleNode("State")
             If Node Is Nothing Then Return False
             ' CBool accepts both "1"/"0" and "True"/"False". Bad text is logged and makes this
             ' return False.

@@ -644,7 +644,7 @@ Public Class SystemManager
                             Case SysEventCode.StartOrder
                                 IdleSubStartOrderEvent(TryCast(Ev.Data, OrderRecord))
                             Case SysEventCode.ReaderOffLine, SysEventCode.DatabaseClosed
-                                SMChangeToFault(SysState.Fault)
+                                SMRequestStateChange(SysState.Fault)
                         End Select
 
                     Case SysState.Scanning
@@ -654,7 +654,7 @@ Public Class SystemManager
                             Case SysEventCode.TagRead
                                 ScanningSubTagReadEvent()
                             Case SysEventCode.ReaderOffLine, SysEventCode.DatabaseClosed
-                                SMChangeToFault(SysState.Fault)
+                                SMRequestStateChange(SysState.Fault)
                         End Select
 
                     Case SysState.Fault
@@ -670,7 +670,7 @@ Public Class SystemManager
                             Case SysEventCode.StopOrder
                                 ScanningSubStopOrderEvent()
                             Case SysEventCode.ReaderOffLine, SysEventCode.DatabaseClosed
-                                SMChangeToFault(SysState.Fault)
+                                SMRequestStateChange(SysState.Fault)
                         End Select
 
                     ' Reached only in SingleRead, since every other state has its own case. An
@@ -856,10 +856,9 @@ Public Class SystemManager
     ''' Request a change to the specified state once the current event
     ''' has been processed.
     ''' </summary>
-    Private Sub SMChangeToFault(NewState As SysState)
-        ' Used for every requested transition, not only Fault. A later request made while handling
-        ' the same event replaces an earlier one, and the request takes effect after the event
-        ' finishes.
+    Private Sub SMRequestStateChange(NewState As SysState)
+        ' A later request made while handling the same event replaces an earlier one, and the
+        ' request takes effect after the event finishes.
         mNextState = New StateChangeRequest(NewState)
     End Sub
 
@@ -989,18 +988,18 @@ Public Class SystemManager
 
         If (perr <> 0) Then
             SMSetError("No I/O connected. Error code {0}.", perr)
-            SMChangeToFault(SysState.Fault)
+            SMRequestStateChange(SysState.Fault)
             Exit Sub
         End If
 
         perr = SetReaderAntennaConfiguration()
         If (perr <> 0) Then
             SMSetError("System Power configuration failed - {0}.", perr)
-            SMChangeToFault(SysState.Fault)
+            SMRequestStateChange(SysState.Fault)
             Exit Sub
         End If
 
-        SMChangeToFault(SysState.Idle)
+        SMRequestStateChange(SysState.Idle)
     End Sub
 
     ''' <summary>
@@ -1043,7 +1042,7 @@ Public Class SystemManager
 
             ' A started order moves to Waiting, not Scanning, and the order record itself is not
             ' kept.
-            SMChangeToFault(SysState.Waiting)    'SM goes to waiting
+            SMRequestStateChange(SysState.Waiting)    'SM goes to waiting
 
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Fault, ActionResults.Exception, ex)
@@ -1052,7 +1051,7 @@ Public Class SystemManager
 
     Private Sub ScanningSubStopOrderEvent()
         Try
-            SMChangeToFault(SysState.Idle)
+            SMRequestStateChange(SysState.Idle)
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Fault, ActionResults.Exception, ex)
         End Try
@@ -1077,9 +1076,9 @@ Public Class SystemManager
         ' with no error set, so EventProcessed is still raised.
         If (mImpinj.IsConnected And mRabbit.IsConnected And mDB.IsOpen) Then
             If mLastState = SysState.Scanning Then
-                SMChangeToFault(SysState.Scanning)
+                SMRequestStateChange(SysState.Scanning)
             Else
-                SMChangeToFault(SysState.Idle)
+                SMRequestStateChange(SysState.Idle)
             End If
         End If
     End Sub

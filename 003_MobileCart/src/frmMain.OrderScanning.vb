@@ -28,14 +28,14 @@ Partial Public Class frmMain
     Private mBadStringList As List(Of String)
     Private bOrderStarted As Boolean
     ''' <summary>Set when the quantity was edited before the order started.</summary>
-    Private bScannedSomething As Boolean
+    Private bQuantityEdited As Boolean
     Private bExpectedDefault As Boolean
     ''' <summary>The order reads Amazon (ASCII) tags; bAsciiTagMode decodes the reads as text.</summary>
-    Private radAmazon As Boolean
+    Private bAmazonOrder As Boolean
     Private bAsciiTagMode As Boolean
 
     ''' <summary>The sensor (input 0) is active, so an order started now reads at once.</summary>
-    Private ReadOnly Property LEDOn As Boolean
+    Private ReadOnly Property SensorActive As Boolean
         Get
             Return FeedDrillInState
         End Get
@@ -187,7 +187,7 @@ Partial Public Class frmMain
         ' Any quantity edit made before an order starts blocks StartOrder from swapping the
         ' default quantity text for the chosen mode.
         If bOrderStarted = False And mSysMgr IsNot Nothing Then
-            bScannedSomething = True
+            bQuantityEdited = True
         End If
     End Sub
 
@@ -195,7 +195,7 @@ Partial Public Class frmMain
     ''' Starts an order in the tag mode of the menu item clicked (mbReadAmazonTags: ASCII tags).
     ''' </summary>
     Private Sub ReadTags()
-        radAmazon = mbReadAmazonTags
+        bAmazonOrder = mbReadAmazonTags
         bAsciiTagMode = mbReadAmazonTags
         StartOrder()
     End Sub
@@ -241,12 +241,12 @@ Partial Public Class frmMain
                 lblTagCount.Text = mTagCount.ToString
                 lblTempTagCount.Text = TempScanned.ToString
                 ' bOrderStarted is set before the quantity text is replaced below, so those
-                ' replacements do not set bScannedSomething in txtQuantityExpected_TextChanged.
+                ' replacements do not set bQuantityEdited in txtQuantityExpected_TextChanged.
                 bOrderStarted = True
-                If radAmazon Then
+                If bAmazonOrder Then
                     ReadSingleTagAmazonToolStripMenuItem.Enabled = False
                     ReadSingleTagEuropeanUniToolStripMenuItem.Enabled = True
-                    If txtQuantityExpected.Text = "Trying Evvinex..." And bScannedSomething = False Then
+                    If txtQuantityExpected.Text = "Trying Evvinex..." And bQuantityEdited = False Then
                         txtQuantityExpected.Text = "DEVINEUK"
                     End If
                     Dim iRemaining As Integer = CInt(Val(txtQuantityExpected.Text)) - mTagCount
@@ -255,16 +255,16 @@ Partial Public Class frmMain
                 Else
                     ReadSingleTagAmazonToolStripMenuItem.Enabled = True
                     ReadSingleTagEuropeanUniToolStripMenuItem.Enabled = False
-                    If txtQuantityExpected.Text = "DEVINEUK" And bScannedSomething = False Then
+                    If txtQuantityExpected.Text = "DEVINEUK" And bQuantityEdited = False Then
                         txtQuantityExpected.Text = "Trying Evvinex..."
                     End If
                     Dim iRemaining As Integer = CInt(Val(txtQuantityExpected.Text)) - mTagCount
                     TagsRemaining = iRemaining
                     lblRemaining.Text = TagsRemaining.ToString
                 End If
-                ' Reading starts at once only when LEDOn is set. Otherwise the order waits in the
+                ' Reading starts at once only when SensorActive is set. Otherwise the order waits in the
                 ' Waiting state.
-                If LEDOn Then
+                If SensorActive Then
                     TempScanned = 0
                     mSysMgr.mImpinj.EnableRead(CtrlEventId.EnableRead)
                     SetStatusPresentation(SystemManager.SysState.Scanning)
@@ -275,12 +275,12 @@ Partial Public Class frmMain
             Else
                 BigMessageBox.Show("Cannot start order for the following reason(s) " + sErr, "Cannot start order", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
                 ' Clearing both mode flags makes the next start choose a mode again.
-                radAmazon = False
+                bAmazonOrder = False
                 bAsciiTagMode = False
             End If
         Catch ex As Exception
             BigMessageBox.Show("Failure trying to start order" + vbCrLf + ex.Message)
-            radAmazon = False
+            bAmazonOrder = False
             bAsciiTagMode = False
         End Try
     End Sub
@@ -294,7 +294,7 @@ Partial Public Class frmMain
             ' No and Cancel both leave the order running.
             If DlgResult = DialogResult.Yes Then
                 SetStatusPresentation(SystemManager.SysState.Scanning)
-                radAmazon = False
+                bAmazonOrder = False
                 bAsciiTagMode = False
                 mSysMgr.StopOrder()
                 scanOnSensor = False
@@ -304,7 +304,7 @@ Partial Public Class frmMain
                 pnlDetails.Enabled = True
                 btnSingleRead.Enabled = False
                 ProcessBadTagsList()
-                bScannedSomething = False
+                bQuantityEdited = False
                 bOrderStarted = False
                 bExpectedDefault = True
                 btnStopOrder.Enabled = False
@@ -546,11 +546,11 @@ Partial Public Class frmMain
 
         Select Case value
             Case SystemManager.SysState.Scanning
-                lblStatusMessage.Text = "SCANNING" + If(radAmazon, " Amazon", " Devinewell")
+                lblStatusMessage.Text = "SCANNING" + If(bAmazonOrder, " Amazon", " Devinewell")
                 pnlStatusHolder.BackColor = Color.LimeGreen
                 tmrStatusFlasher.Enabled = True
             Case SystemManager.SysState.Waiting
-                lblStatusMessage.Text = "WAITING" + If(radAmazon, " Amazon", " Devinewell")
+                lblStatusMessage.Text = "WAITING" + If(bAmazonOrder, " Amazon", " Devinewell")
                 tmrStatusFlasher.Enabled = True
                 pnlStatusHolder.BackColor = Color.Yellow
             Case SystemManager.SysState.Idle

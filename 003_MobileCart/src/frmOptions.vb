@@ -5,9 +5,9 @@ Imports System.Net.NetworkInformation
 
 Partial Public Class frmOptions
     ' ============================================================================
-    ' The panel to show when the options screen is opened
+    ' The panel now shown
     ' ============================================================================
-    Private StartPanel As Panel = Nothing
+    Private ShownPanel As Panel = Nothing
 
     ' ============================================================================
     ' If true, then users are not allow to change the settings on the options 
@@ -56,9 +56,9 @@ Partial Public Class frmOptions
         ' ============================================================================
         ' Set default value to show. There is no start panel.
         ' ============================================================================
-        StartPanel = Nothing
+        ShownPanel = Nothing
         ' Setting SelectedNode raises AfterSelect, which already shows the panel; the call below
-        ' then matches StartPanel and does nothing.
+        ' then matches ShownPanel and does nothing.
         tvwOptions.SelectedNode = tvwOptions.Nodes(0)
         ShowOptionPanel(tvwOptions.Nodes(0))
         Me.tvwOptions.Select()
@@ -282,12 +282,12 @@ Partial Public Class frmOptions
         ' Show the options panel.
         ' ============================================================================
         If pnlOption IsNot Nothing Then
-            ' With StartPanel Nothing the test is always true; selecting the panel already shown
+            ' With ShownPanel Nothing the test is always true; selecting the panel already shown
             ' does nothing.
-            If Not pnlOption.Equals(StartPanel) Then
-                If StartPanel IsNot Nothing Then StartPanel.Hide()
+            If Not pnlOption.Equals(ShownPanel) Then
+                If ShownPanel IsNot Nothing Then ShownPanel.Hide()
                 pnlOption.Show()
-                StartPanel = pnlOption
+                ShownPanel = pnlOption
 
                 If Node Is Nothing Then
                     ' Called from the validator path, the node is looked up from the panel name so
