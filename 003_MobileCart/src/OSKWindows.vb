@@ -40,7 +40,7 @@ Public Class OSKWindows
     Private Enum SW As Integer
         ''' <summary>
         ''' Win32 ShowWindow command values; names that share a number are aliases. Open and
-        ''' Close pass the literals 9 (RESTORE) and 0 (HIDE).
+        ''' Close pass RESTORE and HIDE.
         ''' </summary>
         HIDE = 0
         SHOWNORMAL = 1
@@ -80,7 +80,7 @@ Public Class OSKWindows
         If hwnd <> 0 Then
             ' Restore also redisplays a window hidden by Close, so a hidden keyboard is reused
             ' rather than a second one started.
-            ShowWindow(hwnd, 9)
+            ShowWindow(hwnd, SW.RESTORE)
         Else
             ' The path is rooted on the current drive, and Shell returns without waiting for
             ' the new process.
@@ -97,7 +97,7 @@ Public Class OSKWindows
     Public Overrides Sub Close()
         Dim hwnd As Integer = FindWindow(Nothing, OSKTitle)
         ' Hiding leaves the process running, which is what lets Open find it again by title.
-        If hwnd <> 0 Then ShowWindow(hwnd, 0)
+        If hwnd <> 0 Then ShowWindow(hwnd, SW.HIDE)
     End Sub
 
 End Class

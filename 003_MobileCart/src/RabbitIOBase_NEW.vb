@@ -34,7 +34,7 @@ Public Class RabbitIOBase_NEW
     ''' <remarks></remarks>
     Public Sub Connect(ByVal Host As String)
         ' Start RENTAVIK protocol with the initiator role
-        RentavikSession = RENTAVIK.Session.CreateInitiator(Host, 14220)
+        RentavikSession = RENTAVIK.Session.CreateInitiator(Host, RENTAVIK.Session.DefaultPort)
         RentavikSession.Start()
         ' The interface app is the only channel, so start it
         AppChannel = RentavikSession.StartChannel()

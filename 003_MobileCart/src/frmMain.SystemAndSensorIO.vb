@@ -99,7 +99,7 @@ Partial Public Class frmMain
 
     Private Sub SetupSensorIOBox()
         '' Creates I/O communication
-        myG400IO = New G400_IO(My.Settings.SensorIOIPAddress, 14220)
+        myG400IO = New G400_IO(My.Settings.SensorIOIPAddress, RENTAVIK.Session.DefaultPort)
 
         AddHandler myG400IO.ConnectionStatusChanged, AddressOf OnIOControlConnectionStatusChanged
         AddHandler myG400IO.InputChanged, AddressOf OnIOInputChanged
@@ -162,8 +162,6 @@ Partial Public Class frmMain
         If Me.InvokeRequired Then
             Me.BeginInvoke(New IOControl.InputChangedDelegate(AddressOf OnIOInputChanged), sender, e)
         Else
-            Dim index As Integer = e.Index
-
             UpdateAppStateIOStatus(e)
         End If
     End Sub
