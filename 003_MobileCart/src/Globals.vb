@@ -470,7 +470,7 @@ Public Module Globals
             Get
                 ' Only failures count, so a pallet with no tags, or with tags still
                 ' unprocessed or writing, reports True.
-                Return CBool(NumWriteFailedTags = 0)
+                Return NumWriteFailedTags = 0
             End Get
         End Property
 

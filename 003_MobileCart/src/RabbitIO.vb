@@ -130,7 +130,6 @@ Public Class RabbitIOBase_OLD
     End Sub
 
     Private Sub HandleResponse(ByVal response As String)
-        Dim ts As DateTime = DateTime.Now
         Dim xml As New XmlDocument
         ' Malformed text throws here and is logged by m_Client_DataReceived.
         xml.LoadXml(response)

@@ -220,7 +220,7 @@ Public Class ReaderControl
     End Function 'Inventory
 
     Public Function InventoryWithHaltOnEPCPC(ByVal Value As UShort, ByVal Compare As Byte) As Boolean
-        Return mSpeedway.InventoryWithHaltFilterA(CByte(1), CInt(1), UShort.MaxValue, Value, Compare)
+        Return mSpeedway.InventoryWithHaltFilterA(CByte(1), 1, UShort.MaxValue, Value, Compare)
     End Function
 
     Public Function GetNextInventoryNtf() As InventoryNtf
@@ -527,8 +527,8 @@ Public Class ReaderControl
                                     ' EPCOffset 2, 6 words and ErrorRowAddress 4, 2 words are
                                     ' skipped, the last 4 words are shifted to the front, and
                                     ' OldLength is 4.
-                                    Dim OldLength As Integer = EPCData.Length - CUShort(TagWrite_Ntf.ErrorRowAddress - EPCOffset)
-                                    Array.ConstrainedCopy(EPCData, CUShort(TagWrite_Ntf.ErrorRowAddress - EPCOffset), EPCData, 0, OldLength)
+                                    Dim OldLength As Integer = EPCData.Length - (TagWrite_Ntf.ErrorRowAddress - EPCOffset)
+                                    Array.ConstrainedCopy(EPCData, TagWrite_Ntf.ErrorRowAddress - EPCOffset, EPCData, 0, OldLength)
                                     Array.Resize(EPCData, OldLength)
                                     ' The next attempt writes only the rows from the failing one
                                     ' on, leaving the rows already written unchanged.

@@ -69,8 +69,7 @@ Partial Public Class frmMain
                 mTagCount += 1
                 ' Remaining is expected minus scanned, e.g. 10 expected and 3 scanned gives 7. It
                 ' goes negative on over-scan.
-                Dim iRemaining As Integer = CInt(Val(txtQuantityExpected.Text)) - mTagCount
-                TagsRemaining = iRemaining
+                TagsRemaining = CInt(Val(txtQuantityExpected.Text)) - mTagCount
                 lblRemaining.Text = TagsRemaining.ToString
                 TempScanned += 1
                 ' Assumes a product is selected. StartOrder only checks that the product text is
@@ -124,8 +123,7 @@ Partial Public Class frmMain
                 Exit Sub
             Else
                 mTagCount += 1
-                Dim iRemaining As Integer = CInt(Val(txtQuantityExpected.Text)) - mTagCount
-                TagsRemaining = iRemaining
+                TagsRemaining = CInt(Val(txtQuantityExpected.Text)) - mTagCount
                 lblRemaining.Text = TagsRemaining.ToString
                 TempScanned += 1
                 tagItem = New ListViewItem(InitValue)
@@ -249,8 +247,7 @@ Partial Public Class frmMain
                     If txtQuantityExpected.Text = "Trying Evvinex..." And bQuantityEdited = False Then
                         txtQuantityExpected.Text = "DEVINEUK"
                     End If
-                    Dim iRemaining As Integer = CInt(Val(txtQuantityExpected.Text)) - mTagCount
-                    TagsRemaining = iRemaining
+                    TagsRemaining = CInt(Val(txtQuantityExpected.Text)) - mTagCount
                     lblRemaining.Text = TagsRemaining.ToString
                 Else
                     ReadSingleTagAmazonToolStripMenuItem.Enabled = True
@@ -258,8 +255,7 @@ Partial Public Class frmMain
                     If txtQuantityExpected.Text = "DEVINEUK" And bQuantityEdited = False Then
                         txtQuantityExpected.Text = "Trying Evvinex..."
                     End If
-                    Dim iRemaining As Integer = CInt(Val(txtQuantityExpected.Text)) - mTagCount
-                    TagsRemaining = iRemaining
+                    TagsRemaining = CInt(Val(txtQuantityExpected.Text)) - mTagCount
                     lblRemaining.Text = TagsRemaining.ToString
                 End If
                 ' Reading starts at once only when SensorActive is set. Otherwise the order waits in the
@@ -541,10 +537,8 @@ Partial Public Class frmMain
     ''' handle enter/leave commands
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub SetStatusPresentation(ByVal InitValue As SystemManager.SysState)
-        Dim value As SystemManager.SysState = InitValue
-
-        Select Case value
+    Private Sub SetStatusPresentation(ByVal NewState As SystemManager.SysState)
+        Select Case NewState
             Case SystemManager.SysState.Scanning
                 lblStatusMessage.Text = "SCANNING" + If(bAmazonOrder, " Amazon", " Devinewell")
                 pnlStatusHolder.BackColor = Color.LimeGreen

@@ -130,8 +130,7 @@ Partial Public Class frmMain
         Dim tag_entry_date As String = ""
 
         Try
-            Dim currentRecord As New ProductRecordStub
-            currentRecord = cboProduct.SelectedItem
+            Dim currentRecord As ProductRecordStub = cboProduct.SelectedItem
             Dim uri As String
             'Insert a "container record" with data from the main screen
             tag_entry_date = Format(Now(), "yyyy-MM-dd HH:mm:ss")
