@@ -1350,8 +1350,8 @@ Namespace RFID.Impinj
                     End If
                 End If
 
-            Catch sex As SocketException
-                AppLogger.LogMsg(LogLevel.Critical, "Speedway exception: {0}", sex)
+            Catch sockEx As SocketException
+                AppLogger.LogMsg(LogLevel.Critical, "Speedway exception: {0}", sockEx)
 
 
             Catch ex As Exception

@@ -725,15 +725,15 @@ Namespace RFID.KSW
 
 #Region "Member Variables"
 
-            Private zowBlock04 As UInt32
-            Private zowBlock05 As UInt32
-            Private zowBlock06 As UInt32
-            Private zowBlock07 As UInt32
-            Private zowBlock08 As UInt32
-            Private zowBlock09 As UInt32
-            Private zowBlock0A As UInt32
-            Private zowBlock0B As UInt32
-            Private zowBlock0C As UInt32
+            Private mBlock04 As UInt32
+            Private mBlock05 As UInt32
+            Private mBlock06 As UInt32
+            Private mBlock07 As UInt32
+            Private mBlock08 As UInt32
+            Private mBlock09 As UInt32
+            Private mBlock0A As UInt32
+            Private mBlock0B As UInt32
+            Private mBlock0C As UInt32
 
 #End Region
 
@@ -750,15 +750,15 @@ Namespace RFID.KSW
                            Block0A As UInt32, _
                            Block0B As UInt32, _
                            Block0C As UInt32)
-                zowBlock04 = Block04
-                zowBlock05 = Block05
-                zowBlock06 = Block06
-                zowBlock07 = Block07
-                zowBlock08 = Block08
-                zowBlock09 = Block09
-                zowBlock0A = Block0A
-                zowBlock0B = Block0B
-                zowBlock0C = Block0C
+                mBlock04 = Block04
+                mBlock05 = Block05
+                mBlock06 = Block06
+                mBlock07 = Block07
+                mBlock08 = Block08
+                mBlock09 = Block09
+                mBlock0A = Block0A
+                mBlock0B = Block0B
+                mBlock0C = Block0C
 
             End Sub
             ''' <summary>
@@ -804,7 +804,7 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowBlock04, 31, 0)
+                    tmpBitSet.SetBits(mBlock04, 31, 0)
 
                     Return tmpBitSet
 
@@ -812,7 +812,7 @@ Namespace RFID.KSW
                 Set(value As BitSet)
 
                     ' Only bits 31-0 of the assigned set are kept.
-                    zowBlock04 = CUInt(value.GetBits(31, 0))
+                    mBlock04 = CUInt(value.GetBits(31, 0))
 
                 End Set
             End Property
@@ -821,14 +821,14 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowBlock05, 31, 0)
+                    tmpBitSet.SetBits(mBlock05, 31, 0)
 
                     Return tmpBitSet
 
                 End Get
                 Set(value As BitSet)
 
-                    zowBlock05 = CUInt(value.GetBits(31, 0))
+                    mBlock05 = CUInt(value.GetBits(31, 0))
 
                 End Set
             End Property
@@ -837,14 +837,14 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowBlock06, 31, 0)
+                    tmpBitSet.SetBits(mBlock06, 31, 0)
 
                     Return tmpBitSet
 
                 End Get
                 Set(value As BitSet)
 
-                    zowBlock06 = CUInt(value.GetBits(31, 0))
+                    mBlock06 = CUInt(value.GetBits(31, 0))
 
                 End Set
             End Property
@@ -856,7 +856,7 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowBlock07, 31, 0)
+                    tmpBitSet.SetBits(mBlock07, 31, 0)
 
                     Return tmpBitSet
 
@@ -867,14 +867,14 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowBlock08, 31, 0)
+                    tmpBitSet.SetBits(mBlock08, 31, 0)
 
                     Return tmpBitSet
 
                 End Get
                 Set(value As BitSet)
 
-                    zowBlock08 = CUInt(value.GetBits(31, 0))
+                    mBlock08 = CUInt(value.GetBits(31, 0))
 
                 End Set
             End Property
@@ -883,14 +883,14 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowBlock09, 31, 0)
+                    tmpBitSet.SetBits(mBlock09, 31, 0)
 
                     Return tmpBitSet
 
                 End Get
                 Set(value As BitSet)
 
-                    zowBlock09 = CUInt(value.GetBits(31, 0))
+                    mBlock09 = CUInt(value.GetBits(31, 0))
 
                 End Set
             End Property
@@ -899,14 +899,14 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowBlock0A, 31, 0)
+                    tmpBitSet.SetBits(mBlock0A, 31, 0)
 
                     Return tmpBitSet
 
                 End Get
                 Set(value As BitSet)
 
-                    zowBlock0A = CUInt(value.GetBits(31, 0))
+                    mBlock0A = CUInt(value.GetBits(31, 0))
 
                 End Set
             End Property
@@ -915,14 +915,14 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowBlock0B, 31, 0)
+                    tmpBitSet.SetBits(mBlock0B, 31, 0)
 
                     Return tmpBitSet
 
                 End Get
                 Set(value As BitSet)
 
-                    zowBlock0B = CUInt(value.GetBits(31, 0))
+                    mBlock0B = CUInt(value.GetBits(31, 0))
 
                 End Set
             End Property
@@ -934,7 +934,7 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowBlock0C, 31, 0)
+                    tmpBitSet.SetBits(mBlock0C, 31, 0)
 
                     Return tmpBitSet
 
@@ -1025,7 +1025,7 @@ Namespace RFID.KSW
 
                     Dim tmpDate As New Date(1970, 1, 1)
 
-                    tmpDate = tmpDate.AddSeconds(zowBlock08)
+                    tmpDate = tmpDate.AddSeconds(mBlock08)
 
                     Return tmpDate
 
@@ -1191,14 +1191,14 @@ Namespace RFID.KSW
 
                 Dim tSet As New BitSet(8 * 32)
 
-                tSet.SetBits(zowBlock05, 31, 0)
-                tSet.SetBits(zowBlock06, 63, 32)
-                tSet.SetBits(zowBlock07, 95, 64)
-                tSet.SetBits(zowBlock08, 127, 96)
-                tSet.SetBits(zowBlock09, 159, 128)
-                tSet.SetBits(zowBlock0A, 191, 160)
-                tSet.SetBits(zowBlock0B, 223, 192)
-                tSet.SetBits(zowBlock0C, 255, 224)
+                tSet.SetBits(mBlock05, 31, 0)
+                tSet.SetBits(mBlock06, 63, 32)
+                tSet.SetBits(mBlock07, 95, 64)
+                tSet.SetBits(mBlock08, 127, 96)
+                tSet.SetBits(mBlock09, 159, 128)
+                tSet.SetBits(mBlock0A, 191, 160)
+                tSet.SetBits(mBlock0B, 223, 192)
+                tSet.SetBits(mBlock0C, 255, 224)
 
                 Return tSet
 
@@ -1211,14 +1211,14 @@ Namespace RFID.KSW
             ''' </summary>
             Private Sub fromSet(tSet As BitSet)
 
-                zowBlock05 = tSet.GetBits(31, 0)
-                zowBlock06 = tSet.GetBits(63, 32)
-                zowBlock07 = tSet.GetBits(95, 64)
-                zowBlock08 = tSet.GetBits(127, 96)
-                zowBlock09 = tSet.GetBits(159, 128)
-                zowBlock0A = tSet.GetBits(191, 160)
-                zowBlock0B = tSet.GetBits(223, 192)
-                zowBlock0C = tSet.GetBits(255, 224)
+                mBlock05 = tSet.GetBits(31, 0)
+                mBlock06 = tSet.GetBits(63, 32)
+                mBlock07 = tSet.GetBits(95, 64)
+                mBlock08 = tSet.GetBits(127, 96)
+                mBlock09 = tSet.GetBits(159, 128)
+                mBlock0A = tSet.GetBits(191, 160)
+                mBlock0B = tSet.GetBits(223, 192)
+                mBlock0C = tSet.GetBits(255, 224)
 
             End Sub
             Public Overrides Function ToString() As String
@@ -1238,11 +1238,11 @@ Namespace RFID.KSW
 
 #Region "Member Variables"
 
-            Private zowMD1 As Int16
-            Private zowMD2 As Int16
-            Private zowMD3 As Int16
-            Private zowLC As UInt16
-            Private zowLM As LogState.LogMode
+            Private mMD1 As Int16
+            Private mMD2 As Int16
+            Private mMD3 As Int16
+            Private mLC As UInt16
+            Private mLM As LogState.LogMode
 
 #End Region
 
@@ -1276,35 +1276,35 @@ Namespace RFID.KSW
             Public ReadOnly Property MeasurementData1 As Int16
                 Get
 
-                    Return zowMD1
+                    Return mMD1
 
                 End Get
             End Property
             Public ReadOnly Property MeasurementData2 As Int16
                 Get
 
-                    Return zowMD2
+                    Return mMD2
 
                 End Get
             End Property
             Public ReadOnly Property MeasurementData3 As Int16
                 Get
 
-                    Return zowMD3
+                    Return mMD3
 
                 End Get
             End Property
             Public ReadOnly Property LogCounter As UInt16
                 Get
 
-                    Return zowLC
+                    Return mLC
 
                 End Get
             End Property
             Public ReadOnly Property LogMode As LogState.LogMode
                 Get
 
-                    Return zowLM
+                    Return mLM
 
                 End Get
             End Property
@@ -1319,23 +1319,23 @@ Namespace RFID.KSW
 
                 tSet = New BitSet(8 * 4)
 
-                Select Case zowLM
+                Select Case mLM
 
                     Case LogState.LogMode.AllValues
 
-                        tSet.SetBits(CInt(zowMD1), 9, 0)
-                        tSet.SetBits(CInt(zowMD2), 19, 10)
-                        tSet.SetBits(CInt(zowMD3), 29, 20)
+                        tSet.SetBits(CInt(mMD1), 9, 0)
+                        tSet.SetBits(CInt(mMD2), 19, 10)
+                        tSet.SetBits(CInt(mMD3), 29, 20)
 
                     Case LogState.LogMode.OutOfLimits
 
-                        tSet.SetBits(CInt(zowMD1), 9, 0)
+                        tSet.SetBits(CInt(mMD1), 9, 0)
                         tSet.SetBits(0, 15, 10)
-                        tSet.SetBits(CInt(zowLC), 29, 16)
+                        tSet.SetBits(CInt(mLC), 29, 16)
 
                 End Select
 
-                tSet.SetBits(CByte(zowLM), 31, 30)
+                tSet.SetBits(CByte(mLM), 31, 30)
 
                 Return tSet
 
@@ -1346,20 +1346,20 @@ Namespace RFID.KSW
                 ' The 2-bit mode in bits 31-30 decides how the other bits are read. In RFU and
                 ' ExtremumOutOfLimits only the mode is decoded, and every value keeps its default
                 ' of 0.
-                zowLM = tSet.GetBits(31, 30)
+                mLM = tSet.GetBits(31, 30)
 
-                Select Case zowLM
+                Select Case mLM
 
                     Case LogState.LogMode.AllValues
 
-                        zowMD1 = tSet.GetBits(9, 0)
-                        zowMD2 = tSet.GetBits(19, 10)
-                        zowMD3 = tSet.GetBits(29, 20)
+                        mMD1 = tSet.GetBits(9, 0)
+                        mMD2 = tSet.GetBits(19, 10)
+                        mMD3 = tSet.GetBits(29, 20)
 
                     Case LogState.LogMode.OutOfLimits
 
-                        zowMD1 = tSet.GetBits(9, 0)
-                        zowLC = tSet.GetBits(29, 16)
+                        mMD1 = tSet.GetBits(9, 0)
+                        mLC = tSet.GetBits(29, 16)
 
                 End Select
 
@@ -1378,9 +1378,9 @@ Namespace RFID.KSW
 
 #Region "Member Variables"
 
-            Private zowVT As UInt32
-            Private zowBVL As Byte
-            Private zowSF As Byte
+            Private mVT As UInt32
+            Private mBVL As Byte
+            Private mSF As Byte
 
 #End Region
 
@@ -1411,26 +1411,26 @@ Namespace RFID.KSW
 
             Public Property x As UInt32
                 Get
-                    Return zowVT
+                    Return mVT
                 End Get
                 Set(value As UInt32)
-                    zowVT = value
+                    mVT = value
                 End Set
             End Property
             Public Property BatteryVoltageLevel As Byte
                 Get
-                    Return zowBVL
+                    Return mBVL
                 End Get
                 Set(value As Byte)
-                    zowBVL = value
+                    mBVL = value
                 End Set
             End Property
             Public Property StartFlag As Byte
                 Get
-                    Return zowSF
+                    Return mSF
                 End Get
                 Set(value As Byte)
-                    zowSF = value
+                    mSF = value
                 End Set
             End Property
 
@@ -1438,9 +1438,9 @@ Namespace RFID.KSW
 
                 Dim tSet As New BitSet(8 * 4)
 
-                tSet.SetBits(zowVT, 24, 0)
-                tSet.SetBits(zowBVL, 30, 25)
-                tSet.SetBits(zowSF, 31, 31)
+                tSet.SetBits(mVT, 24, 0)
+                tSet.SetBits(mBVL, 30, 25)
+                tSet.SetBits(mSF, 31, 31)
 
                 Return tSet
 
@@ -1448,9 +1448,9 @@ Namespace RFID.KSW
             End Function
             Private Sub fromSet(tSet As BitSet)
 
-                zowVT = tSet.GetBits(24, 0)
-                zowBVL = tSet.GetBits(30, 25)
-                zowSF = tSet.GetBits(31, 31)
+                mVT = tSet.GetBits(24, 0)
+                mBVL = tSet.GetBits(30, 25)
+                mSF = tSet.GetBits(31, 31)
 
 
             End Sub
@@ -1468,12 +1468,12 @@ Namespace RFID.KSW
 
 #Region "Member Variables"
 
-            Private zowCR As Byte
-            Private zowTSVal As Byte
-            Private zowNUB As Byte
-            Private zowTTP As Short
-            Private zowSFTTP As Byte
-            Private zowOS As Byte
+            Private mCR As Byte
+            Private mTSVal As Byte
+            Private mNUB As Byte
+            Private mTTP As Short
+            Private mSFTTP As Byte
+            Private mOS As Byte
 
 #End Region
 
@@ -1505,72 +1505,72 @@ Namespace RFID.KSW
             Public Property ChipRevision As Byte
                 Get
 
-                    Return zowCR
+                    Return mCR
 
                 End Get
                 Set(value As Byte)
 
-                    zowCR = value
+                    mCR = value
 
                 End Set
             End Property
             Public Property TimerSyncValue As Byte
                 Get
 
-                    Return zowTSVal
+                    Return mTSVal
 
                 End Get
                 Set(value As Byte)
 
-                    zowTSVal = value
+                    mTSVal = value
 
                 End Set
             End Property
             Public Property NumberUserBlocks As Byte
                 Get
 
-                    Return zowNUB
+                    Return mNUB
 
                 End Get
                 Set(value As Byte)
 
-                    zowNUB = value
+                    mNUB = value
 
                 End Set
             End Property
             Public Property TTPValue As Short
                 Get
 
-                    Return zowTTP
+                    Return mTTP
 
                 End Get
                 Set(value As Short)
 
-                    zowTTP = value
+                    mTTP = value
 
                 End Set
             End Property
             Public Property TTPSignFlag As Byte
                 Get
 
-                    Return zowSFTTP
+                    Return mSFTTP
 
                 End Get
                 Set(value As Byte)
 
-                    zowSFTTP = value
+                    mSFTTP = value
 
                 End Set
             End Property
             Public Property OutputState As Byte
                 Get
 
-                    Return zowOS
+                    Return mOS
 
                 End Get
                 Set(value As Byte)
 
-                    zowOS = value
+                    mOS = value
 
                 End Set
             End Property
@@ -1581,26 +1581,26 @@ Namespace RFID.KSW
 
                 tSet = New BitSet(8 * 8)
 
-                tSet.SetBits(zowCR, 7, 0)
-                tSet.SetBits(zowTSVal, 11, 8)
-                tSet.SetBits(zowNUB, 39, 32)
-                tSet.SetBits(CInt(zowTTP), 54, 40)
-                tSet.SetBits(zowSFTTP, 55, 55)
-                tSet.SetBits(zowOS, 56, 56)
+                tSet.SetBits(mCR, 7, 0)
+                tSet.SetBits(mTSVal, 11, 8)
+                tSet.SetBits(mNUB, 39, 32)
+                tSet.SetBits(CInt(mTTP), 54, 40)
+                tSet.SetBits(mSFTTP, 55, 55)
+                tSet.SetBits(mOS, 56, 56)
 
                 Return tSet
 
             End Function
             Private Sub fromSet(tSet As BitSet)
 
-                zowCR = tSet.GetBits(7, 0)
-                zowTSVal = tSet.GetBits(11, 8)
-                zowNUB = tSet.GetBits(39, 32)
+                mCR = tSet.GetBits(7, 0)
+                mTSVal = tSet.GetBits(11, 8)
+                mNUB = tSet.GetBits(39, 32)
                 ' A 15-bit field always lands in 0-32767, so it never comes out negative here. Its
                 ' sign is kept apart in TTPSignFlag and is not applied to TTPValue.
-                zowTTP = tSet.GetBits(54, 40)
-                zowSFTTP = tSet.GetBits(55, 55)
-                zowOS = tSet.GetBits(56, 56)
+                mTTP = tSet.GetBits(54, 40)
+                mSFTTP = tSet.GetBits(55, 55)
+                mOS = tSet.GetBits(56, 56)
 
             End Sub
 
@@ -1612,9 +1612,9 @@ Namespace RFID.KSW
 
 #Region "Member Variables"
 
-            Private zowPD1 As UInt32
-            Private zowPD2 As UInt32
-            Private zowPD3 As UInt32
+            Private mPD1 As UInt32
+            Private mPD2 As UInt32
+            Private mPD3 As UInt32
 
 #End Region
 
@@ -1633,14 +1633,14 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowPD1, 31, 0)
+                    tmpBitSet.SetBits(mPD1, 31, 0)
 
                     Return tmpBitSet
 
                 End Get
                 Set(value As BitSet)
 
-                    zowPD1 = CUInt(value.GetBits(31, 0))
+                    mPD1 = CUInt(value.GetBits(31, 0))
 
                 End Set
             End Property
@@ -1649,14 +1649,14 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowPD2, 31, 0)
+                    tmpBitSet.SetBits(mPD2, 31, 0)
 
                     Return tmpBitSet
 
                 End Get
                 Set(value As BitSet)
 
-                    zowPD2 = CUInt(value.GetBits(31, 0))
+                    mPD2 = CUInt(value.GetBits(31, 0))
 
                 End Set
             End Property
@@ -1665,14 +1665,14 @@ Namespace RFID.KSW
 
                     Dim tmpBitSet As New BitSet(32)
 
-                    tmpBitSet.SetBits(zowPD3, 31, 0)
+                    tmpBitSet.SetBits(mPD3, 31, 0)
 
                     Return tmpBitSet
 
                 End Get
                 Set(value As BitSet)
 
-                    zowPD3 = CUInt(value.GetBits(31, 0))
+                    mPD3 = CUInt(value.GetBits(31, 0))
 
                 End Set
             End Property
@@ -1697,9 +1697,9 @@ Namespace RFID.KSW
             Private Function toSet() As BitSet
 
                 Dim tSet As New BitSet(8 * 32)
-                tSet.SetBits(zowPD1, 95, 64)
-                tSet.SetBits(zowPD2, 63, 32)
-                tSet.SetBits(zowPD3, 31, 0)
+                tSet.SetBits(mPD1, 95, 64)
+                tSet.SetBits(mPD2, 63, 32)
+                tSet.SetBits(mPD3, 31, 0)
 
                 Return tSet
 
@@ -1707,9 +1707,9 @@ Namespace RFID.KSW
             End Function
             Private Sub fromSet(tSet As BitSet)
 
-                zowPD1 = tSet.GetBits(95, 64)
-                zowPD2 = tSet.GetBits(63, 32)
-                zowPD3 = tSet.GetBits(31, 0)
+                mPD1 = tSet.GetBits(95, 64)
+                mPD2 = tSet.GetBits(63, 32)
+                mPD3 = tSet.GetBits(31, 0)
 
             End Sub
 

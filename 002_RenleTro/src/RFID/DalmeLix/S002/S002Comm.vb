@@ -767,14 +767,14 @@ Namespace RFID.DalmeLix.S002
         End Function
 
         Public Function ISOReadMultipleBlocks(ByVal FirstBlock As Byte, ByVal NumBlocks As Byte, ByRef BlockData As Byte(), ByVal BlockSize As Byte) As Boolean
-            Return ExtTx71IVF(0, FirstBlock, NumBlocks, BlockData, BlockSize, False)
+            Return ISOReadMultipleBlocksCore(0, FirstBlock, NumBlocks, BlockData, BlockSize, False)
         End Function
 
         Public Function ISOReadMultipleBlocks(ByVal UID As ULong, ByVal FirstBlock As Byte, ByVal NumBlocks As Byte, ByRef BlockData As Byte(), ByVal BlockSize As Byte) As Boolean
-            Return ExtTx71IVF(UID, FirstBlock, NumBlocks, BlockData, BlockSize, True)
+            Return ISOReadMultipleBlocksCore(UID, FirstBlock, NumBlocks, BlockData, BlockSize, True)
         End Function
 
-        Private Function ExtTx71IVF(ByVal UID As ULong, ByVal FirstBlock As Byte, ByVal NumBlocks As Byte, ByRef BlockData As Byte(), ByVal BlockSize As Byte, ByVal Addressed As Boolean) As Boolean
+        Private Function ISOReadMultipleBlocksCore(ByVal UID As ULong, ByVal FirstBlock As Byte, ByVal NumBlocks As Byte, ByRef BlockData As Byte(), ByVal BlockSize As Byte, ByVal Addressed As Boolean) As Boolean
             Dim bResult As Boolean
 
             bResult = False
@@ -900,7 +900,7 @@ Namespace RFID.DalmeLix.S002
             Return bResult
         End Function
 
-        Private Function ExtTx78IVF(ByVal UID As ULong, ByVal FirstBlock As Byte, ByVal NumBlocks As Byte, ByVal BlockData As Byte(), ByVal WriteOptionFlag As Boolean, ByVal BlockSize As Byte) As Boolean
+        Private Function ISOWriteMultipleBlocksCore(ByVal UID As ULong, ByVal FirstBlock As Byte, ByVal NumBlocks As Byte, ByVal BlockData As Byte(), ByVal WriteOptionFlag As Boolean, ByVal BlockSize As Byte) As Boolean
             Dim bResult As Boolean
 
             Dim oISOCmd As New ISO15693Command((ISO15693.RequestFlags.OptionFlagSet + _

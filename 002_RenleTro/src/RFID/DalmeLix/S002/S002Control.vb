@@ -259,7 +259,7 @@ Namespace RFID.DalmeLix.S002
                     End If
 
                 Case ControlCommands.GetReaderStatus
-                    ATS_IO_Update()
+                    RefreshReaderInfo()
 
                 Case ControlCommands.ReadTagData
                 Case ControlCommands.WriteTagData
@@ -545,7 +545,7 @@ Namespace RFID.DalmeLix.S002
         ''' Updates the reader information to track the version and serial number of the S0xx reader.
         ''' </summary>
         ''' <remarks></remarks>
-        Private Sub ATS_IO_Update()
+        Private Sub RefreshReaderInfo()
 
             ' S0xx staus and relay status
             If Not ReaderCom.UpdateReaderInfo() Then
