@@ -147,7 +147,7 @@ Public Class GRAI96
             Return m_FilterValue
         End Get
         Set(ByVal value As Byte)
-            If value > &H7 Then
+            If value > MAX_FILTER_VALUE Then
                 Throw New ArgumentOutOfRangeException("FilterValue", value, "Invalid Filter value (0-7)")
             End If
             m_FilterValue = value
@@ -160,7 +160,7 @@ Public Class GRAI96
         End Get
         Set(ByVal value As Byte)
             ' Keeps the map index within 0..6.
-            If value > 6UI Then
+            If value > MAX_PARTITION_VALUE Then
                 Throw New ArgumentOutOfRangeException("PartitionValue", value, "Invalid Partition value (0-6)")
             End If
             ' The new partition is checked against the values already stored. Both the prefix and
@@ -349,8 +349,8 @@ Public Class GRAI96
     End Function
 
     Friend Sub FromBitSet(ByVal Bits As Utility.BitSet)
-        ' &H33 is HEADER_BYTE. Any other header is rejected before any field is set.
-        If Bits.GetBits(95, 88) <> &H33 Then
+        ' Any other header is rejected before any field is set.
+        If Bits.GetBits(95, 88) <> HEADER_BYTE Then
             Throw New ArgumentException("Invalid EPC header")
         End If
         FilterValue = CByte(Bits.GetBits(87, 85))
@@ -374,8 +374,8 @@ Public Class GRAI96
 
     Friend Shared Function EPCHasCompanyPrefix(ByVal PartitionValue As Byte) As ULong
         ' Partitions above 6 are clamped to 6 so the map index stays valid.
-        If PartitionValue > &H6 Then
-            PartitionValue = &H6
+        If PartitionValue > MAX_PARTITION_VALUE Then
+            PartitionValue = MAX_PARTITION_VALUE
         End If
         Dim Bits As Integer = CompanyPrefixNumBitsMap(PartitionValue)
         Return (1UL << Bits) - 1UL
@@ -383,7 +383,7 @@ Public Class GRAI96
 
     Friend Shared Function EPCHasAssetType(ByVal PartitionValue As Byte) As ULong
         ' Here partitions above 6 map to 0, which also keeps the index valid.
-        If PartitionValue > &H6 Then
+        If PartitionValue > MAX_PARTITION_VALUE Then
             PartitionValue = &H0
         End If
         Dim Bits As Integer = NUM_BITS_CompanyPrefixAndAssetType - CompanyPrefixNumBitsMap(PartitionValue)

@@ -114,7 +114,7 @@ Namespace RFID.EPCglobal
         ''' Partitions above 6 are clamped to 6, the narrowest 20-bit prefix, before indexing.
         ''' </summary>
         Friend Shared Function CalcMaxCompanyPrefixValue(ByVal partitionValue As Byte) As ULong
-            If partitionValue > 6 Then partitionValue = 6
+            If partitionValue > MAX_PARTITION_VALUE Then partitionValue = MAX_PARTITION_VALUE
             Dim numBits As Integer = s_CompanyPrefixNumBits(partitionValue)
             Return CULng((1UL << numBits) - 1UL)
         End Function
@@ -124,7 +124,7 @@ Namespace RFID.EPCglobal
         ''' gives 58 - 20 = 38 bits, a maximum of 274877906943.
         ''' </summary>
         Friend Shared Function CalcMaxSerialReferenceValue(ByVal partitionValue As Byte) As ULong
-            If partitionValue > 6 Then partitionValue = 0
+            If partitionValue > MAX_PARTITION_VALUE Then partitionValue = 0
             Dim numBits As Integer = TOTAL_NUMERIC_CHARACTERS - s_CompanyPrefixNumBits(partitionValue)
             Return CULng((1UL << numBits) - 1UL)
         End Function
