@@ -329,7 +329,7 @@ Public Class BitSet
     'Note that Flip will also set bits for unused trailing bits in aBytes(last) when converted to one's complement (those bits should remain unset).
     'To combat this, calculate what the last byte should be (get mask for number of valid bits) and then 'and' (mask) after one-complement operations.
     For i As Integer = 0 To (Me.aBytes.Length - 2)
-      Me.aBytes(i) = CByte(&HFF)
+      Me.aBytes(i) = &HFF
     Next i
 
     Dim mask As Byte = CByte(1 << (Me.aSize Mod 8 And 7)) 'Calculate size and only the trailing bits so changes in source don't impact this too much

@@ -40,7 +40,7 @@ Namespace RFID.EPCglobal
         ''' <summary>Minimum allowed value for the Serial Reference field. (Inclusive)</summary>
         Public Const MIN_SERIAL_NUMBER As ULong = 0
         ''' <summary>Maximum allowed value for the Serial Reference field. (Inclusive)</summary>
-        Public Const MAX_SERIAL_NUMBER As ULong = CULng(&H3FFFFFFFFFUL)
+        Public Const MAX_SERIAL_NUMBER As ULong = &H3FFFFFFFFFUL
 
 #End Region
 
@@ -116,7 +116,7 @@ Namespace RFID.EPCglobal
         Friend Shared Function CalcMaxCompanyPrefixValue(ByVal partitionValue As Byte) As ULong
             If partitionValue > MAX_PARTITION_VALUE Then partitionValue = MAX_PARTITION_VALUE
             Dim numBits As Integer = s_CompanyPrefixNumBits(partitionValue)
-            Return CULng((1UL << numBits) - 1UL)
+            Return (1UL << numBits) - 1UL
         End Function
 
         ''' <summary>
@@ -126,7 +126,7 @@ Namespace RFID.EPCglobal
         Friend Shared Function CalcMaxSerialReferenceValue(ByVal partitionValue As Byte) As ULong
             If partitionValue > MAX_PARTITION_VALUE Then partitionValue = 0
             Dim numBits As Integer = TOTAL_NUMERIC_CHARACTERS - s_CompanyPrefixNumBits(partitionValue)
-            Return CULng((1UL << numBits) - 1UL)
+            Return (1UL << numBits) - 1UL
         End Function
 
 #End Region

@@ -55,8 +55,7 @@ Namespace RFID.DalmeLix.Px
         ''' <remarks></remarks>
         Public Property CmdId() As CommandId
             Get
-                Dim temp As CommandId = mFrameId
-                Return temp
+                Return mFrameId
             End Get
             Set(ByVal value As CommandId)
                 ' PxResponse.Failed treats an ID above 0x7F as an error, so a command ID must stay
@@ -124,8 +123,7 @@ Namespace RFID.DalmeLix.Px
         Public Property CmdId() As CommandId
             Get
                 ' CmdId and ErrId read the same byte; Failed tells which reading applies.
-                Dim temp As CommandId = mFrameId
-                Return temp
+                Return mFrameId
             End Get
             Set(ByVal value As CommandId)
             End Set
@@ -139,8 +137,7 @@ Namespace RFID.DalmeLix.Px
         ''' <remarks></remarks>
         Public Property ErrId() As ErrorId
             Get
-                Dim temp As ErrorId = mFrameId
-                Return temp
+                Return mFrameId
             End Get
             Set(ByVal value As ErrorId)
                 mFrameId = value

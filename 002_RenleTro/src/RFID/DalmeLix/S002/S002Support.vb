@@ -112,7 +112,7 @@ Public Module S002Support
         Dim str As String
         ' A byte with no matching CommandId member gives its decimal digits here (e.g. "200"), so
         ' no "SUP" test applies to it.
-        str = CType(CType(CmdId, S002.CommandId), S002.CommandId).ToString
+        str = CType(CmdId, S002.CommandId).ToString
         ' Enum.ToString picks an arbitrary name when several members share a value, so an alias
         ' carrying "SUP" may come back. This check is case-sensitive.
         If str.Contains("SUP") Then   '  _SUP
