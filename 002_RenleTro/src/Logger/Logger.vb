@@ -377,7 +377,7 @@ End Class
             ' If the lookup or registration fails, the exception is swallowed and the previous
             ' source stays in place.
             If Not EventLog.SourceExists(Source) _
-            Then EventLog.CreateEventSource(Source, "Application")
+            Then EventLog.CreateEventSource(Source, DEFAULT_SYSTEM_EVENT_LOG_NAME)
 
             mEventLog.Source = Source
         Catch ex As Exception

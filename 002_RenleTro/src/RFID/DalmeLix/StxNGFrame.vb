@@ -193,7 +193,7 @@ Public Class StxNGFrame
 			Return Nothing
 		End If
 
-		If Bytes.Length < 7 Then
+		If Bytes.Length < MIN_FRAME_LENGTH Then
 			Return Nothing
 		End If
 

@@ -1306,19 +1306,19 @@ Namespace RFID.DalmeLix.Px
     Private Function IsTagTypeSupported(t As TagType) As Boolean
       Select Case t
         Case TagType.C210, TagType.C240
-          If Me.mReaderId.Identification <> "LF12040" Then
+          If Me.mReaderId.Identification <> FIRMWARE_LF12040 Then
             Return False
           Else
 
           End If
         Case TagType.C220, TagType.C320 'C220 or C320
-          If Me.mReaderId.Identification <> "LF12041" Then
+          If Me.mReaderId.Identification <> FIRMWARE_LF12041 Then
             Return False
           Else
 
           End If
         Case TagType.C270
-          If Me.mReaderId.Identification = "LF12041" Then
+          If Me.mReaderId.Identification = FIRMWARE_LF12041 Then
             Return False
           Else
 

@@ -66,7 +66,7 @@ Namespace RFID.DalmeLix.S004
         ''' </summary>
         ''' <param name="ComPort">A string that specifies the port to connect to; USB connections on
         ''' PCs can be specified by COM1 - COM255</param>
-        Public Sub Connect(ByVal ComPort As String, Optional BaudRate As Integer = 115200)
+        Public Sub Connect(ByVal ComPort As String, Optional BaudRate As Integer = DEFAULT_BAUD_RATE)
             ' Always uses 8 data bits, no parity and one stop bit; only the baud rate can be
             ' chosen.
             RS232.ConnectSerial(ComPort, BaudRate, IO.Ports.Parity.None, 8, IO.Ports.StopBits.One)
