@@ -26,7 +26,7 @@ Namespace RFID.DalmeLix.S004
         Private MostRecentExecutionTime As Long
 
         'last error code
-        Private s_LastStatusCode As Byte
+        Private mLastStatusCode As Byte
 
         ''' <summary>
         ''' ReaderID is a value type, so CurrentReaderID is never Nothing itself. Assigning New
@@ -206,7 +206,7 @@ Namespace RFID.DalmeLix.S004
 
                 'Check for error
                 If Response.isError Then
-                    s_LastStatusCode = Response.ErrId
+                    mLastStatusCode = Response.ErrId
                     Exit Function
                 End If
 
@@ -291,7 +291,7 @@ Namespace RFID.DalmeLix.S004
                         Result = True
                     Else
                         'set last status code to the 15693 status
-                        s_LastStatusCode = S004Response.Data(0)(0)
+                        mLastStatusCode = S004Response.Data(0)(0)
                     End If
                 Else
                     'No S004 data to return is OK only when no reply was awaited
@@ -347,7 +347,7 @@ Namespace RFID.DalmeLix.S004
             If SendCommand(Cmd, Response) Then
                 If Response.isError Then
                     'No tags responded
-                    s_LastStatusCode = Response.ErrId
+                    mLastStatusCode = Response.ErrId
                 ElseIf Response.Data IsNot Nothing AndAlso Response.Data.Count > 0 Then
                     ' Only the low four bits of the first byte decide success, so 0x10 is accepted
                     ' and 0x01 is skipped. An accepted object needs at least 11 bytes: status,
@@ -420,7 +420,7 @@ Namespace RFID.DalmeLix.S004
             If ISOCmdExec(S004ISO15693CommandFlags.WaitReply, ISOCmd, Response) Then
                 If Response.IsError Then
                     'No tags responded
-                    s_LastStatusCode = Response.ErrId
+                    mLastStatusCode = Response.ErrId
                 Else
                     ' ISOTagInfo is assigned only on success. On failure the caller's value is
                     ' kept.
@@ -527,7 +527,7 @@ Namespace RFID.DalmeLix.S004
             If ISOCmdExec(S004ISO15693CommandFlags.WaitReply, ISOCmd, Response) Then
                 If Response.IsError Then
                     'read was unsuccessful
-                    s_LastStatusCode = Response.ErrId
+                    mLastStatusCode = Response.ErrId
                 Else
                     ' The reply must be exactly six bytes longer than the block count, and the
                     ' status bytes follow those six. For example, 4 blocks need a 10-byte reply
@@ -630,7 +630,7 @@ Namespace RFID.DalmeLix.S004
             If ISOCmdExec(S004ISO15693CommandFlags.WaitReply Or _
                        S004ISO15693CommandFlags.WriteRequest, S004Cmd, S004Rsp) Then
                 If S004Rsp.IsError Then
-                    s_LastStatusCode = S004Rsp.ErrId
+                    mLastStatusCode = S004Rsp.ErrId
                 Else
                     Result = True
                 End If
@@ -715,7 +715,7 @@ Namespace RFID.DalmeLix.S004
 
             If ISOCmdExec(S004ISO15693CommandFlags.WaitReply, S004Cmd, S004Rsp) Then
                 If S004Rsp.IsError Then
-                    s_LastStatusCode = S004Rsp.ErrId
+                    mLastStatusCode = S004Rsp.ErrId
                 ElseIf S004Rsp.Data IsNot Nothing Then
                     ' The reply must be exactly BlockSize bytes. Any other length returns False
                     ' with BlockData left Nothing.
@@ -840,7 +840,7 @@ Namespace RFID.DalmeLix.S004
             If ISOCmdExec(S004ISO15693CommandFlags.WaitReply, S004Cmd, S004Rsp) Then
                 If S004Rsp.IsError Then
                     'read was unsuccessful
-                    s_LastStatusCode = S004Rsp.ErrId
+                    mLastStatusCode = S004Rsp.ErrId
                 ElseIf S004Rsp.Data IsNot Nothing Then
                     ' NumBlocks is capped at 72 \ BlockSize, so the Byte product NumBlocks *
                     ' BlockSize stays within 72. For example, 9 blocks of 8 bytes must return
@@ -957,7 +957,7 @@ Namespace RFID.DalmeLix.S004
             If ISOCmdExec(S004ISO15693CommandFlags.WaitReply Or _
                        S004ISO15693CommandFlags.WriteRequest, S004Cmd, S004Rsp) Then
                 If S004Rsp.IsError Then
-                    s_LastStatusCode = S004Rsp.ErrId
+                    mLastStatusCode = S004Rsp.ErrId
                 Else
                     Result = True
                 End If
@@ -1203,7 +1203,7 @@ Namespace RFID.DalmeLix.S004
             If ISOCmdExec(S004ISO15693CommandFlags.WaitReply Or _
                        S004ISO15693CommandFlags.WriteRequest, S004Cmd, S004Rsp) Then
                 If S004Rsp.IsError Then
-                    s_LastStatusCode = S004Rsp.ErrId
+                    mLastStatusCode = S004Rsp.ErrId
                 Else
                     Result = True
                 End If
@@ -1261,7 +1261,7 @@ Namespace RFID.DalmeLix.S004
             If ISOCmdExec(S004ISO15693CommandFlags.WaitReply Or _
                        S004ISO15693CommandFlags.WriteRequest, S004Cmd, S004Rsp) Then
                 If S004Rsp.IsError Then
-                    s_LastStatusCode = S004Rsp.ErrId
+                    mLastStatusCode = S004Rsp.ErrId
                 Else
                     Result = True
                 End If
@@ -1322,7 +1322,7 @@ Namespace RFID.DalmeLix.S004
             If ISOCmdExec(S004ISO15693CommandFlags.WaitReply Or _
                        S004ISO15693CommandFlags.WriteRequest, S004Cmd, S004Rsp) Then
                 If S004Rsp.IsError Then
-                    s_LastStatusCode = S004Rsp.ErrId
+                    mLastStatusCode = S004Rsp.ErrId
                 Else
                     Result = True
                 End If
@@ -1380,7 +1380,7 @@ Namespace RFID.DalmeLix.S004
             If ISOCmdExec(S004ISO15693CommandFlags.WaitReply Or _
                        S004ISO15693CommandFlags.WriteRequest, S004Cmd, S004Rsp) Then
                 If S004Rsp.IsError Then
-                    s_LastStatusCode = S004Rsp.ErrId
+                    mLastStatusCode = S004Rsp.ErrId
                 Else
                     Result = True
                 End If
@@ -1428,29 +1428,29 @@ Namespace RFID.DalmeLix.S004
                         'Is this an error response
                         If Response.isError Then
                             'If so store the status code
-                            Me.s_LastStatusCode = Response.ErrId
+                            Me.mLastStatusCode = Response.ErrId
                         Else
                             'Compare the frame ID of the command with the ID 
                             'in this response
                             If Response.ErrId = Command.FrameId Then
                                 'the frame ID agrees, idicate success
-                                Me.s_LastStatusCode = 0
+                                Me.mLastStatusCode = 0
                                 ' Only a non-error reply whose ErrId field echoes the command's
                                 ' FrameId counts as success. A reply for another frame records
                                 ' status 8 and returns False.
                                 Result = True
                             Else
                                 'The frame ID doesn't match 
-                                Me.s_LastStatusCode = 8
+                                Me.mLastStatusCode = 8
                             End If
                         End If
                     Else
                         ' Status 1 is recorded when no response object is produced from the reply.
-                        Me.s_LastStatusCode = 1
+                        Me.mLastStatusCode = 1
                     End If
                 Else
                     ' Status 2 is recorded when the transmit itself fails.
-                    Me.s_LastStatusCode = 2
+                    Me.mLastStatusCode = 2
                 End If
 
                 ' The time is recorded only when no exception occurs. Otherwise
@@ -1488,7 +1488,7 @@ Namespace RFID.DalmeLix.S004
         ''' </summary>
         Public ReadOnly Property LastStatusCode As Byte
             Get
-                Return s_LastStatusCode
+                Return mLastStatusCode
             End Get
         End Property
 
@@ -1499,7 +1499,7 @@ Namespace RFID.DalmeLix.S004
             Get
                 ' The text comes from the same byte as LastStatusCode, including the codes 1, 2
                 ' and 8 set in SendCommand.
-                Return S004Support.ErrorIdToString(s_LastStatusCode)
+                Return S004Support.ErrorIdToString(mLastStatusCode)
             End Get
         End Property
 
