@@ -147,15 +147,9 @@ Public Class BlockingQueue(Of T)
   End Function
 
   Public Function Dequeue(ByVal millisecondsTimeout As Integer) As T
-    Do
-      SyncLock mSyncRoot
-        If (mCount > 0) Then Return GetObject()
-      End SyncLock
-      'Queue empty -- block until enqueue
-      If (WaitOnManualResetEvent(mWaitDequeue, millisecondsTimeout) = False) Then
-        Throw New TimeoutException
-      End If
-    Loop
+    Dim Item As T = Nothing
+    If Not TryDequeue(Item, millisecondsTimeout) Then Throw New TimeoutException
+    Return Item
   End Function
 
   Public Function TryDequeue(ByRef Item As T) As Boolean
