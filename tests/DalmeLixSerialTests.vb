@@ -100,6 +100,12 @@ Public Class DalmeLixSerialTests
                 Dim c270 As Byte() = Nothing
                 Assert.True(comm.C270UnselectedReadBlock(2, 1, 0, 0, c270))
                 Assert.Equal(New Byte() {0, &H11, &H22, &H33}, c270)
+                Dim selected As Byte() = Nothing
+                Assert.True(comm.C270SelectedReadBlock(2, 1, 1, selected))
+                Assert.Equal(4, selected.Length)
+                ' Both tags answer an inventory, so there is no single ISO reply to hand back.
+                Dim reply As RFID.ISO15693.ISO15693Response = Nothing
+                Assert.False(comm.ISOCmdExec(S002.S002ISO15693RequestType.StandardRequest, New RFID.ISO15693.ISO15693Command(RFID.ISO15693.RequestFlags.Inventory, RFID.ISO15693.CommandId.Inventory), reply))
                 Assert.Equal(S002.TagType.ISO15693, comm.CheckTagPresent())
             Finally
                 comm.Disconnect()
@@ -159,6 +165,7 @@ Public Class DalmeLixSerialTests
                 Dim chips As List(Of ULong) = Nothing
                 Assert.True(comm.C270Inventory(chips))
                 Assert.Equal({SerialReader.TAG1, SerialReader.TAG2}, chips)
+                Assert.Equal(4 * 256, New Px.ISO15693Tag With {.BlockSize = 3, .NumBlocks = 255}.TotalMemory)
             Finally
                 comm.Disconnect()
             End Try

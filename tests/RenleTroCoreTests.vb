@@ -122,6 +122,8 @@ Public Class RenleTroUtilityTests
         Assert.Equal("3074257BF7194E4000001A85", bs.GetHexString())
         Assert.Equal(&H30UL, bs.GetBits(95, 88))
         Assert.Equal(6789UL, bs.GetBits(37, 0))
+        bs.SetBits(0UL, 37, 0)
+        Assert.Equal(0UL, bs.GetBits(37, 0))
         Assert.Equal(New Byte() {&H34, &H12}, New BitSet("1234").GetBytes())
         Dim wide As New BitSet("FF")
         wide.LeftShift(16)

@@ -97,6 +97,11 @@ Public Class RenleTroStxFrameTests
         Assert.Equal("AB", rp.ParseString(i))
         Assert.Equal(5, i)
         Assert.Contains("Data(Len=5): 33 44 41 42 00", back.ToString())
+        Dim signed As New StxNGPayload(1)
+        signed.AppendData(CSByte(-2))
+        signed.AppendData(CByte(9))
+        Assert.Equal(CSByte(-2), signed.GetInt8(0))
+        Assert.Equal(CByte(9), signed.GetUInt8(1))
 
         Dim junk As Byte() = {2, 1}
         Assert.Null(StxNGFrame.Parse(junk))

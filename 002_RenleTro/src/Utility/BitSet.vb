@@ -396,11 +396,10 @@ Public Class BitSet
   ''' <param name="FirstBit"></param>
   ''' <remarks></remarks>
   Public Sub SetBits(ByVal Data As ULong, ByVal LastBit As Integer, ByVal FirstBit As Integer)
-    ' Writes the bits of Data from FirstBit upward, lowest bit first. It stops at LastBit or once
-    ' the remaining Data is 0, so set bits above that point stay set. For example, Data 5 with
-    ' bits 2 to 7 sets bit 2, clears bit 3, sets bit 4, and leaves bits 5 to 7 unchanged.
+    ' Writes the bits of Data from FirstBit upward, lowest bit first, up to LastBit. For example,
+    ' Data 5 with bits 2 to 7 sets bits 2 and 4 and clears bits 3 and 5 to 7.
     Dim i As Integer = FirstBit
-    While (i <= LastBit And Data <> 0)
+    While (i <= LastBit)
       Me.SetState(i, CInt(Data Mod 2))
       Data >>= 1
       i += 1

@@ -344,8 +344,8 @@ Public Class StxNGPayload
 	End Sub
 
 	Public Sub AppendData(Value As SByte)
-		' Widened to Int16, so a signed byte takes two bytes in the data, while GetInt8 reads one.
-		AppendAndReverse(BitConverter.GetBytes(CShort(Value)))
+		' One byte in two's complement, as GetInt8 reads it.
+		AppendAndReverse(New Byte() {CByte(Value And &HFF)})
 	End Sub
 
 	Public Sub AppendData(Value As UInt16)

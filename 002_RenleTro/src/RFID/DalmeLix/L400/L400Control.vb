@@ -1342,6 +1342,7 @@ Public Class RFConfiguration
         'Tag Type: 1 byte
         'Transmitting Channels: 4 bytes
         'Receiving Channels: 4 bytes
+        'Phase shift mask: 4 bytes (not kept)
         'Output Power: 2 bytes
 
         Dim cfgRF As New RFConfiguration()

@@ -245,18 +245,17 @@ Namespace RFID.DalmeLix.Px
 
 
         ''' <summary>
-        ''' BlockSize holds one less than the real size, so 1 is added; a stored 255 gives 256,
-        ''' which does not fit the Byte result.
+        ''' BlockSize holds one less than the real size, so 1 is added; a stored 255 gives 256.
         ''' </summary>
-        Public ReadOnly Property ActualBlockSize() As Byte
+        Public ReadOnly Property ActualBlockSize() As Integer
             Get
                 Return _BlockSize + 1
             End Get
         End Property
         ''' <summary>
-        ''' NumBlocks holds one less than the real count, with the same limit at 255.
+        ''' NumBlocks holds one less than the real count, in the same way.
         ''' </summary>
-        Public ReadOnly Property ActualNumBlocks() As Byte
+        Public ReadOnly Property ActualNumBlocks() As Integer
             Get
                 Return _NumBlocks + 1
             End Get

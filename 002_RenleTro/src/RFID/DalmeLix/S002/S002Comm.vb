@@ -429,7 +429,8 @@ Namespace RFID.DalmeLix.S002
                         mLastStatusCode = oResponse.Data(0)(0)
                     End If
                 Else
-                    bResult = True
+                    ' No single ISO reply came back, so there is no Response for the caller.
+                    bResult = False
                 End If
             End If
             Return bResult
@@ -1421,7 +1422,7 @@ Namespace RFID.DalmeLix.S002
 
         Public Function C270SelectedReadBlock(ByVal FirstBlock As Byte, _
                 ByVal NumBlocks As Byte, ByVal TimeSlot As Integer, _
-                ByVal BlockData As Byte()) As Boolean
+                ByRef BlockData As Byte()) As Boolean
             Return Me.C270ReadBlock(C270ReadType.SelectedRW, FirstBlock, _
                 NumBlocks, 0, 0, TimeSlot, BlockData)
         End Function
