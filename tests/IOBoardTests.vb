@@ -61,6 +61,13 @@ Public Class IOBoardTests
         Assert.Equal("pong ping", reply.Payload)
         initiator.Close()
         Assert.True(WaitFor(Function() listenerClosed, 5000))
+
+        ' A host that does not answer is given up after the session's own wait.
+        Using silent As New SilentPort()
+            Dim sw = Stopwatch.StartNew()
+            Assert.Null(Session.CreateInitiator("127.0.0.1", silent.Port))
+            Assert.True(sw.ElapsedMilliseconds < 10000, "CreateInitiator waited for the system's connect timeout")
+        End Using
     End Sub
 
     ' The session's frames on the wire carry the header its own receiver parses, and a frame that

@@ -234,6 +234,37 @@ Public Class RenleTroCommunicationsTests
         Dim conn As New RenleTro.Communications.EthernetConnection()
         Assert.False(conn.Connect("127.0.0.1", port))
         Assert.False(conn.IsConnected)
+
+        ' A port whose accept queue is full drops the connect without an answer: Connect gives up
+        ' after its own wait.
+        Using silent As New SilentPort()
+            Dim sw = Stopwatch.StartNew()
+            Assert.False(conn.Connect("127.0.0.1", silent.Port))
+            Assert.True(sw.ElapsedMilliseconds < 5000, "Connect waited for the system's connect timeout")
+        End Using
+    End Sub
+End Class
+
+''' <summary>A loopback listener whose accept queue is filled, so that a further connect gets no answer.</summary>
+Public Class SilentPort
+    Implements IDisposable
+    Private ReadOnly mListener As New TcpListener(IPAddress.Loopback, 0)
+    Private ReadOnly mQueued As New List(Of TcpClient)
+    Public ReadOnly Port As Integer
+
+    Public Sub New()
+        mListener.Start(1)
+        Port = CType(mListener.LocalEndpoint, IPEndPoint).Port
+        Do
+            Dim c As New TcpClient()
+            mQueued.Add(c)
+            If Not c.ConnectAsync(IPAddress.Loopback, Port).Wait(500) Then Exit Do
+        Loop
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        mListener.Stop()
+        mQueued.ForEach(Sub(c) c.Close())
     End Sub
 End Class
 

@@ -65,8 +65,10 @@ Public Class EthernetConnection
                                      New AsyncCallback(AddressOf ReadCallback), state)
                     Return True
                 Else
-                    mConnectionSoc.EndConnect(AsyncResult)
+                    ' Closing first ends the pending connect, so EndConnect does not wait for the
+                    ' system's own timeout; it then throws, and the Catch below returns False.
                     mConnectionSoc.Close()
+                    mConnectionSoc.EndConnect(AsyncResult)
                     Return False
                 End If
             Else

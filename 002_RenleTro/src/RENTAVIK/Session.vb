@@ -50,7 +50,9 @@ Public Class Session
             Dim Skt As Socket = New Socket(RemoteEP.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
             Dim Result As IAsyncResult = Skt.BeginConnect(RemoteEP, Nothing, Nothing)
             If Result IsNot Nothing Then
-                Result.AsyncWaitHandle.WaitOne(WaitTime, False)
+                ' A host that does not answer in time is given up: closing the socket ends the
+                ' pending connect, so EndConnect throws at once instead of waiting.
+                If Not Result.AsyncWaitHandle.WaitOne(WaitTime, False) Then Skt.Close()
                 Skt.EndConnect(Result)
             End If
             If Skt.Connected Then
