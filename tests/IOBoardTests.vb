@@ -165,6 +165,13 @@ Public Class IOBoardTests
                 io.SetSystemReadyState(True)
                 io.SetSystemReadyState(False)
                 Assert.True(WaitFor(Function() LogText(logFile).Contains("OUTPUT 0 1" & Environment.NewLine & "OUTPUT 0 0"), 5000))
+
+                ' RabbitIOBase_NEW speaks the same session: an acknowledged output reads back.
+                Dim rabbit As New Mobile_Cart.RabbitIOBase_NEW()
+                rabbit.Connect("127.0.0.1")
+                rabbit.Output(2) = True
+                Assert.True(rabbit.Output(2))
+                rabbit.Disconnect()
             Finally
                 io.ShutdownWithWait(5000)
             End Try

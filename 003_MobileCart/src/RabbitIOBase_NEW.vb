@@ -104,9 +104,15 @@ Public Class RabbitIOBase_NEW
         End Get
 
         Set(ByVal value As Boolean)
-            ' The acknowledgement from SetOutput is discarded, so a refused, timed-out or
-            ' failed command reports nothing to the caller.
-            SetOutput(Index, value)
+            ' The stored state changes only when the Rabbit acknowledged the command; a refused,
+            ' timed-out or failed command reports nothing to the caller.
+            If SetOutput(Index, value) Then
+                If value Then
+                    OutputBits = OutputBits Or (1UI << Index)
+                Else
+                    OutputBits = OutputBits And Not (1UI << Index)
+                End If
+            End If
         End Set
     End Property
 
@@ -221,6 +227,7 @@ Public Class RabbitIOBase_NEW
             ' Raised synchronously from the MSGReceived handler, on whatever thread the
             ' channel raises that on. Repeated reports of an unchanged state raise nothing.
             RaiseEvent InputStateChanged(Index, NewState)
+            OnInputStateChanged(Index, NewState)
         End If
     End Sub
 

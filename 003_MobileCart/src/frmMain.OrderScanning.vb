@@ -408,10 +408,9 @@ Partial Public Class frmMain
                             End If
                         Next
                         If validprefix = False Then
-                            ' Return ends the whole handler, so any later reads in the same batch
-                            ' are dropped after an ASCII tag without a listed prefix.
+                            ' The batch goes on with its next read.
                             ProcessBadTagEvent(InitValue)
-                            Return
+                            Continue For
                         End If
                         Dim TidString As String = mEvent.SerializedTIDString
                         If mbSingleReadActive Then
@@ -451,10 +450,9 @@ Partial Public Class frmMain
                     Else
                         Dim theGrai96 As GRAI96 = TryCast(EPCAbstract.TryParseHexString(InitValue), GRAI96)
                         If theGrai96 Is Nothing Then
-                            ' Return here also drops the rest of the batch once a read fails to
-                            ' parse as GRAI96.
+                            ' The batch goes on with its next read.
                             ProcessBadTagEvent(InitValue)
-                            Return
+                            Continue For
                         End If
                         If mbSingleReadActive Then
                             If theGrai96 IsNot Nothing Then
