@@ -362,14 +362,15 @@ Public Class Utilities
             vButtons = Buttons
             vTitle = Title
 
-            msgBoxThread = New System.Threading.Thread(AddressOf ShowMsgBox)
+            ' Each thread is handed its own values, so a second Show cannot change the first box.
+            msgBoxThread = New System.Threading.Thread(Sub() ShowMsgBox(Prompt, Buttons, Title))
             msgBoxThread.Start()
         End Sub
 
-        Private Shared Sub ShowMsgBox()
-            MsgBox(vPrompt, vButtons, vTitle)
+        Private Shared Sub ShowMsgBox(ByVal Prompt As String, ByVal Buttons As MsgBoxStyle, ByVal Title As String)
+            MsgBox(Prompt, Buttons, Title)
             Try
-                msgBoxThread.Abort()
+                System.Threading.Thread.CurrentThread.Abort()
                 msgBoxThread = Nothing
             Catch
                 'Prevent exit when manually aborting thread
