@@ -345,7 +345,7 @@ Public Class StxNGPayload
 
 	Public Sub AppendData(Value As SByte)
 		' One byte in two's complement, as GetInt8 reads it.
-		AppendAndReverse(New Byte() {CByte(Value And &HFF)})
+		AppendData(CByte(Value And &HFF))
 	End Sub
 
 	Public Sub AppendData(Value As UInt16)
