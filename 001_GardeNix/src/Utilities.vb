@@ -353,15 +353,8 @@ Public Class Utilities
 
     Public Class FreeThreadMsgbox
         Private Shared msgBoxThread As System.Threading.Thread
-        Private Shared vPrompt As String
-        Private Shared vButtons As MsgBoxStyle
-        Private Shared vTitle As String
 
         Public Shared Sub Show(ByVal Prompt As String, Optional ByVal Buttons As MsgBoxStyle = MsgBoxStyle.OkOnly, Optional ByVal Title As String = "")
-            vPrompt = Prompt
-            vButtons = Buttons
-            vTitle = Title
-
             ' Each thread is handed its own values, so a second Show cannot change the first box.
             msgBoxThread = New System.Threading.Thread(Sub() ShowMsgBox(Prompt, Buttons, Title))
             msgBoxThread.Start()
