@@ -56,7 +56,10 @@ Public Class RenleTroStxFrameTests
         Assert.Null(StxE2Frame.Parse(buffer))
         Assert.Equal(2, buffer.Length)
 
-        Dim variable As Byte() = {2, 1, &H11, &HFF, 2, &HAA, &HBB, 1, &HCC, &HFF, &H12, &H34, 14, 7}
+        Dim variable As Byte() = {2, 1, &H11, &HFF, 2, &HAA, &HBB, 1, &HCC, &HFF, 0, 0, 14, 7}
+        Dim vcrc As UShort = StxE2Frame.CalcCRC(variable, 1, 10)
+        variable(10) = CByte(vcrc >> 8)
+        variable(11) = CByte(vcrc And &HFF)
         Dim vf As StxE2Frame = StxE2Frame.Parse(variable)
         Assert.True(vf.IsVariableLength)
         Assert.Equal(2, vf.Data.Count)
@@ -71,6 +74,12 @@ Public Class RenleTroStxFrameTests
         Dim junk As Byte() = {&H55, 1, 2}
         Assert.Null(StxE2Frame.Parse(junk))
         Assert.Empty(junk)
+
+        ' A frame corrupted on the line fails its CRC and is dropped.
+        Dim corrupted As Byte() = bytes.ToArray()
+        corrupted(5) = corrupted(5) Xor CByte(1)
+        Assert.Null(StxE2Frame.Parse(corrupted))
+        Assert.Empty(corrupted)
     End Sub
 
     <Fact>
@@ -106,6 +115,12 @@ Public Class RenleTroStxFrameTests
         Dim junk As Byte() = {2, 1}
         Assert.Null(StxNGFrame.Parse(junk))
         Assert.Empty(junk)
+
+        ' A frame corrupted in transit fails its checksum and is dropped.
+        Dim corrupted As Byte() = bytes.ToArray()
+        corrupted(6) = &H34
+        Assert.Null(StxNGFrame.Parse(corrupted))
+        Assert.Empty(corrupted)
     End Sub
 End Class
 

@@ -89,7 +89,7 @@ Public Class StxE2
 
     ' TryParse removes each parsed frame from bytecollector. It returns Nothing and leaves the
     ' bytes in place while a frame is still incomplete. It empties them when the header byte is
-    ' unknown.
+    ' unknown or the CRC does not match.
     Dim bytecollector As Byte() = ArrayEx.Join(mBuffer, mBuffer.Length, Bytes, ByteCount)
     Do While bytecollector.Length > 0
 

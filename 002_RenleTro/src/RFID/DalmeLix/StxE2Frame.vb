@@ -316,7 +316,7 @@ Public Class StxE2Frame
 
   ''' <summary>
   ''' Any exception gives Nothing, and Bytes is left unchanged, because it is reassigned only after
-  ''' a successful parse or an unknown header.
+  ''' a successful parse, an unknown header or a wrong CRC.
   ''' </summary>
   Public Shared Function TryParse(ByRef Bytes As Byte()) As StxE2Frame
     Try
@@ -402,6 +402,15 @@ Public Class StxE2Frame
         Return Nothing
       End If
 
+    End If
+
+    ' A STANDARD or NOTADDRESSED frame whose CRC (high byte first) does not match its bytes was
+    ' corrupted on the line; it is dropped with the whole buffer, as an unknown header is.
+    If frame.FrameType = StxE2FrameType.STANDARD OrElse frame.FrameType = StxE2FrameType.NOTADDRESSED Then
+      If (CInt(Bytes(frame.FrameLength - 2)) << 8 Or Bytes(frame.FrameLength - 1)) <> CalcCRC(Bytes, 1, frame.FrameLength - 2) Then
+        Bytes = {}
+        Return Nothing
+      End If
     End If
 
     ' The parsed frame is cut off the front, and the rest goes back to the caller through ByRef.

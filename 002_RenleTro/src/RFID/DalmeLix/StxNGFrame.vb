@@ -204,6 +204,13 @@ Public Class StxNGFrame
 			Return Nothing
 		End If
 
+		' A checksum that does not match the bytes before it marks a frame corrupted in transit; it
+		' empties the buffer, as a bad first byte does.
+		If CalcChecksum(Bytes, 0, FrameLength - 1) <> Bytes(FrameLength - 1) Then
+			ReDim Bytes(-1)
+			Return Nothing
+		End If
+
 		Dim Frame As New StxNGFrame
 		Frame.Adrs = Bytes(1)
 		Frame.FrameId = BitConverter.ToUInt16(Utility.ArrayEx.GetInReverse(Bytes, 2, 2), 0)
