@@ -165,6 +165,24 @@ Public Class L400Tests
             Assert.True(control.IsConnected)
             Assert.True(control.AutoScanning)
             Assert.Equal("Cart-1", info.ReaderName)
+
+            ' A reconnect (here to a new address) stops the scan, and a later start scans again.
+            Dim idle As Boolean = False
+            AddHandler control.StatusChange, Sub(sender, task) idle = idle OrElse task = L400Control.ReaderTask.Idle
+            control.IPAddress = "localhost"
+            until = DateTime.Now.AddSeconds(10)
+            Do Until idle OrElse DateTime.Now > until
+                System.Threading.Thread.Sleep(50)
+            Loop
+            Assert.True(idle)
+            Assert.False(control.AutoScanning)
+            Dim before As Integer = seen.Count
+            control.AutoScanning = True
+            until = DateTime.Now.AddSeconds(10)
+            Do Until seen.Count > before OrElse DateTime.Now > until
+                System.Threading.Thread.Sleep(50)
+            Loop
+            Assert.True(seen.Count > before)
         Finally
             control.ShutdownWithWait(5000)
         End Try

@@ -601,7 +601,10 @@ Partial Public Class L400Control
             Dim eModeMasks As ReadModeMask = ReadModeMask.None
 
             ' Any scan still running from an earlier session is stopped, so the reader is not
-            ' reading while patterns and parameters are changed.
+            ' reading while patterns and parameters are changed. Auto-scan ends with it, so a later
+            ' AutoScanStart starts it again.
+            mbAutoScan = False
+            mrstEvtBlock.Reset()
             If bSucceed Then
                 bSucceed = Me.mRFID.ReadIsReading(bIsReading)
             End If
