@@ -21,7 +21,8 @@ Public Class RenleTroXmlRequestTests
         Assert.Equal("3", doc.Root.Attribute("TraceLevel").Value)
         Dim conn As XElement = doc.Root.Element("connection")
         Assert.Equal("127.0.0.1", conn.Attribute("host").Value)
-        Dim veh As XElement = conn.Element("execute").Element("veh")
+        Assert.Empty(conn.Elements())
+        Dim veh As XElement = doc.Root.Element("execute").Element("veh")
         Assert.Equal("S100", veh.Attribute("stockno").Value)
         Assert.Equal("READ", XMLRequestHelper.ExtractAttributeValueFromEIPReply(read, "veh", "action"))
 
@@ -29,6 +30,9 @@ Public Class RenleTroXmlRequestTests
         Assert.Equal("UPD", XMLRequestHelper.ExtractAttributeValueFromEIPReply(upd, "veh", "action"))
         Assert.Equal("S200", XMLRequestHelper.ExtractAttributeValueFromEIPReply(upd, "veh", "stockno"))
         Assert.Null(h.BuildUpdateRequestFromRead(read, "dispati", "ronumber", "1"))
+
+        h.IncludeTimeDate = True
+        Assert.Equal(2, XDocument.Parse(h.BuildEchoRequest("hi")).Root.Elements("datetime").Count())
     End Sub
 
     <Fact>

@@ -571,12 +571,13 @@ Namespace ADP
                 writer.WriteAttributeString("ptbr", Nothing, "1")
             End If
 
-            ' Create the connection element at the beginning of the writeRequest
+            ' Create the connection element at the beginning of the writeRequest. It closes at once,
+            ' so the sub-elements follow it as its siblings.
             writer.WriteStartElement("connection")
-            ' The connection element stays open while the sub-elements are written, so they become
-            ' its children, not its siblings. It closes just before dms.
             mConnection.WriteTo(writer)
-            If IncludeTimeDate Then
+            writer.WriteEndElement() ' end of connection
+            ' The IncludeTimeDate property asks for the datetime elements as well.
+            If IncludeTimeDate Or mIncludeTimeDate Then
                 ' WriteRaw neither escapes nor checks this text.
                 writer.WriteRaw("<datetime buid=""DATE"" begin=""success"" datetime=""true"" />")
             End If
@@ -589,11 +590,10 @@ Namespace ADP
             Next
 
             ' The same datetime element is written both before and after the sub-elements.
-            If IncludeTimeDate Then
+            If IncludeTimeDate Or mIncludeTimeDate Then
                 writer.WriteRaw("<datetime buid=""DATE"" begin=""success"" datetime=""true"" />")
             End If
 
-            writer.WriteEndElement() ' end of connection
             writer.WriteEndElement() ' end of dms
             writer.Close()
 
@@ -745,7 +745,7 @@ Namespace ADP
             writer.WriteEndElement()
             writer.Close()
 
-            ' Wrapped through the string overload with IncludeTimeDate left False.
+            ' Wrapped through the string overload; the IncludeTimeDate property still applies.
             Return BuildDMSRequest(builder.ToString())
         End Function
 
