@@ -59,6 +59,19 @@ Public Class IOBoardTests
         Assert.True(reply.WaitForReply(5000))
         Assert.Equal(MessageType.RPY, reply.Type)
         Assert.Equal("pong ping", reply.Payload)
+
+        ' Past the last channel number, closed numbers are given out again and the open one is
+        ' passed over.
+        Dim last As Channel = Nothing
+        For i As Integer = 1 To 130
+            last = initiator.StartChannel()
+            If i < 130 Then last.Close()
+        Next
+        Assert.NotEqual(chan.Number, last.Number)
+        Dim again As New Reply()
+        last.SendMSG("again", again)
+        Assert.True(again.WaitForReply(5000))
+        Assert.Equal("pong again", again.Payload)
         initiator.Close()
         Assert.True(WaitFor(Function() listenerClosed, 5000))
 
@@ -68,6 +81,14 @@ Public Class IOBoardTests
             Assert.Null(Session.CreateInitiator("127.0.0.1", silent.Port))
             Assert.True(sw.ElapsedMilliseconds < 10000, "CreateInitiator waited for the system's connect timeout")
         End Using
+
+        ' A listener waited on with a timeout gives up when no one connects.
+        Dim idle As Socket = Session.ListenerCreate(0)
+        Try
+            Assert.True(Task.Run(Function() Session.ListenerWait(idle, 200)).Wait(5000), "ListenerWait ignored its timeout")
+        Finally
+            idle.Close()
+        End Try
     End Sub
 
     ' The session's frames on the wire carry the header its own receiver parses, and a frame that
@@ -217,6 +238,7 @@ Public Class IOBoardTests
                                                            scans.Add(st)
                                                        End SyncLock
                                                    End Sub
+        Assert.False(rabbit.IsConnected)
         Try
             Using board = StartBoard(logFile)
                 rabbit.Connect("127.0.0.1")

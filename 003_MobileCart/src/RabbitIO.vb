@@ -82,9 +82,9 @@ Public Class RabbitIOBase_OLD
     Public ReadOnly Property IsConnected() As Boolean
         Get
             Try
-                Return m_Client.IsConnected
+                Return m_Client IsNot Nothing AndAlso m_Client.IsConnected
             Catch ex As Exception
-                ' Any failure, including a missing client, surfaces as this generic exception.
+                ' Any other failure surfaces as this generic exception.
                 Throw New Exception("Error checking connection state")
             End Try
         End Get

@@ -119,9 +119,9 @@ Public Class Session
         Try
             ' Create an asynchronous wait for connection
             Dim Result As IAsyncResult = Listener.BeginAccept(Nothing, Nothing)
-            ' Wait indefinitely
+            ' Wait up to Timeout (indefinitely by default)
             Dim Skt As Socket = Nothing
-            If Result IsNot Nothing AndAlso Result.AsyncWaitHandle.WaitOne(System.Threading.Timeout.Infinite, False) Then
+            If Result IsNot Nothing AndAlso Result.AsyncWaitHandle.WaitOne(Timeout, False) Then
                 Skt = Listener.EndAccept(Result)
             End If
             Return Skt
@@ -153,7 +153,7 @@ Public Class Session
     Public Shared Function ListenerWaitAndConnect(ByVal Listener As Socket,
                                                   Optional ByVal Timeout As Integer = System.Threading.Timeout.Infinite
                                                  ) As Session
-        Return ListenerConnect(ListenerWait(Listener, WaitTime))
+        Return ListenerConnect(ListenerWait(Listener, Timeout))
     End Function
 
     ' **************************************************************************
@@ -199,7 +199,8 @@ Public Class Session
     Public Sub Close()
 
         If m_Running Then
-            For Each Ch As Channel In m_Channels.Values
+            ' A copy, since each Close takes its channel out of m_Channels
+            For Each Ch As Channel In New ArrayList(m_Channels.Values)
                 Ch.Close()
             Next
             m_Channels.Clear()
@@ -241,6 +242,7 @@ Public Class Session
         If Not Reply.WaitForReply(10000, False) Then
             AppLogger.LogMsg(LogLevel.Error, "Timeout waiting for RPY for CRX message")
         End If
+        m_Channels.Remove(Channel.Number)
         If Channel.Number <> 0 Then
             RaiseEvent ChannelClosed(Channel)
         End If
@@ -492,9 +494,15 @@ Public Class Session
 
     Private Function GetNextChannelNumber() As Byte
         Dim m As Byte = Me.m_NextChanNum
-        If Me.m_NextChanNum <= MaxChannelNumber - 2 Then
-            Me.m_NextChanNum += CByte(2)
-        End If
+        ' Past MaxChannelNumber the numbers start again at this side's first (1 or 2), passing over
+        ' channels that are still open
+        Do
+            If Me.m_NextChanNum <= MaxChannelNumber - 2 Then
+                Me.m_NextChanNum += CByte(2)
+            Else
+                Me.m_NextChanNum = CByte(2 - (Me.m_NextChanNum And &H1))
+            End If
+        Loop While m_Channels.ContainsKey(Me.m_NextChanNum) AndAlso Me.m_NextChanNum <> m
         Return m
     End Function
 
