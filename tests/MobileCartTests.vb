@@ -362,6 +362,10 @@ Public Class MobileCartTests
         Assert.StartsWith("3 bad tag(s) found in order:", report)
         Assert.Contains(New GRAI96(0, 6, 614141UL, 556UI, 43UL).GetEPCTagURIString(), report)
         Assert.True(CartFixture.WaitFor(Function() C.SysMgr.IsReady))
+        ' Tags of another product are not saved with the order.
+        Dim bad As New GRAI96(0, 6, 614141UL, 555UI, 41UL)
+        Dim saved = Rows("SELECT uri FROM tag").Cast(Of DataRow).Select(Function(r) r("uri").ToString()).ToList()
+        Assert.DoesNotContain(Replace(bad.GetEPCTagURIString(), bad.UriEpcTagPrefix, ""), saved)
     End Sub
 
     ' Options shows the panel of the chosen node, refuses a blank station id and saves a good

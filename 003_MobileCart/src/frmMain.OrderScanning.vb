@@ -355,9 +355,11 @@ Partial Public Class frmMain
                     BigMessageBox.Show(msgbody, "Bad Tags Found!!!", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
                 End If
 
-                ' Lists are saved only when at least one good tag exists.
-                If mTagList.Count >= 1 Or mTagStringList.Count >= 1 Then
-                    WriteTagsToDatabase(mTagList, mTagStringList)
+                ' Lists are saved only when at least one good tag exists. Tags of another
+                ' product (mBadTagList) are not saved with the order.
+                Dim goodTags As List(Of EPCAbstract) = mTagList.Where(Function(t) Not mBadTagList.Contains(t)).ToList()
+                If goodTags.Count >= 1 Or mTagStringList.Count >= 1 Then
+                    WriteTagsToDatabase(goodTags, mTagStringList)
                 End If
                 ReadSingleTagAmazonToolStripMenuItem.Enabled = True
                 ReadSingleTagEuropeanUniToolStripMenuItem.Enabled = True
@@ -480,9 +482,9 @@ Partial Public Class frmMain
                             ' Duplicate reads are filtered with List.Contains, which relies on
                             ' GRAI96 equality, so each tag is counted once per order.
                             If Me.mTagList.Contains(theGrai96) = False Then
-                                ' The tag joins the good list before ProcessTagEvent checks its
-                                ' product, so a mismatched tag ends up in both mTagList and
-                                ' mBadTagList and is saved with the order.
+                                ' The tag joins mTagList before ProcessTagEvent checks its
+                                ' product, so a mismatched tag is in both mTagList and
+                                ' mBadTagList; it is counted once and left out at save.
                                 Me.mTagList.Add(theGrai96)
                                 ProcessTagEvent(InitValue)
                             End If
